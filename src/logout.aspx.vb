@@ -1,0 +1,25 @@
+Public Class logout
+    Inherits RpBase
+#Region " Web Form Designer Generated Code "
+
+    <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
+
+    End Sub
+
+    Private designerPlaceholderDeclaration As System.Object
+
+    Private Sub Page_Init(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Init
+        'CODEGEN: This method call is required by the Web Form Designer
+        'Do not modify it using the code editor.
+        InitializeComponent()
+    End Sub
+
+#End Region
+
+    Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        Response.Expires = 0
+        Session.Abandon()
+        Response.Cookies("RpUserId").Expires = DateTime.Now.AddDays(-1)
+        Response.Redirect("default.aspx")
+    End Sub
+End Class
