@@ -57,7 +57,7 @@ Public Class list
         Return sb.ToString
     End Function
 
-    Private Sub SetItemText(ByRef oNode As Xml.XmlElement, ByRef sb As StringBuilder)
+    Private Sub SetItemText(ByRef oNode As System.Xml.XmlElement, ByRef sb As StringBuilder)
         Dim sName As String
         Dim sLink As String
         Dim bChildren As Boolean
@@ -98,8 +98,8 @@ Public Class list
     End Sub
 
    
-    Private Function GetXmlNodeText(ByRef oDoc As Xml.XmlElement, ByVal sXPath As String) As String
-        Dim oNode As Xml.XmlNode
+    Private Function GetXmlNodeText(ByRef oDoc As System.Xml.XmlElement, ByVal sXPath As String) As String
+        Dim oNode As System.Xml.XmlNode
 
         oNode = oDoc.SelectSingleNode(sXPath)
         If Not (oNode Is Nothing) And Not (IsNothing(oNode)) Then

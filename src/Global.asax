@@ -1,0 +1,1 @@
+<%@ Application Inherits="DbAdmin.Global" %>
