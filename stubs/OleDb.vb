@@ -104,6 +104,12 @@ Namespace Global.System.Data.OleDb
             Inner = New OdbcCommand(connection.Translate(sql), connection.Inner)
         End Sub
 
+        Public ReadOnly Property Parameters() As OdbcParameterCollection
+            Get
+                Return Inner.Parameters
+            End Get
+        End Property
+
         Public Property CommandTimeout() As Integer
             Get
                 Return Inner.CommandTimeout
@@ -219,6 +225,12 @@ Namespace Global.System.Data.OleDb
         Public Sub New(ByVal sql As String, ByVal connection As OleDbConnection)
             Inner = New OdbcDataAdapter(New OleDbCommand(sql, connection).Inner)
         End Sub
+
+        Public ReadOnly Property TableMappings() As Common.DataTableMappingCollection
+            Get
+                Return Inner.TableMappings
+            End Get
+        End Property
 
         Public Property MissingSchemaAction() As MissingSchemaAction
             Get

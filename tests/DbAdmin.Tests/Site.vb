@@ -58,6 +58,17 @@ Public Class Site
         Return name
     End Function
 
+    ' Adds (or replaces) a connection through the admin page, as an administrator does; returns its id.
+    ' Type 4 takes an ODBC string; type 1 the same server as an OLE DB (MSDASQL) string.
+    Public Shared Function AddConnection(ByVal name As String, ByVal database As String, Optional ByVal type As Integer = 4) As String
+        Dim cs = Odbc & ";Database=" & database
+        If type = 1 Then cs = "Provider=MSDASQL;" & cs
+        Sql("DELETE FROM Connection WHERE ConnectionName = '" & name & "'", "DBAdmin")
+        Call New Site("admin", "admin").Post("admin/connections.aspx", "hdnConnectionId", "", "txtConnectionName", name,
+            "selConnectionType", type.ToString(), "selDBName", "MySql", "txtConnectionString", cs, "btnAdd", "Add")
+        Return Sql("SELECT ConnectionId FROM Connection WHERE ConnectionName = '" & name & "'", "DBAdmin").ToString()
+    End Function
+
     ' Adds an app user straight to DBAdmin; the stored value is the app's own encryption of "admin".
     Public Shared Function AddAppUser(ByVal userName As String, Optional ByVal isAdmin As Boolean = False) As String
         Sql("DELETE FROM AppUser WHERE UserName = '" & userName & "'", "DBAdmin")

@@ -1,0 +1,28 @@
+// Shared by the DbAdmin pages: RunSql posts SQL (txtSqlCommand, hdnConnectionId, db in the query string) to
+// Execute.aspx in a hidden frame; Execute answers by calling FrameLoaded(text): "1" means done, else the error.
+function RunSql(sSql, sConnectionId, sDb) {
+    var f = document.getElementById("frmRunSql");
+    if (!f) {
+        var frame = document.createElement("iframe");
+        frame.name = "ifrRunSql";
+        frame.style.display = "none";
+        document.body.appendChild(frame);
+        f = document.createElement("form");
+        f.id = "frmRunSql";
+        f.method = "post";
+        f.target = "ifrRunSql";
+        f.innerHTML = "<input type=hidden name=hdnConnectionId><textarea name=txtSqlCommand style='display:none'></textarea>";
+        document.body.appendChild(f);
+    }
+    f.action = "Execute.aspx?db=" + encodeURIComponent(sDb || "");
+    f.hdnConnectionId.value = sConnectionId;
+    f.txtSqlCommand.value = sSql;
+    f.submit();
+}
+
+// A page may define its own FrameLoaded; by default "1" reloads the page and anything else is shown.
+if (!window.FrameLoaded) {
+    window.FrameLoaded = function (s) {
+        if (s == "1") location.reload(); else alert(s);
+    };
+}
