@@ -122,10 +122,11 @@ Public Class DbAdminBase
                 sb.Append(" title=""" & Server.HtmlEncode(oColumnInfo(sName)) & """")
             End If
             If bShowSort Then
-                sValue = "[" & sName & "]" & IIf(sSort = "[" & sName & "]", " DESC", "")
+                sValue = IIf(Regex.IsMatch(sName, "^\w+$"), sName, "[" & sName & "]")
+                sValue = sValue & IIf(sSort = sValue, " DESC", "")
                 sb.Append(" class=Hand onclick=""var f=document.forms[0];f.hdnSort.value='" & sValue.Replace("'", "\'") & "';f.submit()""")
             End If
-            sb.Append(">" & Server.HtmlEncode(sName) & GetSortIcon("[" & sName & "]", Trim(Replace(sSort, " DESC", ""))) & "</th>")
+            sb.Append(">" & Server.HtmlEncode(sName) & GetSortIcon(sName, Trim(Replace(Replace(Replace(sSort, " DESC", ""), "[", ""), "]", ""))) & "</th>")
         Next
         If sDeleteColumn <> "" Or bDeleteRow Then sb.Append("<th>Delete</th>")
         sb.Append("</tr>" & vbCrLf)

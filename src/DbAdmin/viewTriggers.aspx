@@ -1,0 +1,19 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="DbAdmin.viewTriggers" %>
+<html>
+<head><title>Triggers</title>
+<link rel="stylesheet" href="../styles.css">
+<script src="dbadmin.js"></script>
+<script src="dbobjects.js"></script>
+<script>
+function Delete(i) {
+    var sName = GetRowName(i);
+    if (!confirm("Drop trigger " + sName + "?")) return;
+    RunSql("DROP TRIGGER " + PadName(sName, "<%= sDbName %>", "<%= sDatabaseName %>"), "<%= sConnectionId %>", "<%= sDatabaseName %>");
+}
+</script>
+</head>
+<body>
+<p class="ReportTitle">Triggers <%= Server.HtmlEncode(sDatabaseName) %></p>
+<% GetTable(); %>
+</body>
+</html>
