@@ -1,0 +1,70 @@
+Imports System.Text.RegularExpressions
+
+' Issue 8: server users, logins and roles on MariaDB. t8_user has SELECT, INSERT on t8_db and the global PROCESS.
+Public Class UserTests
+
+    Private Shared Function Prepare() As String
+        Site.NewDatabase("t8_db")
+        Site.Sql("DROP USER IF EXISTS 't8_user'@'%', 't8_login'@'%'")
+        Site.Sql("CREATE USER 't8_user'@'%' IDENTIFIED BY 'pw'")
+        Site.Sql("GRANT SELECT, INSERT ON t8_db.* TO 't8_user'@'%'")
+        Site.Sql("GRANT PROCESS ON *.* TO 't8_user'@'%'")
+        Return Site.AddConnection("t8_users", "t8_db")
+    End Function
+
+    ' The checked/unchecked icons of the list row that links to the given name, as Y and N.
+    Private Shared Function Icons(ByVal page As String, ByVal link As String) As String
+        Dim row = Regex.Split(page, "<tr").Single(Function(r) r.Contains(link & "'"))
+        Return String.Join("", Regex.Matches(row, "images/(un)?checked").Cast(Of Match)().Select(Function(m) If(m.Groups(1).Success, "N", "Y")))
+    End Function
+
+    <Fact>
+    Public Sub UsersListShowsDatabasePrivileges()
+        Dim id = Prepare()
+        Dim page = New Site("admin", "admin").Get("DbAdmin/viewUsers.aspx?connectionId=" & id & "&db=t8_db")
+        Assert.Equal("YYNNNNNNNN", Icons(page, "user=t8_user"))
+    End Sub
+
+    <Fact>
+    Public Sub UserPrivilegeUntickedAndUpdatedChangesMysqlDb()
+        Dim id = Prepare()
+        Dim browser As New Site("admin", "admin")
+        Dim url = "DbAdmin/viewUser.aspx?connectionId=" & id & "&db=t8_db&user=t8_user"
+        Assert.Contains("name='chkInsert' id='chkInsert' type=checkbox value='Y' checked", browser.Get(url))
+        Dim page = browser.Post(url, "chkSelect", "Y", "btnUpdate", "Update")
+        Assert.Contains("name='chkSelect' id='chkSelect' type=checkbox value='Y' checked", page)
+        Assert.Contains("name='chkInsert' id='chkInsert' type=checkbox value='Y'>", page)
+        Assert.Equal("YN", Site.Sql("SELECT CONCAT(Select_priv, Insert_priv) FROM mysql.db WHERE User = 't8_user' AND Db = 't8_db'").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub LoginsListShowsGlobalPrivileges_AddLoginCreatesAndDeleteDrops()
+        Dim id = Prepare()
+        Dim browser As New Site("admin", "admin")
+        Dim list = "DbAdmin/viewLogins.aspx?connectionId=" & id & "&db=t8_db"
+        Assert.Equal("NNNNNNNNYNNNNN", Icons(browser.Get(list), "login=t8_user"))
+        Assert.Contains("CREATE USER '", browser.Get("DbAdmin/addLogin.aspx?connectionId=" & id & "&db=t8_db"))
+        ' What addLogin's Create() and viewLogins' Delete(i) post.
+        Assert.Contains(">1</textarea>", browser.Post("DbAdmin/Execute.aspx?db=t8_db", "hdnConnectionId", id, "txtSqlCommand", "CREATE USER 't8_login' IDENTIFIED BY 'pw'"))
+        Dim page = browser.Get(list)
+        Assert.Matches("<td id='dtName\d+'><a href='viewLogin_MySql.aspx[^']*login=t8_login'", page)
+        Assert.Contains(">1</textarea>", browser.Post("DbAdmin/Execute.aspx?db=t8_db", "hdnConnectionId", id, "txtSqlCommand", "DROP USER 't8_login'"))
+        Assert.DoesNotContain("login=t8_login'", browser.Get(list))
+    End Sub
+
+    <Fact>
+    Public Sub LoginGlobalPrivilegesShown_SaveRefusedByMariaDbLeavesThem()
+        Dim id = Prepare()
+        Dim browser As New Site("admin", "admin")
+        Dim url = "DbAdmin/viewLogin_MySql.aspx?connectionId=" & id & "&db=t8_db&login=t8_user"
+        Dim checkedProcess = "name='chkProcess' id='chkProcess' type=checkbox value='Y' checked"
+        Dim page = browser.Get(url)
+        Assert.Contains(checkedProcess, page)
+        Assert.Equal(1, Regex.Matches(page, " checked ").Count)
+        ' Unticking Process runs the code's "update mysql.user", which MariaDB refuses (a view since 10.4); the
+        ' error is dropped and the page shows the unchanged privileges again.
+        page = browser.Post(url, "btnUpdate", "Update")
+        Assert.Contains(checkedProcess, page)
+        Assert.Equal("Y", Site.Sql("SELECT Process_priv FROM mysql.user WHERE User = 't8_user'").ToString())
+    End Sub
+End Class
