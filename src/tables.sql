@@ -2,7 +2,7 @@ CREATE TABLE AppUser (UserId int IDENTITY(1,1) PRIMARY KEY, UserName varchar(50)
 go
 CREATE TABLE Role (RoleId int IDENTITY(1,1) PRIMARY KEY, RoleName varchar(50) NOT NULL)
 go
-CREATE TABLE UserRole (UserId int NOT NULL, RoleId int NOT NULL, PRIMARY KEY (UserId, RoleId))
+CREATE TABLE UserRole (UserId int NOT NULL, RoleId int NOT NULL, PRIMARY KEY (UserId, RoleId), FOREIGN KEY (UserId) REFERENCES AppUser (UserId) ON DELETE CASCADE, FOREIGN KEY (RoleId) REFERENCES Role (RoleId))
 go
 CREATE TABLE [Connection] (ConnectionId int IDENTITY(1,1) PRIMARY KEY, ConnectionName varchar(100) NULL, ConnectionString varchar(4000) NULL, ConnectionType int NULL, DbName varchar(20) NULL, SchemaName varchar(100) NULL)
 go

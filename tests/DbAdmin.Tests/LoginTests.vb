@@ -17,7 +17,7 @@ Public Class LoginTests
 
     <Fact>
     Public Sub FirstStartCreatesTablesAndSeedsAdmin()
-        For Each table In {"AppUser", "Role", "UserRole", "Connection", "ConnectionRolePermission", "ConnectionUserPermission", "LoginAttempt"}
+        For Each table In {"UserRole", "AppUser", "Role", "Connection", "ConnectionRolePermission", "ConnectionUserPermission", "LoginAttempt"}
             Site.Sql("DROP TABLE IF EXISTS `" & table & "`", "DBAdmin")
         Next
         Call New Site().Get("login.aspx")
