@@ -144,6 +144,7 @@ Public Class ExportTable
         ElseIf sExportMode = "xml" Then
             Response.Write("</data>" & vbCrLf)
         End If
+        Response.End()
     End Sub
 
     Private Function EncloseTag(ByRef sTag As String, ByRef sValue As String) As String

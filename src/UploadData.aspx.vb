@@ -34,12 +34,12 @@ Public Class UploadData
 		sTableName = Request.QueryString("table")
 		sFieldTerm = Request.Form("selFieldTerm")
 
+		SetConnection()
+		UpdateConnectionStringDb()
+
 		Dim oDb As DbManager
 		oDb = New DbManager(Application)
 		sFormattedTable = oDb.PadColumnName(Me.sTableName, sDbName, False)
-
-		SetConnection()
-		UpdateConnectionStringDb()
 
 		If sDbName = "ORA" AndAlso sTableName.IndexOf(".") = -1 Then
 			sFormattedTable = sDatabaseName & "." & sFormattedTable

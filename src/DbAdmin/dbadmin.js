@@ -26,3 +26,15 @@ if (!window.FrameLoaded) {
         if (s == "1") location.reload(); else alert(s);
     };
 }
+
+// Save as Excel: posts the element's HTML (hdnExcel) and a report name (hdnReportName) to Excel1.aspx, which returns an .xls.
+function SaveAsExcel(sElementId, sReportName) {
+    var f = document.createElement("form");
+    f.method = "post";
+    f.action = "Excel1.aspx";
+    f.innerHTML = "<textarea name=hdnExcel style='display:none'></textarea><input type=hidden name=hdnReportName>";
+    document.body.appendChild(f);
+    f.hdnExcel.value = document.getElementById(sElementId).outerHTML;
+    f.hdnReportName.value = sReportName;
+    f.submit();
+}
