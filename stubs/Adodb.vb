@@ -1,7 +1,8 @@
 ' Stand-in for the ADODB.Connection COM object (ADO), which this host lacks. Compiled into DbAdmin.dll off Windows
 ' only; CreateObject("ADODB.Connection") finds the class by its ProgId. Only what DbManager.GetAdoSchemaTable calls:
 ' Open, OpenSchema(20) (adSchemaTables) and Close, answered over System.Data.Odbc from INFORMATION_SCHEMA.TABLES of
-' the connection's current database (TABLE_SCHEMA is the database name, TABLE_TYPE "TABLE" or "VIEW").
+' the connection's current database (TABLE_TYPE "TABLE" or "VIEW"; TABLE_SCHEMA empty, as MariaDB's databases are
+' catalogs, so the pages name a table without its database).
 Imports System.Data.Odbc
 Imports System.Runtime.InteropServices
 
@@ -17,7 +18,7 @@ Namespace Global.ADODB
         End Sub
 
         Public Function OpenSchema(ByVal schema As Integer) As Recordset
-            Dim cmd As New OdbcCommand("SELECT TABLE_NAME, TABLE_SCHEMA," & _
+            Dim cmd As New OdbcCommand("SELECT TABLE_NAME, NULL AS TABLE_SCHEMA," & _
                 " CASE TABLE_TYPE WHEN 'BASE TABLE' THEN 'TABLE' ELSE TABLE_TYPE END AS TABLE_TYPE" & _
                 " FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_SCHEMA = DATABASE() ORDER BY TABLE_NAME", _connection)
             Dim oTable As New DataTable

@@ -60,7 +60,8 @@ Namespace Global.System.Data.OleDb
             Inner.Dispose()
         End Sub
 
-        ' Tables (restriction 4 = TABLE/VIEW) and Views of the current database, as OLE DB lays them out.
+        ' Tables (restriction 4 = TABLE/VIEW) and Views of the current database, as OLE DB lays them out: the database
+        ' is the catalog and there is no schema.
         Public Function GetOleDbSchemaTable(ByVal schema As Guid, ByVal restrictions As Object()) As DataTable
             Dim sType As String = ""
             If schema = OleDbSchemaGuid.Views Then
@@ -68,7 +69,7 @@ Namespace Global.System.Data.OleDb
             ElseIf restrictions IsNot Nothing AndAlso restrictions.Length > 3 Then
                 sType = restrictions(3) & ""
             End If
-            Dim cmd As New OdbcCommand("SELECT TABLE_SCHEMA AS TABLE_CATALOG, TABLE_SCHEMA, TABLE_NAME," & _
+            Dim cmd As New OdbcCommand("SELECT TABLE_SCHEMA AS TABLE_CATALOG, NULL AS TABLE_SCHEMA, TABLE_NAME," & _
                 " CASE TABLE_TYPE WHEN 'VIEW' THEN 'VIEW' WHEN 'SYSTEM VIEW' THEN 'SYSTEM VIEW' ELSE 'TABLE' END AS TABLE_TYPE" & _
                 " FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_SCHEMA = DATABASE() ORDER BY TABLE_NAME", Inner)
             Dim oTable As New DataTable

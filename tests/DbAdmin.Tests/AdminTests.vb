@@ -28,13 +28,11 @@ Public Class AdminTests
 
         page = admin.Post("admin/connections.aspx", "hdnConnectionId", id)
         Assert.Contains("name=""txtConnectionString"" size=""100"" value=""" & cs & """", page)
-        Assert.Contains("value='t3_sample'>t3_sample</OPTION>", page)
 
         page = admin.Post("admin/connections.aspx", "hdnConnectionId", id, "txtConnectionName", name & "b", "selConnectionType", "4",
-                          "selDBName", "MySql", "txtConnectionString", cs, "selSchemaName", "t3_sample",
+                          "selDBName", "MySql", "txtConnectionString", cs, "selSchemaName", "0",
                           "selSelectedRoles", roleId, "selSelectedUsers", userId, "btnUpdate", "Update")
-        Assert.Contains("SELECTED  value='t3_sample'", page)
-        Assert.Equal("1", Count("Connection", "ConnectionId = " & id & " AND ConnectionName = '" & name & "b' AND SchemaName = 't3_sample' AND DbName = 'MySql'"))
+        Assert.Equal("1", Count("Connection", "ConnectionId = " & id & " AND ConnectionName = '" & name & "b' AND SchemaName = '' AND DbName = 'MySql'"))
         Assert.Equal("1", Count("ConnectionRolePermission", "ConnectionId = " & id & " AND RoleId = " & roleId))
         Assert.Equal("1", Count("ConnectionUserPermission", "ConnectionId = " & id & " AND UserId = " & userId))
 
