@@ -34,11 +34,11 @@ Public Class DbAdminViewTables
         End If
         Response.Write("<table id='tblSpace' border=1 cellspacing=1 width='100%'>")
         Response.Write("<tr>")
-        Response.Write("<th><a href='?connectionId=" & sConnectionId & "&sort=Name'>Table Name</a> " & GetSortIcon("Name", sSort) & " </th>")
-        Response.Write("<th><a href='?connectionId=" & sConnectionId & "&sort=Rows'>Rows</a> " & GetSortIcon("Rows", sSort) & "</th>")
+        Response.Write("<th><a href='?connectionId=" & sConnectionId & "&db=" & Server.UrlEncode(sDatabaseName) & "&sort=Name'>Table Name</a> " & GetSortIcon("Name", sSort) & " </th>")
+        Response.Write("<th><a href='?connectionId=" & sConnectionId & "&db=" & Server.UrlEncode(sDatabaseName) & "&sort=Rows'>Rows</a> " & GetSortIcon("Rows", sSort) & "</th>")
         If bShowSpace Then
-            Response.Write("<th><a href='?connectionId=" & sConnectionId & "&sort=Data_length'>Data Space Used KB</a> " & GetSortIcon("Data_length", sSort) & "</th>")
-            Response.Write("<th><a href='?connectionId=" & sConnectionId & "&sort=Index_length'>Index Space Used KB</a> " & GetSortIcon("Index_length", sSort) & "</th>")
+            Response.Write("<th><a href='?connectionId=" & sConnectionId & "&db=" & Server.UrlEncode(sDatabaseName) & "&sort=Data_length'>Data Space Used KB</a> " & GetSortIcon("Data_length", sSort) & "</th>")
+            Response.Write("<th><a href='?connectionId=" & sConnectionId & "&db=" & Server.UrlEncode(sDatabaseName) & "&sort=Index_length'>Index Space Used KB</a> " & GetSortIcon("Index_length", sSort) & "</th>")
         End If
         Response.Write("<th>Delete</th>" & vbCrLf)
         Response.Write("</tr>" & vbCrLf)

@@ -152,7 +152,7 @@ Public Class viewTable
         For iDx = 0 To oDataView.Count - 1
             Response.Write("<tr " & sClass & ">")
             sColumnName = oDataView(iDx).Item("Name")
-            Response.Write("<td><a target=_parent href='viewColumnStat.aspx?connectionId=" & sConnectionId & "&table=" & Server.UrlEncode(sTableName) & "&column=" & Server.UrlEncode(sColumnName) & "'>" & sColumnName & "</a></td>")
+            Response.Write("<td><a target=_parent href='viewColumnStat.aspx?connectionId=" & sConnectionId & "&table=" & Server.UrlEncode(sTableName) & "&db=" & Server.UrlEncode(sDatabaseName) & "&column=" & Server.UrlEncode(sColumnName) & "'>" & sColumnName & "</a></td>")
             Response.Write("<td align=right>" & FormatNumber(oDataView(iDx).Item("DCount"), 0) & "</td>")
             Response.Write("<td align=right>" & oDataView(iDx).Item("DMin") & "</td>")
             Response.Write("<td align=right>" & oDataView(iDx).Item("DMax") & "</td>")
