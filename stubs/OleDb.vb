@@ -27,7 +27,6 @@ Namespace Global.System.Data.OleDb
     End Class
 
     Public Class OleDbConnection
-        Implements IDisposable
         Friend Inner As OdbcConnection
         Friend TSql As Boolean
 
@@ -54,10 +53,6 @@ Namespace Global.System.Data.OleDb
 
         Public Sub Close()
             Inner.Close()
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Inner.Dispose()
         End Sub
 
         ' Tables (restriction 4 = TABLE/VIEW) and Views of the current database, as OLE DB lays them out: the database
@@ -174,16 +169,6 @@ Namespace Global.System.Data.OleDb
             End Get
         End Property
 
-        Default Public ReadOnly Property Item(ByVal name As String) As Object
-            Get
-                Return _dr(name)
-            End Get
-        End Property
-
-        Public Function GetName(ByVal i As Integer) As String
-            Return _dr.GetName(i)
-        End Function
-
         Public Function GetOrdinal(ByVal name As String) As Integer
             Return _dr.GetOrdinal(name)
         End Function
@@ -244,10 +229,6 @@ Namespace Global.System.Data.OleDb
 
         Public Function Fill(ByVal dataSet As DataSet) As Integer
             Return Inner.Fill(dataSet)
-        End Function
-
-        Public Function Fill(ByVal dataTable As DataTable) As Integer
-            Return Inner.Fill(dataTable)
         End Function
 
         Public Function Update(ByVal dataTable As DataTable) As Integer

@@ -2,15 +2,11 @@
 <html>
 <head><title>Databases</title>
 <link rel="stylesheet" href="../styles.css">
+<script src="dbadmin.js"></script>
 <script>
 var sDbName = "<%= sDbName %>";
 
 function ConnectionId() { return document.form1.selConnectionId.value; }
-
-function Text(sId) {
-    var o = document.getElementById(sId);
-    return (o.innerText || o.textContent).replace(/^\s+|\s+$/g, "");
-}
 
 function DbQuery(i) {
     return "connectionId=" + encodeURIComponent(ConnectionId()) + "&db=" + encodeURIComponent(Text("divDbNode" + i));

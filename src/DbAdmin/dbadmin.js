@@ -38,3 +38,32 @@ function SaveAsExcel(sElementId, sReportName) {
     f.hdnReportName.value = sReportName;
     f.submit();
 }
+
+// A name quoted for the server kind: `name` (MySql), "name" (Oracle, DB2), [name] (the others).
+function Quote(s, sDbName) {
+    if (sDbName == "MySql") return "`" + s + "`";
+    if (sDbName == "ORA" || sDbName == "DB2") return '"' + s + '"';
+    return "[" + s + "]";
+}
+
+// A table name as DbManager.PadColumnName(name, kind, True) gives it: the part after a first dot is quoted.
+// Oracle and DB2 names without a schema belong to the page's db.
+function Pad(s, sDbName, sDb) {
+    if (s.indexOf(".") == -1 && sDb && (sDbName == "ORA" || sDbName == "DB2")) s = sDb + "." + s;
+    var i = s.indexOf(".");
+    if (i == -1) return Quote(s, sDbName);
+    return s.substring(0, i + 1) + Quote(s.substring(i + 1), sDbName);
+}
+
+// The trimmed text of the element with that id.
+function Text(sId) {
+    var o = document.getElementById(sId);
+    return (o.innerText || o.textContent).replace(/^\s+|\s+$/g, "");
+}
+
+// The sp= value of the link in the list row's name cell dtName<i>.
+function GetRowName(i) {
+    var a = document.getElementById("dtName" + i).getElementsByTagName("a")[0];
+    var m = /[?&]sp=([^&]*)/.exec(a.getAttribute("href"));
+    return decodeURIComponent(m[1].replace(/\+/g, " "));
+}

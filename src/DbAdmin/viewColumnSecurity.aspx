@@ -3,12 +3,11 @@
 <head><title>Column Permissions</title>
 <link rel="stylesheet" href="../styles.css">
 <script src="dbadmin.js"></script>
-<script src="dbobjects.js"></script>
 <script>
 function Delete(i) {
     var sDbName = "<%= sDbName %>";
-    var sTable = PadName("<%= sTableName %>", sDbName, "<%= sDatabaseName %>");
-    var sColumn = QuoteName("<%= sColumnName %>", sDbName);
+    var sTable = Pad("<%= sTableName %>", sDbName, "<%= sDatabaseName %>");
+    var sColumn = Quote("<%= sColumnName %>", sDbName);
     // MySql and Oracle rows hold "TYPE ? FROM ...", the others "TYPE ON ? FROM ..."
     var sObject = (sDbName == "MySql" || sDbName == "ORA") ? "(" + sColumn + ") ON " + sTable : sTable + " (" + sColumn + ")";
     var sSql = "REVOKE " + document.form1["hdnDel" + i].value.replace("?", function () { return sObject; });

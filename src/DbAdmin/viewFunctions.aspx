@@ -3,12 +3,11 @@
 <head><title>Functions</title>
 <link rel="stylesheet" href="../styles.css">
 <script src="dbadmin.js"></script>
-<script src="dbobjects.js"></script>
 <script>
 function Delete(i) {
     var sName = GetRowName(i);
     if (!confirm("Drop function " + sName + "?")) return;
-    RunSql("DROP FUNCTION " + PadName(sName, "<%= sDbName %>", "<%= sDatabaseName %>"), "<%= sConnectionId %>", "<%= sDatabaseName %>");
+    RunSql("DROP FUNCTION " + Pad(sName, "<%= sDbName %>", "<%= sDatabaseName %>"), "<%= sConnectionId %>", "<%= sDatabaseName %>");
 }
 </script>
 </head>

@@ -3,10 +3,9 @@
 <head><title>Procedure Permissions</title>
 <link rel="stylesheet" href="../styles.css">
 <script src="dbadmin.js"></script>
-<script src="dbobjects.js"></script>
 <script>
 function Delete(i) {
-    var sName = PadName("<%= sTableName %>", "<%= sDbName %>", "<%= sDatabaseName %>");
+    var sName = Pad("<%= sTableName %>", "<%= sDbName %>", "<%= sDatabaseName %>");
     var sSql = "REVOKE " + document.form1["hdnDel" + i].value.replace("?", function () { return sName; });
     if (!confirm(sSql)) return;
     RunSql(sSql, "<%= sConnectionId %>", "<%= sDatabaseName %>");

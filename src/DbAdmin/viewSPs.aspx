@@ -3,12 +3,11 @@
 <head><title>Stored Procedures</title>
 <link rel="stylesheet" href="../styles.css">
 <script src="dbadmin.js"></script>
-<script src="dbobjects.js"></script>
 <script>
 function Delete(i) {
     var sName = GetRowName(i);
     if (!confirm("Drop procedure " + sName + "?")) return;
-    RunSql("DROP PROCEDURE " + PadName(sName, "<%= sDbName %>", "<%= sDatabaseName %>"), "<%= sConnectionId %>", "<%= sDatabaseName %>");
+    RunSql("DROP PROCEDURE " + Pad(sName, "<%= sDbName %>", "<%= sDatabaseName %>"), "<%= sConnectionId %>", "<%= sDatabaseName %>");
 }
 </script>
 </head>

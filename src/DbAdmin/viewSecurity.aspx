@@ -3,10 +3,9 @@
 <head><title>Table Permissions</title>
 <link rel="stylesheet" href="../styles.css">
 <script src="dbadmin.js"></script>
-<script src="dbobjects.js"></script>
 <script>
 function Delete(i) {
-    var sTable = PadName("<%= sTableName %>", "<%= sDbName %>", "<%= sDatabaseName %>");
+    var sTable = Pad("<%= sTableName %>", "<%= sDbName %>", "<%= sDatabaseName %>");
     var sSql = "REVOKE " + document.form1["hdnDel" + i].value.replace("?", function () { return sTable; });
     if (!confirm(sSql)) return;
     RunSql(sSql, "<%= sConnectionId %>", "<%= sDatabaseName %>");

@@ -3,12 +3,11 @@
 <head><title>Triggers</title>
 <link rel="stylesheet" href="../styles.css">
 <script src="dbadmin.js"></script>
-<script src="dbobjects.js"></script>
 <script>
 function Delete(i) {
     var sName = GetRowName(i);
     if (!confirm("Drop trigger " + sName + "?")) return;
-    RunSql("DROP TRIGGER " + PadName(sName, "<%= sDbName %>", "<%= sDatabaseName %>"), "<%= sConnectionId %>", "<%= sDatabaseName %>");
+    RunSql("DROP TRIGGER " + Pad(sName, "<%= sDbName %>", "<%= sDatabaseName %>"), "<%= sConnectionId %>", "<%= sDatabaseName %>");
 }
 </script>
 </head>
