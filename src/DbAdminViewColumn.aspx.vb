@@ -143,7 +143,7 @@ Public Class DbAdminViewColumn
 	Private Sub SetColumnInfo_SqlServer()
 		' Unqualified SQL Server names get the dbo schema so they can match TABLE_SCHEMA + '.' +
 		' TABLE_NAME below. This rewrites the sTableName field for the rest of the request. MySql
-		' keeps the plain name and matches on TABLE_NAME alone.
+		' keeps the plain name and matches on TABLE_NAME in the page's database.
 		If (Left(sDbName, 3) = "SQL" AndAlso sTableName.IndexOf(".") = -1) Then
 			sTableName = "dbo." & sTableName
 		End If
@@ -157,6 +157,7 @@ Public Class DbAdminViewColumn
 		sSql = "select * from INFORMATION_SCHEMA.COLUMNS " & _
 			" where TABLE_NAME = '" & oDbManager.PadQuotes(sTableName) & "'" & _
 			" AND COLUMN_NAME = '" & oDbManager.PadQuotes(sColumnName) & "'"
+		If (sDbName = "MySql" AndAlso sDatabaseName <> "") Then sSql &= " AND TABLE_SCHEMA = '" & oDbManager.PadQuotes(sDatabaseName) & "'"
 		If (Left(sDbName, 3) = "SQL") Then
 			sSql = "select * from INFORMATION_SCHEMA.COLUMNS " & _
 				" where TABLE_SCHEMA + '.' + TABLE_NAME = '" & oDbManager.PadQuotes(sTableName) & "'" & _

@@ -176,6 +176,7 @@ Public Class viewSP
 				sSql = "select EVENT_OBJECT_TABLE, EVENT_MANIPULATION, ACTION_TIMING, ACTION_STATEMENT " & _
 					" from INFORMATION_SCHEMA.TRIGGERS where TRIGGER_NAME = '" & sNameLiteral & "'"
 			End If
+			If sDatabaseName <> "" Then sSql &= " and " & IIf(sType = "t", "TRIGGER", "ROUTINE") & "_SCHEMA = '" & SqlLiteral(Replace(sDatabaseName, "\", "\\")) & "'"
 
 			oGdr.SetCommonDataReader(sSql, sConnectionString, iConnectionType)
 

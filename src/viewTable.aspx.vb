@@ -778,8 +778,8 @@ Public Class DbAdminViewTable
 
 			sSql = "select * from INFORMATION_SCHEMA.COLUMNS where TABLE_NAME = '" & dm.PadQuotes(sTableName) & "'"
 			' SQL Server is matched on schema plus name, which depends on the "dbo." prefix
-			' added above when no schema was given. MySql keeps the plain TABLE_NAME match
-			' with no schema filter.
+			' added above when no schema was given. MySql is matched on the page's database.
+			If sDbName = "MySql" AndAlso sDatabaseName <> "" Then sSql = sSql & " AND TABLE_SCHEMA = '" & dm.PadQuotes(sDatabaseName) & "'"
 			If Left(sDbName, 3) = "SQL" Then sSql = "select * from INFORMATION_SCHEMA.COLUMNS where TABLE_SCHEMA + '.' + TABLE_NAME = '" & dm.PadQuotes(sTableName) & "'"
 			.SetCommonDataReader(sSql, sConnectionString, iConnectionType)
 

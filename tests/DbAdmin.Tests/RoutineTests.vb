@@ -78,6 +78,8 @@ Public Class RoutineTests
 
     <Fact>
     Public Sub Job3_TriggersListOpenAndDrop()
+        Site.Sql("CREATE TABLE t (i int)", "t7_other")
+        Site.Sql("CREATE TRIGGER t7_trig BEFORE INSERT ON t FOR EACH ROW SET NEW.i = 42", "t7_other")
         Assert.Contains("type=t&connectionId=" & connectionId & "&db=" & Db & "&sp=t7_trig'", browser.Get("DbAdmin/viewTriggers.aspx?" & q))
         Dim sql = Source("&sp=t7_trig&type=t")
         Assert.StartsWith("DROP TRIGGER IF EXISTS t7_trig" & vbCrLf & "GO" & vbCrLf & "create trigger `t7_trig` BEFORE INSERT on `t7_tab`", sql)

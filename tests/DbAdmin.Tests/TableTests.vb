@@ -65,7 +65,11 @@ Public Class TableTests
 
     <Fact>
     Public Sub Job2_ColumnsWithKeyAndAutoAndIndexes_DropColumnAndIndex()
+        Site.Sql("CREATE TABLE t5_order (line INT NULL, other_col INT)", Site.NewDatabase("t5_shop_copy"))
+        Assert.Contains("name=""chkNulls"" >", Page("viewColumn.aspx?table=t5_order&column=line&prime=1"))
+        Assert.Contains("name=""txtDataType"" value=""""", Page("viewColumn.aspx?table=t5_order&column=other_col&prime=1"))
         Dim table = Page("viewTable.aspx?table=t5_order")
+        Assert.DoesNotContain("other_col", table)
         Assert.Matches("ColumnAuto.gif[^\n]*> order_id</a>", table)
         Assert.Matches("ColumnKey.gif[^\n]*> line</a>", table)
         Assert.Contains(">ix_t5_amount</a>", table)
