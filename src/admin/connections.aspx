@@ -33,7 +33,8 @@ function TestComplete(s) {
 }
 
 function OnLoad() {
-  document.form1.selDBName.value = "<%= sDBName %>";
+  var sDBName = "<%= HttpUtility.JavaScriptStringEncode(sDBName) %>";
+  if (sDBName != "") document.form1.selDBName.value = sDBName;
   var sMsg = "<%= FormatMsg(sMsg) %>";
   if (sMsg != "") alert(sMsg);
 }
@@ -46,7 +47,7 @@ function OnLoad() {
 <tr><td valign="top" nowrap><%= GetList() %></td>
 <td valign="top">
 <table>
-<tr><td>Name</td><td><input type="text" name="txtConnectionName" size="60" value="<%= sConnectionName %>"></td></tr>
+<tr><td>Name</td><td><input type="text" name="txtConnectionName" size="60" value="<%= Server.HtmlEncode(sConnectionName) %>"></td></tr>
 <tr><td>Connection Type</td><td><select name="selConnectionType"><%= GetConnectionTypeSelect() %></select></td></tr>
 <tr><td>Database</td><td><select name="selDBName">
 <option value="SQL2000">SQL Server 2000</option>
@@ -56,7 +57,7 @@ function OnLoad() {
 <option value="DB2">DB2</option>
 <option value="JET">Access (JET)</option>
 </select></td></tr>
-<tr><td>Connection String</td><td><input type="text" name="txtConnectionString" size="100" value="<%= sConnectionString %>">
+<tr><td>Connection String</td><td><input type="text" name="txtConnectionString" size="100" value="<%= Server.HtmlEncode(sConnectionString) %>">
 <input type="button" value="Test" onclick="TestConnection()"></td></tr>
 <tr><td>Schema</td><td><select name="selSchemaName"><option value="0"></option><%= GetSchemaSelect() %></select></td></tr>
 <tr><td valign="top">Roles</td><td>
@@ -81,7 +82,7 @@ function OnLoad() {
 </table>
 </td></tr>
 </table>
-<input type="hidden" name="hdnConnectionId" value="<%= sConnectionId %>">
+<input type="hidden" name="hdnConnectionId" value="<%= Server.HtmlEncode(sConnectionId) %>">
 </form>
 <form name="formTest" method="post" action="connectiontest.aspx" target="frameTest">
 <input type="hidden" name="hdnConnectionString">
