@@ -6,7 +6,7 @@
 <script>
 function Run() {
     document.getElementById("divResult").innerHTML = "Running...";
-    RunSql(document.form1.txtSql.value, "<%= sConnectionId %>", "<%= sDatabaseName %>");
+    RunSql(document.form1.txtSql.value, "<%= sConnectionId %>", "<%= HttpUtility.JavaScriptStringEncode(sDatabaseName) %>");
 }
 function FrameLoaded(s) {
     document.getElementById("divResult").innerText = (s == "1") ? "Command(s) completed successfully." : s;

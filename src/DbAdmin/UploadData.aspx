@@ -16,7 +16,7 @@
 <tr><td></td><td><input type="submit" value="Upload"></td></tr>
 </table>
 </form>
-<div id="divError" style="white-space: pre-wrap"><%= sError %></div>
+<div id="divError" style="white-space: pre-wrap"><%= Server.HtmlEncode(sError) %></div>
 <p><%= Server.HtmlEncode(sBCPFilePath) %></p>
 </body>
 </html>

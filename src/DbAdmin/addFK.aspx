@@ -11,8 +11,8 @@ function FrameLoaded(s) {
 <script src="dbadmin.js"></script>
 <script src="tables.js"></script>
 <script>
-var sConnectionId = "<%= sConnectionId %>", sDb = "<%= sDatabaseName %>", sDbName = "<%= sDbName %>";
-var sTable = Pad("<%= Request.QueryString["table"] %>", sDbName, sDb);
+var sConnectionId = "<%= sConnectionId %>", sDb = "<%= HttpUtility.JavaScriptStringEncode(sDatabaseName) %>", sDbName = "<%= sDbName %>";
+var sTable = Pad("<%= HttpUtility.JavaScriptStringEncode(Request.QueryString["table"]) %>", sDbName, sDb);
 // The referenced table's columns (getKeyCols=1 XML), its key columns first selected.
 function LoadKeyColumns() {
     var f = document.form1;

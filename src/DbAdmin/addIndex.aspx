@@ -11,8 +11,8 @@ function FrameLoaded(s) {
 <script src="dbadmin.js"></script>
 <script src="tables.js"></script>
 <script>
-var sConnectionId = "<%= sConnectionId %>", sDb = "<%= sDatabaseName %>", sDbName = "<%= sDbName %>";
-var sTable = Pad("<%= Request.QueryString["table"] %>", sDbName, sDb);
+var sConnectionId = "<%= sConnectionId %>", sDb = "<%= HttpUtility.JavaScriptStringEncode(sDatabaseName) %>", sDbName = "<%= sDbName %>";
+var sTable = Pad("<%= HttpUtility.JavaScriptStringEncode(Request.QueryString["table"]) %>", sDbName, sDb);
 // CREATE [UNIQUE] INDEX name ON table (the chosen columns, in list order)
 function Create() {
     var f = document.form1;

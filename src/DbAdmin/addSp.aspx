@@ -13,7 +13,7 @@ function FrameLoaded(s) {
 var oTemplates = {
     "SQL": "CREATE PROCEDURE dbo.NewProcedure\nAS\nBEGIN\n    SET NOCOUNT ON\nEND\n",
     "MySql": "CREATE PROCEDURE NewProcedure()\nBEGIN\n    SELECT 1;\nEND\n",
-    "ORA": "CREATE OR REPLACE PROCEDURE <%= sDatabaseName %>.NewProcedure\nAS\nBEGIN\n    NULL;\nEND;\n",
+    "ORA": "CREATE OR REPLACE PROCEDURE <%= HttpUtility.JavaScriptStringEncode(sDatabaseName) %>.NewProcedure\nAS\nBEGIN\n    NULL;\nEND;\n",
     "DB2": "CREATE PROCEDURE NewProcedure()\nLANGUAGE SQL\nBEGIN\nEND\n"
 };
 function Load() {
@@ -21,7 +21,7 @@ function Load() {
     document.form1.txtSql.value = oTemplates[sDbName.substring(0, 3) == "SQL" ? "SQL" : sDbName] || "";
 }
 function Run() {
-    RunSql(document.form1.txtSql.value, "<%= sConnectionId %>", "<%= sDatabaseName %>");
+    RunSql(document.form1.txtSql.value, "<%= sConnectionId %>", "<%= HttpUtility.JavaScriptStringEncode(sDatabaseName) %>");
 }
 </script>
 </head>

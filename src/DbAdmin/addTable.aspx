@@ -13,7 +13,7 @@ function FrameLoaded(s) {
 var oTemplates = {
     "SQL": "CREATE TABLE dbo.NewTable (\n    Id int IDENTITY(1,1) NOT NULL PRIMARY KEY,\n    Name nvarchar(50) NULL\n)\n",
     "MySql": "CREATE TABLE NewTable (\n    Id int NOT NULL AUTO_INCREMENT PRIMARY KEY,\n    Name varchar(50) NULL\n)\n",
-    "ORA": "CREATE TABLE <%= sDatabaseName %>.NewTable (\n    Id NUMBER(10) NOT NULL PRIMARY KEY,\n    Name VARCHAR2(50) NULL\n)\n",
+    "ORA": "CREATE TABLE <%= HttpUtility.JavaScriptStringEncode(sDatabaseName) %>.NewTable (\n    Id NUMBER(10) NOT NULL PRIMARY KEY,\n    Name VARCHAR2(50) NULL\n)\n",
     "DB2": "CREATE TABLE NewTable (\n    Id INTEGER NOT NULL GENERATED ALWAYS AS IDENTITY PRIMARY KEY,\n    Name VARCHAR(50)\n)\n",
     "JET": "CREATE TABLE NewTable (\n    Id COUNTER PRIMARY KEY,\n    Name TEXT(50)\n)\n"
 };
@@ -22,7 +22,7 @@ function Load() {
     document.form1.txtSql.value = oTemplates[sDbName.substring(0, 3) == "SQL" ? "SQL" : sDbName] || "";
 }
 function Run() {
-    RunSql(document.form1.txtSql.value, "<%= sConnectionId %>", "<%= sDatabaseName %>");
+    RunSql(document.form1.txtSql.value, "<%= sConnectionId %>", "<%= HttpUtility.JavaScriptStringEncode(sDatabaseName) %>");
 }
 </script>
 </head>

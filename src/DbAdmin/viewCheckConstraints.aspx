@@ -5,8 +5,8 @@
 <script src="dbadmin.js"></script>
 <script src="tables.js"></script>
 <script>
-var sConnectionId = "<%= sConnectionId %>", sDb = "<%= sDatabaseName %>", sDbName = "<%= sDbName %>";
-var sTable = Pad("<%= Request.QueryString["table"] %>", sDbName, sDb);
+var sConnectionId = "<%= sConnectionId %>", sDb = "<%= HttpUtility.JavaScriptStringEncode(sDatabaseName) %>", sDbName = "<%= sDbName %>";
+var sTable = Pad("<%= HttpUtility.JavaScriptStringEncode(Request.QueryString["table"]) %>", sDbName, sDb);
 function Delete(i) {
     var sSql = "ALTER TABLE " + sTable + " DROP CONSTRAINT " + Quote(Text("dtName" + i), sDbName);
     if (confirm(sSql)) RunSql(sSql, sConnectionId, sDb);

@@ -11,11 +11,11 @@ function FrameLoaded(s) {
 <script src="dbadmin.js"></script>
 <script src="tables.js"></script>
 <script>
-var sConnectionId = "<%= sConnectionId %>", sDb = "<%= sDatabaseName %>", sDbName = "<%= sDbName %>";
-var sTable = Pad("<%= Request.QueryString["table"] %>", sDbName, sDb);
-var bNew = "<%= sColumnName %>" == "";
+var sConnectionId = "<%= sConnectionId %>", sDb = "<%= HttpUtility.JavaScriptStringEncode(sDatabaseName) %>", sDbName = "<%= sDbName %>";
+var sTable = Pad("<%= HttpUtility.JavaScriptStringEncode(Request.QueryString["table"]) %>", sDbName, sDb);
+var bNew = "<%= HttpUtility.JavaScriptStringEncode(sColumnName) %>" == "";
 // prime: the table's key column count, as the table page's links pass it; a key can be added only to a table without one.
-var iPrime = parseInt("<%= Request.QueryString["prime"] %>") || 0;
+var iPrime = parseInt("<%= HttpUtility.JavaScriptStringEncode(Request.QueryString["prime"]) %>") || 0;
 
 // ALTER TABLE ... ADD COLUMN for a new column, MODIFY COLUMN (MySql) or ALTER COLUMN for a shown one.
 function GetSql() {

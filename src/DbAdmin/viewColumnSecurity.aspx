@@ -6,13 +6,13 @@
 <script>
 function Delete(i) {
     var sDbName = "<%= sDbName %>";
-    var sTable = Pad("<%= sTableName %>", sDbName, "<%= sDatabaseName %>");
-    var sColumn = Quote("<%= sColumnName %>", sDbName);
+    var sTable = Pad("<%= HttpUtility.JavaScriptStringEncode(sTableName) %>", sDbName, "<%= HttpUtility.JavaScriptStringEncode(sDatabaseName) %>");
+    var sColumn = Quote("<%= HttpUtility.JavaScriptStringEncode(sColumnName) %>", sDbName);
     // MySql and Oracle rows hold "TYPE ? FROM ...", the others "TYPE ON ? FROM ..."
     var sObject = (sDbName == "MySql" || sDbName == "ORA") ? "(" + sColumn + ") ON " + sTable : sTable + " (" + sColumn + ")";
     var sSql = "REVOKE " + document.form1["hdnDel" + i].value.replace("?", function () { return sObject; });
     if (!confirm(sSql)) return;
-    RunSql(sSql, "<%= sConnectionId %>", "<%= sDatabaseName %>");
+    RunSql(sSql, "<%= sConnectionId %>", "<%= HttpUtility.JavaScriptStringEncode(sDatabaseName) %>");
 }
 </script>
 </head>

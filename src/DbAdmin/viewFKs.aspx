@@ -5,14 +5,14 @@
 <script src="dbadmin.js"></script>
 <script src="tables.js"></script>
 <script>
-var sConnectionId = "<%= sConnectionId %>", sDb = "<%= sDatabaseName %>", sDbName = "<%= sDbName %>";
+var sConnectionId = "<%= sConnectionId %>", sDb = "<%= HttpUtility.JavaScriptStringEncode(sDatabaseName) %>", sDbName = "<%= sDbName %>";
 var sQuery = "connectionId=" + encodeURIComponent(sConnectionId) + "&db=" + encodeURIComponent(sDb);
 // Key box n: the other table in dtTable<n>, the constraint in dtFK<n>. A referencing key belongs to the other table.
 function ViewTableRef(n) {
     location = "viewFKs.aspx?" + sQuery + "&table=" + encodeURIComponent(Text("dtTable" + n));
 }
 function KeyTable(n, bReferencing) {
-    return Pad(bReferencing ? Text("dtTable" + n) : "<%= Request.QueryString["table"] %>", sDbName, sDb);
+    return Pad(bReferencing ? Text("dtTable" + n) : "<%= HttpUtility.JavaScriptStringEncode(Request.QueryString["table"]) %>", sDbName, sDb);
 }
 function RunFK(n, bReferencing, sAction) {
     var sSql = "ALTER TABLE " + KeyTable(n, bReferencing) + " " + sAction.replace("?", Quote(Text("dtFK" + n), sDbName));

@@ -7,7 +7,7 @@
 function Delete(i) {
     var sName = GetRowName(i);
     if (!confirm("Drop function " + sName + "?")) return;
-    RunSql("DROP FUNCTION " + Pad(sName, "<%= sDbName %>", "<%= sDatabaseName %>"), "<%= sConnectionId %>", "<%= sDatabaseName %>");
+    RunSql("DROP FUNCTION " + Pad(sName, "<%= sDbName %>", "<%= HttpUtility.JavaScriptStringEncode(sDatabaseName) %>"), "<%= sConnectionId %>", "<%= HttpUtility.JavaScriptStringEncode(sDatabaseName) %>");
 }
 </script>
 </head>

@@ -5,7 +5,7 @@
 <script src="dbadmin.js"></script>
 <script src="tables.js"></script>
 <script>
-var sConnectionId = "<%= sConnectionId %>", sDb = "<%= sDatabaseName %>", sDbName = "<%= sDbName %>";
+var sConnectionId = "<%= sConnectionId %>", sDb = "<%= HttpUtility.JavaScriptStringEncode(sDatabaseName) %>", sDbName = "<%= sDbName %>";
 // The row's cells: TABLE_NAME (schema.table on SQL Server), INDEX_NAME.
 function RowText(oElement, i) {
     while (oElement.tagName != "TR") oElement = oElement.parentNode;

@@ -5,7 +5,7 @@
 <script src="dbadmin.js"></script>
 <script>
 function Run() {
-    RunSql(document.form1.txtSql.value, "<%= sConnectionId %>", "<%= sDatabaseName %>");
+    RunSql(document.form1.txtSql.value, "<%= sConnectionId %>", "<%= HttpUtility.JavaScriptStringEncode(sDatabaseName) %>");
 }
 </script>
 </head>

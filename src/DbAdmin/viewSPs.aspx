@@ -7,7 +7,7 @@
 function Delete(i) {
     var sName = GetRowName(i);
     if (!confirm("Drop procedure " + sName + "?")) return;
-    RunSql("DROP PROCEDURE " + Pad(sName, "<%= sDbName %>", "<%= sDatabaseName %>"), "<%= sConnectionId %>", "<%= sDatabaseName %>");
+    RunSql("DROP PROCEDURE " + Pad(sName, "<%= sDbName %>", "<%= HttpUtility.JavaScriptStringEncode(sDatabaseName) %>"), "<%= sConnectionId %>", "<%= HttpUtility.JavaScriptStringEncode(sDatabaseName) %>");
 }
 </script>
 </head>

@@ -5,10 +5,10 @@
 <script src="dbadmin.js"></script>
 <script>
 function Delete(i) {
-    var sTable = Pad("<%= sTableName %>", "<%= sDbName %>", "<%= sDatabaseName %>");
+    var sTable = Pad("<%= HttpUtility.JavaScriptStringEncode(sTableName) %>", "<%= sDbName %>", "<%= HttpUtility.JavaScriptStringEncode(sDatabaseName) %>");
     var sSql = "REVOKE " + document.form1["hdnDel" + i].value.replace("?", function () { return sTable; });
     if (!confirm(sSql)) return;
-    RunSql(sSql, "<%= sConnectionId %>", "<%= sDatabaseName %>");
+    RunSql(sSql, "<%= sConnectionId %>", "<%= HttpUtility.JavaScriptStringEncode(sDatabaseName) %>");
 }
 </script>
 </head>

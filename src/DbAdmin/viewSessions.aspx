@@ -9,7 +9,7 @@ function Delete(sId) {
     var sSql = "KILL " + sId.trim();
     if (sDbName == "ORA") sSql = "ALTER SYSTEM KILL SESSION '" + sId + "'";
     if (!confirm("Kill session " + sId + "?")) return;
-    RunSql(sSql, "<%= sConnectionId %>", "<%= sDatabaseName %>");
+    RunSql(sSql, "<%= sConnectionId %>", "<%= HttpUtility.JavaScriptStringEncode(sDatabaseName) %>");
 }
 </script>
 </head>

@@ -5,8 +5,8 @@
 <script src="dbadmin.js"></script>
 <script src="tables.js"></script>
 <script>
-var sConnectionId = "<%= sConnectionId %>", sDb = "<%= sDatabaseName %>", sDbName = "<%= sDbName %>";
-var sTable = Pad("<%= Request.QueryString["table"] %>", sDbName, sDb);
+var sConnectionId = "<%= sConnectionId %>", sDb = "<%= HttpUtility.JavaScriptStringEncode(sDatabaseName) %>", sDbName = "<%= sDbName %>";
+var sTable = Pad("<%= HttpUtility.JavaScriptStringEncode(Request.QueryString["table"]) %>", sDbName, sDb);
 // SQL Server: the statistic named in row i (cell dtName<i>).
 function Auto(i, bOn) {
     RunSql("EXEC sp_autostats '" + sTable.replace(/'/g, "''") + "', '" + (bOn ? "OFF" : "ON") + "', " + Quote(Text("dtName" + i), sDbName), sConnectionId, sDb);

@@ -5,7 +5,7 @@
 <script src="dbadmin.js"></script>
 <script src="tables.js"></script>
 <script>
-var sConnectionId = "<%= sConnectionId %>", sDb = "<%= sDatabaseName %>", sDbName = "<%= sDbName %>", sTable = "<%= sFormattedTable %>";
+var sConnectionId = "<%= sConnectionId %>", sDb = "<%= HttpUtility.JavaScriptStringEncode(sDatabaseName) %>", sDbName = "<%= sDbName %>", sTable = "<%= HttpUtility.JavaScriptStringEncode(sFormattedTable) %>";
 var sQuery = "connectionId=<%= Server.UrlEncode(sConnectionId) %>&db=<%= Server.UrlEncode(sDatabaseName) %>&table=<%= Server.UrlEncode(sTableName) %>";
 var iPrimaryKeyCount = 0;
 function Delete(i) {

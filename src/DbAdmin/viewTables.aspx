@@ -5,7 +5,7 @@
 <script src="dbadmin.js"></script>
 <script src="tables.js"></script>
 <script>
-var sConnectionId = "<%= sConnectionId %>", sDb = "<%= sDatabaseName %>", sDbName = "<%= sDbName %>";
+var sConnectionId = "<%= sConnectionId %>", sDb = "<%= HttpUtility.JavaScriptStringEncode(sDatabaseName) %>", sDbName = "<%= sDbName %>";
 function Delete(i) {
     var sSql = "DROP TABLE " + Pad(Text("dtName" + i), sDbName, sDb);
     if (confirm(sSql)) RunSql(sSql, sConnectionId, sDb);

@@ -7,7 +7,7 @@
 function Delete(i) {
     var sName = GetRowName(i);
     if (!confirm("Drop trigger " + sName + "?")) return;
-    RunSql("DROP TRIGGER " + Pad(sName, "<%= sDbName %>", "<%= sDatabaseName %>"), "<%= sConnectionId %>", "<%= sDatabaseName %>");
+    RunSql("DROP TRIGGER " + Pad(sName, "<%= sDbName %>", "<%= HttpUtility.JavaScriptStringEncode(sDatabaseName) %>"), "<%= sConnectionId %>", "<%= HttpUtility.JavaScriptStringEncode(sDatabaseName) %>");
 }
 </script>
 </head>

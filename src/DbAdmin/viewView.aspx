@@ -5,7 +5,7 @@
 <script src="dbadmin.js"></script>
 <script src="tables.js"></script>
 <script>
-var sConnectionId = "<%= sConnectionId %>", sDb = "<%= sDatabaseName %>", sDbName = "<%= sDbName %>", sTable = "<%= sFormattedTable %>";
+var sConnectionId = "<%= sConnectionId %>", sDb = "<%= HttpUtility.JavaScriptStringEncode(sDatabaseName) %>", sDbName = "<%= sDbName %>", sTable = "<%= HttpUtility.JavaScriptStringEncode(sFormattedTable) %>";
 var iPrimaryKeyCount = 0;
 function Run() {
     RunSql(document.form1.txtSql.value, sConnectionId, sDb);

@@ -33,7 +33,7 @@ function OnLoad() {
 <tr><td valign="top" nowrap><%= GetRoleList() %></td>
 <td valign="top">
 <table>
-<tr><td>Role Name</td><td><input type="text" name="txtRoleName" value="<%= sRoleName %>"></td></tr>
+<tr><td>Role Name</td><td><input type="text" name="txtRoleName" value="<%= Server.HtmlEncode(sRoleName) %>"></td></tr>
 <tr><td valign="top">Users</td><td>
 <table><tr>
 <td>Available<br><select name="selAvailableUser" multiple size="8"><%= GetAvailableUsersSelect() %></select></td>

@@ -33,11 +33,11 @@ function OnLoad() {
 <tr><td valign="top" nowrap><%= GetUserList() %></td>
 <td valign="top">
 <table>
-<tr><td>User Name</td><td><input type="text" name="txtUserName" value="<%= sUserName %>"></td></tr>
-<tr><td>Password</td><td><input type="password" name="txtPassword" value="<%= sPassword %>"></td></tr>
-<tr><td>First Name</td><td><input type="text" name="txtFirstName" value="<%= sFirstName %>"></td></tr>
-<tr><td>Last Name</td><td><input type="text" name="txtLastName" value="<%= sLastName %>"></td></tr>
-<tr><td>E-mail</td><td><input type="text" name="txtEmail" size="40" value="<%= sEmail %>"></td></tr>
+<tr><td>User Name</td><td><input type="text" name="txtUserName" value="<%= Server.HtmlEncode(sUserName) %>"></td></tr>
+<tr><td>Password</td><td><input type="password" name="txtPassword" value="<%= Server.HtmlEncode(sPassword) %>"></td></tr>
+<tr><td>First Name</td><td><input type="text" name="txtFirstName" value="<%= Server.HtmlEncode(sFirstName) %>"></td></tr>
+<tr><td>Last Name</td><td><input type="text" name="txtLastName" value="<%= Server.HtmlEncode(sLastName) %>"></td></tr>
+<tr><td>E-mail</td><td><input type="text" name="txtEmail" size="40" value="<%= Server.HtmlEncode(sEmail) %>"></td></tr>
 <tr><td>Administrator</td><td><input type="checkbox" name="chkIsAdmin" value="1" <%= sIsAdmin %>></td></tr>
 <tr><td valign="top">Roles</td><td>
 <table><tr>

@@ -67,11 +67,12 @@ Public Class AdminTests
         Assert.Equal("1", Count("UserRole", "UserId = " & id & " AND RoleId = " & roleId))
         Dim login As New Site(name, "pw1")
 
-        page = admin.Post("admin/user.aspx", "hdnUserId", id, "txtUserName", name, "txtPassword", "pw2", "txtFirstName", "Bob",
+        page = admin.Post("admin/user.aspx", "hdnUserId", id, "txtUserName", name, "txtPassword", "pw2", "txtFirstName", "A""B",
                           "txtLastName", "Lee", "txtEmail", name & "@localhost", "chkIsAdmin", "1", "btnAction", "Update")
         Assert.Contains(name & " is updated.", page)
         Assert.Contains("name=""chkIsAdmin"" value=""1"" checked", page)
-        Assert.Equal("1", Count("AppUser", "UserId = " & id & " AND FirstName = 'Bob' AND IsAdmin = 1"))
+        Assert.Contains("name=""txtFirstName"" value=""A&quot;B""", page)
+        Assert.Equal("1", Count("AppUser", "UserId = " & id & " AND FirstName = 'A""B' AND IsAdmin = 1"))
         login = New Site(name, "pw2")
 
         Assert.Contains("Name is not unique.  Please choose another name.",

@@ -71,9 +71,10 @@ Public Class DataTests
 
     <Fact>
     Public Sub UploadStopsWhenFailedRowsReachMaxErrorsAndShowsThem()
-        Dim errors = Upload("d.csv", "x,a,1,2024-01-01" & vbCrLf & "5,b,1,2024-01-01" & vbCrLf & "y,c,1,2024-01-01" & vbCrLf & "6,d,1,2024-01-01" & vbCrLf,
+        Dim errors = Upload("d.csv", "x,a,1,2024-01-01" & vbCrLf & "5,b,1,2024-01-01" & vbCrLf & "<b>y</b>,c,1,2024-01-01" & vbCrLf & "6,d,1,2024-01-01" & vbCrLf,
             "selFieldTerm", "c", "chkTruncate", "1", "selMaxErrors", "2")
         Assert.Equal(2, Regex.Matches(errors, "SQL: INSERT INTO `my items`").Count)
+        Assert.Contains("&lt;b&gt;y&lt;/b&gt;", errors)
         Assert.Equal("5|b|1.00|2024-01-01", Rows())
     End Sub
 
