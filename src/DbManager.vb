@@ -38,6 +38,7 @@ Public Class DbManager
         Try
             oDataReader = oCmd.ExecuteReader(CommandBehavior.CloseConnection)
         Catch ex As Exception
+            oConn.Close()
             Throw New Exception(ex.Message & "; SQL: " & sSql)
         End Try
 
@@ -61,6 +62,7 @@ Public Class DbManager
                 oDataReader = oCmd.ExecuteReader(CommandBehavior.CloseConnection)
             End If
         Catch ex As Exception
+            oConn.Close()
             Throw New Exception(HttpUtility.HtmlEncode(ex.Message) & "<br><br>SQL: " & Replace(HttpUtility.HtmlEncode(sSql), vbCrLf, "<br>"))
         End Try
 
@@ -84,6 +86,7 @@ Public Class DbManager
                 oDataReader = oCmd.ExecuteReader(CommandBehavior.CloseConnection)
             End If
         Catch ex As Exception
+            oConn.Close()
             Throw New Exception(HttpUtility.HtmlEncode(ex.Message) & "<br><br>SQL: " & Replace(HttpUtility.HtmlEncode(sSql), vbCrLf, "<br>"))
         End Try
 
@@ -100,11 +103,13 @@ Public Class DbManager
         Try
             oCmd.CommandTimeout = GetCommandTimeout()
             If bKeyInfo Then
+                _SqlConnection = oConn
                 oDataReader = oCmd.ExecuteReader(CommandBehavior.KeyInfo)
             Else
                 oDataReader = oCmd.ExecuteReader(CommandBehavior.CloseConnection)
             End If
         Catch ex As Exception
+            oConn.Close()
             Throw New Exception(HttpUtility.HtmlEncode(ex.Message) & "<br><br>SQL: " & Replace(HttpUtility.HtmlEncode(sSql), vbCrLf, "<br>"))
         End Try
 
@@ -159,8 +164,9 @@ Public Class DbManager
         oConn.Open()
 
         Try
-            sValue = CStr(oCmd.ExecuteScalar)
+            sValue = CStr(oCmd.ExecuteScalar & "")
         Catch ex As Exception
+            oConn.Close()
             Throw New Exception(ex.Message & "; SQL: " & sSql)
         End Try
 
@@ -195,23 +201,32 @@ Public Class DbManager
                 Dim oCmd As New SqlClient.SqlCommand(sSql, oConn)
 
                 oConn.Open()
-                sValue = CStr(oCmd.ExecuteScalar & "")
-                oConn.Close()
+                Try
+                    sValue = CStr(oCmd.ExecuteScalar & "")
+                Finally
+                    oConn.Close()
+                End Try
 
             ElseIf sProvider = "ODBC" Then
                 Dim oConn As New Odbc.OdbcConnection(sConnectionString)
                 Dim oCmd As New Odbc.OdbcCommand(sSql, oConn)
 
                 oConn.Open()
-                sValue = CStr(oCmd.ExecuteScalar & "")
-                oConn.Close()
+                Try
+                    sValue = CStr(oCmd.ExecuteScalar & "")
+                Finally
+                    oConn.Close()
+                End Try
             Else
                 Dim oConn As New OleDb.OleDbConnection(sConnectionString)
                 Dim oCmd As New OleDb.OleDbCommand(sSql, oConn)
 
                 oConn.Open()
-                sValue = CStr(oCmd.ExecuteScalar & "")
-                oConn.Close()
+                Try
+                    sValue = CStr(oCmd.ExecuteScalar & "")
+                Finally
+                    oConn.Close()
+                End Try
             End If
 
         Catch ex As Exception
@@ -230,6 +245,7 @@ Public Class DbManager
         Try
             oCmd.ExecuteNonQuery()
         Catch ex As Exception
+            oConn.Close()
             Throw New Exception(ex.Message & "; SQL: " & sSql)
         End Try
         oConn.Close()
@@ -372,6 +388,7 @@ Public Class DbManager
         Dim iRowCtr As Integer = 0
         Dim sFirstItem As String = ""
 
+        bValueSelected = False
         oDataReader.SetCommonDataReader(sSql, sReportConnection, iConnectionType)
         bIsSecondFieldAvailable = (oDataReader.FieldCount > 1)
 
@@ -513,9 +530,9 @@ Public Class DbManager
 
         oHt = GetHashtableFormList(sExcudedColumnNames)
         If InStr(1, UCase(sSql), "WHERE ") <> 0 Then
-            sSql = Replace(sSql, "WHERE ", "WHERE 1=0 AND ")
+            sSql = Replace(sSql, "WHERE ", "WHERE 1=0 AND ", , , CompareMethod.Text)
         ElseIf InStr(1, UCase(sSql), "GROUP BY") <> 0 Then
-            sSql = Replace(sSql, "GROUP BY", "WHERE 1=0 GROUP BY")
+            sSql = Replace(sSql, "GROUP BY", "WHERE 1=0 GROUP BY", , , CompareMethod.Text)
         Else
             sSql = sSql & " WHERE 1=0"
         End If

@@ -297,9 +297,9 @@ Public Class GenericDataReader
                     
                         Dim sType As String = _drSql.GetFieldType(i).ToString
                         
-                        ' Single is widened to Double so both share one formatting path.
+                        ' Single and Double each keep their own precision.
                         If sType = "System.Double" OrElse sType = "System.Single" Then
-                            Return CDbl(_drSql.GetValue(i)).ToString("", System.Globalization.CultureInfo.CreateSpecificCulture("en-US"))
+                            Return Convert.ToString(_drSql.GetValue(i), System.Globalization.CultureInfo.CreateSpecificCulture("en-US"))
                                                         
                         ElseIf sType = "System.Decimal" Then
                         
@@ -338,7 +338,7 @@ Public Class GenericDataReader
                         Dim sType As String = _drOdbc.GetFieldType(i).ToString
                         
                         If sType = "System.Double" OrElse sType = "System.Single" Then
-                            Return CDbl(_drOdbc.GetValue(i)).ToString("", System.Globalization.CultureInfo.CreateSpecificCulture("en-US"))
+                            Return Convert.ToString(_drOdbc.GetValue(i), System.Globalization.CultureInfo.CreateSpecificCulture("en-US"))
                                                         
                         ElseIf sType = "System.Decimal" Then
                         
@@ -378,7 +378,7 @@ Public Class GenericDataReader
                         Dim sType As String = _drOledb.GetFieldType(i).ToString
                         
                         If sType = "System.Double" OrElse sType = "System.Single" Then
-                            Return CDbl(_drOledb.GetValue(i)).ToString("", System.Globalization.CultureInfo.CreateSpecificCulture("en-US"))
+                            Return Convert.ToString(_drOledb.GetValue(i), System.Globalization.CultureInfo.CreateSpecificCulture("en-US"))
                                                         
                         ElseIf sType = "System.Decimal" Then
                         

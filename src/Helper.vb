@@ -57,6 +57,7 @@ Public Class Helper
             Cmd.CommandTimeout = GetCommandTimeout()
             Return Cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Catch ex As Exception
+            cn.Close()
             Throw New Exception(ex.Message & "; SQL: " & sSql)
         End Try
 
@@ -84,6 +85,7 @@ Public Class Helper
         Try
             sValue = Cmd.ExecuteScalar & ""
         Catch ex As Exception
+            cn.Close()
             Throw New Exception(ex.Message & "; SQL: " & sSql)
         End Try
 
@@ -100,6 +102,7 @@ Public Class Helper
         Try
             Cmd.ExecuteNonQuery()
         Catch ex As Exception
+            cn.Close()
             Throw New Exception(ex.Message & "; SQL: " & sSql)
         End Try
 
@@ -138,7 +141,7 @@ Public Class Helper
             If Trim(selectedItem) = "" Then
                 selectedItem = Key
             End If
-            oSB.Append("<OPTION " & sSelected & " value=""" & Key & """>" & sValue & "</OPTION>" & vbCrLf)
+            oSB.Append("<OPTION " & sSelected & " value=""" & HttpUtility.HtmlEncode(Key) & """>" & HttpUtility.HtmlEncode(sValue) & "</OPTION>" & vbCrLf)
             sSelected = ""
         End While
         oRs.Close()
@@ -172,7 +175,7 @@ Public Class Helper
             If Trim(selectedItem) = "" Then
                 selectedItem = Key
             End If
-            oSB.Append("<OPTION " & sSelected & " value=""" & Key & """>" & sValue & "</OPTION>" & vbCrLf)
+            oSB.Append("<OPTION " & sSelected & " value=""" & HttpUtility.HtmlEncode(Key) & """>" & HttpUtility.HtmlEncode(sValue) & "</OPTION>" & vbCrLf)
             sSelected = ""
         End While
         oRs.Close()
@@ -193,7 +196,7 @@ Public Class Helper
 
         Dim sDateFormat As String = _Application("DateFormat")
 
-        If sDateFormat = "" Then Return sDate
+        If sDateFormat = "" Then Return "'" & PadQuotes(sDate) & "'"
         Dim sSafeDate As String = PadQuotes(sDate)
         Select Case sDateFormat
             Case "%Y.%m.%d" : Return "CONVERT(datetime,'" & sSafeDate & "',102)"
@@ -202,7 +205,7 @@ Public Class Helper
             Case "%d-%m-%Y" : Return "CONVERT(datetime,'" & sSafeDate & "',105)"
             Case "%m/%d/%Y" : Return "CONVERT(datetime,'" & sSafeDate & "',101)"
         End Select
-        Return sDate
+        Return "'" & sSafeDate & "'"
     End Function
 
     Public Sub UpdateTable(ByVal sSql As String, ByRef oHashtable As Hashtable)
@@ -214,30 +217,33 @@ Public Class Helper
         Dim oReader As IDictionaryEnumerator
 
         cn.Open()
-        da.MissingSchemaAction = MissingSchemaAction.AddWithKey
-        da.Fill(ds)
+        Try
+            da.MissingSchemaAction = MissingSchemaAction.AddWithKey
+            da.Fill(ds)
 
-        With ds.Tables(0)
-            If .Rows.Count = 0 Then
-                oDr = .NewRow
-            Else
-                oDr = .Rows(0)
-            End If
+            With ds.Tables(0)
+                If .Rows.Count = 0 Then
+                    oDr = .NewRow
+                Else
+                    oDr = .Rows(0)
+                End If
 
-            oReader = oHashtable.GetEnumerator
+                oReader = oHashtable.GetEnumerator
 
-            While oReader.MoveNext
-                oDr(oReader.Key) = oReader.Value
-            End While
+                While oReader.MoveNext
+                    oDr(oReader.Key) = oReader.Value
+                End While
 
-            If .Rows.Count = 0 Then
-                .Rows.Add(oDr)
-            End If
-        End With
+                If .Rows.Count = 0 Then
+                    .Rows.Add(oDr)
+                End If
+            End With
 
-        da.Update(ds.Tables(0))
+            da.Update(ds.Tables(0))
+        Finally
+            cn.Close()
+        End Try
 
-        cn.Close()
 
     End Sub
 
@@ -354,7 +360,7 @@ Public Class Helper
                 selectedItem = sValue
             End If
 
-            oSB.Append("<OPTION " & sSelected & " value=""" & sValue & """>" & sValue & "</OPTION>" & vbCrLf)
+            oSB.Append("<OPTION " & sSelected & " value=""" & HttpUtility.HtmlEncode(sValue) & """>" & HttpUtility.HtmlEncode(sValue) & "</OPTION>" & vbCrLf)
             sSelected = ""
         Next
         Return oSB.ToString
