@@ -102,7 +102,7 @@ Public Class [Global]
 					sConn = s
 					Exit While
 				End If
-				If s.Substring(0, 1) = ";" Then
+				If Left(s, 1) = ";" Then
 					bGetNext = True
 				End If
 				s = sr.ReadLine

@@ -266,7 +266,12 @@ Public Class SendEmail
 
         End If
 
-        eClient.Send(eMessage)
+        Try
+            eClient.Send(eMessage)
+        Finally
+            eMessage.Dispose()
+            eClient.Dispose()
+        End Try
 
 
     End Sub

@@ -22,6 +22,8 @@ Public Class UserHelper
       ByVal dwLogonProvider As Integer, _
       ByRef phToken As IntPtr) As Boolean
 
+    Private Declare Auto Function CloseHandle Lib "kernel32.dll" (ByVal handle As IntPtr) As Boolean
+
     ''' <summary>
     ''' Returns True only if Windows accepts the credentials. A network logon checks the password
     ''' without needing the right to log on interactively.
@@ -39,7 +41,7 @@ Public Class UserHelper
                                                pExistingTokenHandle)
 
 
-        If bImpersonated Then Return True
+        If bImpersonated Then CloseHandle(pExistingTokenHandle) : Return True
         Return False
 
     End Function

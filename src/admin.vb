@@ -201,7 +201,7 @@ Public Class role
 		Try
 			objMyHelper.ExecuteCommand(sSql)
 		Catch ex As Exception
-			Me.sMsg = "You cannot delete role that has users."
+			Me.sMsg = "You cannot delete role that has users. " & ex.Message
 		End Try
 
 	End Sub
@@ -655,7 +655,7 @@ Public Class changePassword
 		If objDataReader.Read Then
 			sPassword = objDataReader.GetValue(objDataReader.GetOrdinal("Password")) & ""
 			sDecryptedPassword = objEncoder.Decrypt(sPassword)
-			If UCase(Trim(sDecryptedPassword)) = UCase(Trim(sCurrentPassword)) Then
+			If Trim(sDecryptedPassword) = Trim(sCurrentPassword) Then
 				iUserId = objDataReader.GetValue(objDataReader.GetOrdinal("UserId"))
 			End If
 

@@ -123,7 +123,7 @@ Public Class connections
             sb.Append("<img src='../images/ext/connect.gif' border=0 width=16 height=16'>")
         End If
 
-        sb.Append(sName)
+        sb.Append(HttpUtility.HtmlEncode(sName))
         If iId = iSelectedId Then
             sb.Append("</u>")
         Else

@@ -119,9 +119,11 @@ Public Class login
                     sCmd = ""
                 End If
             Else
-                sCmd = sCmd & sLine
+                sCmd = sCmd & sLine & vbCrLf
             End If
             sLine = sReader.ReadLine()
+            ' The end of the file closes a last batch that no go line follows.
+            If sLine Is Nothing AndAlso sCmd <> "" Then sLine = "go"
         End While
 
         sReader.Close()
@@ -148,7 +150,7 @@ Public Class login
         If oDr.Read() Then
             'Comes back with trailing space.
             sPasswordStored = oEncrypt.Decrypt(oDr.GetValue(oDr.GetOrdinal("Password")) & "")
-            If UCase(Trim(sPasswordStored)) = UCase(Trim(sPassword)) Then
+            If Trim(sPasswordStored) = Trim(sPassword) Then
                 LoginWithDr(oDr, True, True)
                 Login = True
                 Response.Redirect("DbAdmin/design.aspx")

@@ -29,10 +29,11 @@ Public Class AdminTests
         page = admin.Post("admin/connections.aspx", "hdnConnectionId", id)
         Assert.Contains("name=""txtConnectionString"" size=""100"" value=""" & cs & """", page)
 
-        page = admin.Post("admin/connections.aspx", "hdnConnectionId", id, "txtConnectionName", name & "b", "selConnectionType", "4",
+        page = admin.Post("admin/connections.aspx", "hdnConnectionId", id, "txtConnectionName", name & "&b", "selConnectionType", "4",
                           "selDBName", "MySql", "txtConnectionString", cs, "selSchemaName", "0",
                           "selSelectedRoles", roleId, "selSelectedUsers", userId, "btnUpdate", "Update")
-        Assert.Equal("1", Count("Connection", "ConnectionId = " & id & " AND ConnectionName = '" & name & "b' AND SchemaName = '' AND DbName = 'MySql'"))
+        Assert.Contains(name & "&amp;b</", page)
+        Assert.Equal("1", Count("Connection", "ConnectionId = " & id & " AND ConnectionName = '" & name & "&b' AND SchemaName = '' AND DbName = 'MySql'"))
         Assert.Equal("1", Count("ConnectionRolePermission", "ConnectionId = " & id & " AND RoleId = " & roleId))
         Assert.Equal("1", Count("ConnectionUserPermission", "ConnectionId = " & id & " AND UserId = " & userId))
 
@@ -73,6 +74,7 @@ Public Class AdminTests
         Assert.Contains("name=""chkIsAdmin"" value=""1"" checked", page)
         Assert.Contains("name=""txtFirstName"" value=""A&quot;B""", page)
         Assert.Equal("1", Count("AppUser", "UserId = " & id & " AND FirstName = 'A""B' AND IsAdmin = 1"))
+        Assert.Contains(">A&quot;B Lee</OPTION>", admin.Get("admin/role.aspx"))
         login = New Site(name, "pw2")
 
         Assert.Contains("Name is not unique.  Please choose another name.",

@@ -7,7 +7,7 @@ Public Class LoginTests
     Public Sub LoginLandsOnDesignAndWrongPasswordIsRefused_BothAttemptsLogged()
         Dim user = "login" & Environment.TickCount Mod 100000
         Site.AddAppUser(user)
-        Dim page = New Site().Post("login.aspx", "txtUserName", user, "txtPassword", "wrong", "btnLogin", "Login")
+        Dim page = New Site().Post("login.aspx", "txtUserName", user, "txtPassword", "ADMIN", "btnLogin", "Login")
         Assert.Contains("User cannot be logged in.", page)
         Dim browser As New Site(user, "admin")
         Assert.Contains("analyzertree.aspx", browser.Get("DbAdmin/design.aspx"))
