@@ -85,6 +85,31 @@ Public Class DbAdminBase
         Return ""
     End Function
 
+    ''' <summary>
+    ''' A table or column as SQL names it. A name cannot be a parameter, so each part of schema.table is
+    ''' quoted the server's way with its closing quote doubled; for example, my`t becomes `my``t` on MySql.
+    ''' A part that PadColumnName already quoted, and that holds no lone closing quote, stays as it is.
+    ''' </summary>
+    Public Function QuoteName(ByVal sName As String) As String
+        Dim sOpen As String = "["
+        Dim sClose As String = "]"
+        If sDbName = "MySql" Then
+            sOpen = "`" : sClose = "`"
+        ElseIf sDbName = "ORA" Or sDbName = "DB2" Then
+            sOpen = """" : sClose = """"
+        End If
+        Dim aParts() As String = sName.Split(New Char() {"."c}, 2)
+        Dim i As Integer
+        For i = 0 To aParts.Length - 1
+            Dim sPart As String = aParts(i)
+            If Not (sPart.Length > 1 AndAlso sPart.StartsWith(sOpen) AndAlso sPart.EndsWith(sClose) AndAlso _
+                    sPart.Substring(1, sPart.Length - 2).Replace(sClose & sClose, "").IndexOf(sClose) = -1) Then
+                aParts(i) = sOpen & sPart.Replace(sClose, sClose & sClose) & sClose
+            End If
+        Next
+        Return Join(aParts, ".")
+    End Function
+
     Public Function GetSortIcon(ByVal sColumn As String, ByVal sCurrentSort As String) As String
         If sColumn <> sCurrentSort Then Return ""
         Return "<img src='../images/arrow.gif' width=9 height=9 border=0>"

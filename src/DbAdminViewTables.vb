@@ -34,11 +34,11 @@ Public Class DbAdminViewTables
         End If
         Response.Write("<table id='tblSpace' border=1 cellspacing=1 width='100%'>")
         Response.Write("<tr>")
-        Response.Write("<th><a href='?connectionId=" & sConnectionId & "&db=" & Server.UrlEncode(sDatabaseName) & "&sort=Name'>Table Name</a> " & GetSortIcon("Name", sSort) & " </th>")
-        Response.Write("<th><a href='?connectionId=" & sConnectionId & "&db=" & Server.UrlEncode(sDatabaseName) & "&sort=Rows'>Rows</a> " & GetSortIcon("Rows", sSort) & "</th>")
+        Response.Write("<th><a href='?connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDatabaseName) & "&sort=Name'>Table Name</a> " & GetSortIcon("Name", sSort) & " </th>")
+        Response.Write("<th><a href='?connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDatabaseName) & "&sort=Rows'>Rows</a> " & GetSortIcon("Rows", sSort) & "</th>")
         If bShowSpace Then
-            Response.Write("<th><a href='?connectionId=" & sConnectionId & "&db=" & Server.UrlEncode(sDatabaseName) & "&sort=Data_length'>Data Space Used KB</a> " & GetSortIcon("Data_length", sSort) & "</th>")
-            Response.Write("<th><a href='?connectionId=" & sConnectionId & "&db=" & Server.UrlEncode(sDatabaseName) & "&sort=Index_length'>Index Space Used KB</a> " & GetSortIcon("Index_length", sSort) & "</th>")
+            Response.Write("<th><a href='?connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDatabaseName) & "&sort=Data_length'>Data Space Used KB</a> " & GetSortIcon("Data_length", sSort) & "</th>")
+            Response.Write("<th><a href='?connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDatabaseName) & "&sort=Index_length'>Index Space Used KB</a> " & GetSortIcon("Index_length", sSort) & "</th>")
         End If
         Response.Write("<th>Delete</th>" & vbCrLf)
         Response.Write("</tr>" & vbCrLf)
@@ -57,7 +57,7 @@ Public Class DbAdminViewTables
             bIsView = If(sDbName = "MySql" AndAlso IsDBNull(oDataView(iDx).Item("Data_length")), True, False)
             If Not bIsView Then
                 Response.Write("<tr " & sClass & ">")
-                Response.Write("<td id='dtName" & iDx & "'><a href='viewTable.aspx?connectionId=" & sConnectionId & "&db=" & Server.UrlEncode(sDatabase) & "&table=" & Server.UrlEncode(sTable) & "'><img src='../images/rolap/Dim.gif' border='0' width=17 height=18> " & sTable & "</a></td>")
+                Response.Write("<td id='dtName" & iDx & "'><a href='viewTable.aspx?connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDatabase) & "&table=" & Server.UrlEncode(sTable) & "'><img src='../images/rolap/Dim.gif' border='0' width=17 height=18> " & Server.HtmlEncode(sTable) & "</a></td>")
                 sRows = oDataView(iDx).Item("Rows") & ""
                 If sRows = "" Then
                     Response.Write("<td align=right><br/></td>")

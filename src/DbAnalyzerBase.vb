@@ -142,18 +142,20 @@ Public Class DbAnalyzerBase
 
         Dim sSql As String
         sSql = "select CONCAT(CONCAT(t.OWNER,'.'), t.TABLE_NAME) AS Name, " & _
-                        "t.NUM_ROWS AS ""Rows"", " & _
+                        "coalesce(t.NUM_ROWS,0) AS ""Rows"", " & _
                         "coalesce(bytes,0)/1024 Data_length, coalesce(i.Index_length,0) AS Index_length " & _
                         "from ALL_TABLES t" & _
-                        vbTab & "left join user_extents e ON e.segment_name = t.TABLE_NAME and SEGMENT_TYPE = 'TABLE'" & _
+                        vbTab & "left join ( SELECT segment_name, sum(bytes) bytes from user_extents where SEGMENT_TYPE = 'TABLE' group by segment_name ) e" & _
+                        " ON e.segment_name = t.TABLE_NAME and t.OWNER = USER" & _
                         vbTab & "left join ( SELECT i.TABLE_NAME, sum(bytes/1024) Index_length  " & _
-                        " from user_extents e inner join user_ind_columns i ON i.INDEX_NAME = e.segment_name " & _
-                        "where e.SEGMENT_TYPE = 'INDEX' group by i.TABLE_NAME ) i ON i.TABLE_NAME = t.TABLE_NAME"
+                        " from user_extents e inner join user_indexes i ON i.INDEX_NAME = e.segment_name " & _
+                        "where e.SEGMENT_TYPE = 'INDEX' group by i.TABLE_NAME ) i ON i.TABLE_NAME = t.TABLE_NAME and t.OWNER = USER"
 
 
         Dim bWhere As Boolean = False
         If sTableName <> "" Then
-            sSql += " where t.TABLE_NAME = '" & Replace(sTableName, "'", "''") & "'"
+            ' The list links each table by its OWNER.TABLE_NAME.
+            sSql += " where CONCAT(CONCAT(t.OWNER,'.'), t.TABLE_NAME) = '" & Replace(sTableName, "'", "''") & "'"
             bWhere = True
         End If
         If sSchemaName <> "" Then
@@ -220,11 +222,14 @@ Public Class DbAnalyzerBase
                     If lRows < 0 Then
                         Dim sSqlRowCount As String = "SELECT count(*) AS cnt FROM " & sName
                         Dim oReaderCount As New GenericDataReader(Application)
-                        oReaderCount.SetCommonDataReader(sSqlRowCount, sConnectionString, iConnectionType)
-                        If oReaderCount.Read Then
-                            lRows = oReaderCount.GetValue(0)
-                        End If
-                        oReaderCount.Close()
+                        Try
+                            oReaderCount.SetCommonDataReader(sSqlRowCount, sConnectionString, iConnectionType)
+                            If oReaderCount.Read Then
+                                lRows = oReaderCount.GetValue(0)
+                            End If
+                            oReaderCount.Close()
+                        Catch ex As Exception
+                        End Try
                     End If
 
                     Try
@@ -372,8 +377,9 @@ Public Class DbAnalyzerBase
 
                                 oRow.Item("Name") = sName
                                 oRow.Item("Rows") = oReader.GetValue(oReader.GetOrdinal("rowtotal"))
-                                oRow.Item("Data_length") = oReader.GetValue(oReader.GetOrdinal("data"))
-                                oRow.Item("Index_length") = oReader.GetValue(oReader.GetOrdinal("index_size"))
+                                ' sp_spaceused gives sizes as text such as "1234 KB"; Val keeps the number.
+                                oRow.Item("Data_length") = Val(oReader.GetValue(oReader.GetOrdinal("data")))
+                                oRow.Item("Index_length") = Val(oReader.GetValue(oReader.GetOrdinal("index_size")))
                                 oDataTable.Rows.Add(oRow)
                                 oReader.Close()
 

@@ -132,10 +132,10 @@ Public Class viewDB
 
         'sp_msdbuseraccess is found on the master database
         'This is the only utility I've found (so far) that give the database creation date and database owner information
-        sql = "exec sp_MSdbuseraccess N'db', N'%'"
+        sql = "exec sp_MSdbuseraccess N'db', N'" & Replace(sDatabaseName, "'", "''") & "'"
         dreader.SetCommonDataReader(sql, sConnectionString, iConnectionType)
         If dreader.Read Then
-            ' Only the first row returned is read.
+            ' The name filter leaves the one row of this database.
             sOwner = dreader.GetValue(dreader.GetOrdinal("owner"))
             sCreatedDate = dreader.GetValue(dreader.GetOrdinal("crdate"))
         End If

@@ -180,7 +180,7 @@ Public Class viewViews
 			Dim sDisplayName As String = sSchema & "." & sName
 
 			Response.Write("<tr " & sClass & ">")
-			Response.Write("<td id='dtName" & i & "'><a href='viewView.aspx?connectionId=" & sConnectionId & "&db=" & Server.UrlEncode(sDbName) & "&view=" & Server.UrlEncode(sDisplayName) & "'><img src='../images/table_sql_view.gif' border='0' width=16 height=16> " & sDisplayName & "</a></td>")
+			Response.Write("<td id='dtName" & i & "'><a href='viewView.aspx?connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDbName) & "&view=" & Server.UrlEncode(sDisplayName) & "'><img src='../images/table_sql_view.gif' border='0' width=16 height=16> " & Server.HtmlEncode(sDisplayName) & "</a></td>")
 			Response.Write("<td>" & sDateCreated & "</td>")
 			Response.Write("<td>" & sDateAltered & "</td>")
 			Response.Write("<td align=center><img src='../images/del.gif' width=11 height=12 onclick='Delete(" & i & ")' style='cursor:pointer'></td>")
@@ -222,7 +222,7 @@ Public Class viewViews
 					sOne = sSchema & "." & sName
 				End If
 				Response.Write("<tr " & sClass & ">")
-				Response.Write("<td id='dtName" & i & "'><a href='viewView.aspx?connectionId=" & sConnectionId & "&db=" & Server.UrlEncode(sDbName) & "&view=" & Server.UrlEncode(sOne) & "'><img src='../images/table_sql_view.gif' border='0' width=16 height=16> " & sOne & "</a></td>")
+				Response.Write("<td id='dtName" & i & "'><a href='viewView.aspx?connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDbName) & "&view=" & Server.UrlEncode(sOne) & "'><img src='../images/table_sql_view.gif' border='0' width=16 height=16> " & Server.HtmlEncode(sOne) & "</a></td>")
 				Response.Write("<td align=center><img src='../images/del.gif' width=11 height=12 onclick='Delete(" & i & ")' style='cursor:pointer'></td>")
 				Response.Write("</tr>" & vbCrLf)
 				If sClass = "" Then

@@ -274,22 +274,28 @@ Public Class viewCheckConstraints
 
         oDatabase = DBEngine(0).OpenDatabase(sSource)
 
-        For Each oTableDef In oDatabase.TableDefs
-            If Trim(Microsoft.VisualBasic.LCase(oTableDef.Name)) = Trim(Microsoft.VisualBasic.LCase(sTableName)) Then
-                For Each oFieldDef In oTableDef.Fields
-                    ' The first field whose name matches case-insensitively gets the rule and
-                    ' text. If nothing matches, nothing is changed and no error is raised.
-                    If Trim(Microsoft.VisualBasic.LCase(oFieldDef.Name)) = Trim(Microsoft.VisualBasic.LCase(sColumnName)) Then
-                        oFieldDef.ValidationRule = sValidationRule
-                        oFieldDef.ValidationText = sValidationText
-                        ' The database is closed before the early exit, because the close at the
-                        ' end is skipped on this path.
-                        oDatabase.Close()
-                        Exit Sub
-                    End If
-                Next
-            End If
-        Next
+        Try
+            For Each oTableDef In oDatabase.TableDefs
+                If Trim(Microsoft.VisualBasic.LCase(oTableDef.Name)) = Trim(Microsoft.VisualBasic.LCase(sTableName)) Then
+                    For Each oFieldDef In oTableDef.Fields
+                        ' The first field whose name matches case-insensitively gets the rule and
+                        ' text. If nothing matches, nothing is changed and no error is raised.
+                        If Trim(Microsoft.VisualBasic.LCase(oFieldDef.Name)) = Trim(Microsoft.VisualBasic.LCase(sColumnName)) Then
+                            oFieldDef.ValidationRule = sValidationRule
+                            oFieldDef.ValidationText = sValidationText
+                            ' The database is closed before the early exit, because the close at the
+                            ' end is skipped on this path.
+                            oDatabase.Close()
+                            Exit Sub
+                        End If
+                    Next
+                End If
+            Next
+        Catch ex As Exception
+            ' A rule the engine rejects leaves the database closed, not locked.
+            oDatabase.Close()
+            Throw
+        End Try
 
         oDatabase.Close()
     End Sub

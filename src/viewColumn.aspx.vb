@@ -32,9 +32,9 @@ Public Class viewColumn
 
 		Dim oDbManager As New DbManager(Application)
 
-		Dim sCol As String = oDbManager.PadColumnName(sColumnName, sDbName, False)
+		Dim sCol As String = QuoteName(sColumnName)
 		Dim sSql As String = "select " & sCol & " AS Name, count(*) AS DCount" & _
-		   " from " & oDbManager.PadColumnName(sTableName, sDbName, False) & _
+		   " from " & QuoteName(sTableName) & _
 		   " group by " & sCol
 
 		' sort
@@ -45,7 +45,7 @@ Public Class viewColumn
 				' Position 2 is the DCount column.
 				sSql = sSql & " ORDER BY 2 DESC"
 			End If
-		ElseIf sDbName <> "ORA" Then
+		Else
 			If (Request.QueryString("sort") = "Name") Then
 				sSql = sSql & " ORDER BY " & sCol
 			Else
@@ -65,11 +65,11 @@ Public Class viewColumn
 			' The statement is rebuilt with TOP, which drops any ORDER BY added above. The ORDER
 			' BY is added again below.
 			sSql = "select TOP " & iLimit & " " & sCol & " AS Name, count(*) AS DCount" & _
-			   " from " & oDbManager.PadColumnName(sTableName, sDbName, False) & _
+			   " from " & QuoteName(sTableName) & _
 			   " group by " & sCol
 		End If
-		' For Oracle this ORDER BY applies to the outer query, around the rownum filter.
-		If (sDbName = "ORA" Or Left(sDbName, 3) = "SQL") Then
+		' Oracle is ordered inside the rownum filter, so the cap keeps the first rows of that order.
+		If (Left(sDbName, 3) = "SQL") Then
 			If (Request.QueryString("sort") = "Name") Then
 				sSql = sSql & " ORDER BY " & sCol
 			Else

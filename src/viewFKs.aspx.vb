@@ -219,8 +219,9 @@ Public Class viewFKs
             Else
                 sSQLString &= " where " & sUser & "(o1.uid) + '.' + o1.name = '" & dbmgr.PadQuotes(sTableName) & "'"
             End If
-            ' Orders by the third select column, ref_table_name.
-            sSQLString &= " order by 3"
+            ' Orders by the third select column, ref_table_name, then by key, so each key's rows
+            ' stay together.
+            sSQLString &= " order by 3, 1, fk.keyno"
 
         ElseIf sDbName = "MySql" Then
             sSQLString = "select u.CONSTRAINT_NAME, u.COLUMN_NAME, u.REFERENCED_TABLE_NAME as ref_table_name, " & _
@@ -232,18 +233,18 @@ Public Class viewFKs
                             " where u.CONSTRAINT_SCHEMA = '" & dbmgr.PadQuotes(sDatabaseName) & "' " & _
                             " and u.TABLE_NAME = '" & dbmgr.PadQuotes(sTableName) & "'" & _
                             " and CONSTRAINT_TYPE = 'FOREIGN KEY'" & _
-                            " order by u.REFERENCED_TABLE_NAME, u.ORDINAL_POSITION"
+                            " order by u.REFERENCED_TABLE_NAME, u.CONSTRAINT_NAME, u.ORDINAL_POSITION"
         ElseIf sDbName = "ORA" Then
             sSQLString = "select a.constraint_name, a.status, b.column_name, " & _
                                     " c.table_name as ref_table_name," & _
                                     " d.column_name as ref_column_name" & _
                                     " from all_constraints a" & _
                                     " inner join all_cons_columns b" & _
-                                    " on a.constraint_name = b.constraint_name" & _
+                                    " on a.constraint_name = b.constraint_name and a.owner = b.owner" & _
                                     " inner join all_constraints c" & _
-                                    " on a.r_constraint_name = c.constraint_name" & _
+                                    " on a.r_constraint_name = c.constraint_name and a.r_owner = c.owner" & _
                                     " inner join all_cons_columns d" & _
-                                    " on c.constraint_name = d.constraint_name" & _
+                                    " on c.constraint_name = d.constraint_name and c.owner = d.owner" & _
                                     " and b.POSITION = d.POSITION" & _
                                     " where a.r_constraint_name is not null  "
             ' With a dot the owner and table are matched together. Otherwise sDatabaseName
@@ -255,6 +256,7 @@ Public Class viewFKs
                 sSQLString &= " and b.owner = '" & dbmgr.PadQuotes(sDatabaseName) & "' and b.table_name='" & dbmgr.PadQuotes(sTableName) & "'"
 
             End If
+            sSQLString &= " order by a.constraint_name, b.position"
 
         ElseIf sDbName = "DB2" Then
             sSQLString = "select c.CONSTNAME as constraint_name, t.ENFORCED, f.COLNAME as column_name,  " & _
@@ -471,7 +473,7 @@ Public Class viewFKs
             Else
                 sSQLString += " where " & sUser & "(o2.uid) + '.' + o2.name = '" & dbmgr.PadQuotes(sTableName) & "'"
             End If
-            sSQLString += " order by 3"
+            sSQLString += " order by 3, 1, fk.keyno"
         ElseIf sDbName = "MySql" Then
             sSQLString = "select u.CONSTRAINT_NAME, u.COLUMN_NAME, u.TABLE_NAME as ref_table_name, " & _
                             " u.REFERENCED_COLUMN_NAME as ref_column_name from INFORMATION_SCHEMA.KEY_COLUMN_USAGE u" & _
@@ -481,27 +483,28 @@ Public Class viewFKs
                          " where u.CONSTRAINT_SCHEMA = '" & dbmgr.PadQuotes(sDatabaseName) & "' " & _
                          " and u.REFERENCED_TABLE_NAME = '" & dbmgr.PadQuotes(sTableName) & "'" & _
                          " and CONSTRAINT_TYPE = 'FOREIGN KEY'" & _
-                         " order by u.TABLE_NAME, u.ORDINAL_POSITION"
+                         " order by u.TABLE_NAME, u.CONSTRAINT_NAME, u.ORDINAL_POSITION"
         ElseIf sDbName = "ORA" Then
             sSQLString = "select a.constraint_name, a.status, b.column_name, " & _
                          " b.table_name as ref_table_name, d.column_name as ref_column_name" & _
                          " from all_constraints a" & _
                          " inner join all_cons_columns b" & _
-                         " on a.constraint_name = b.constraint_name" & _
+                         " on a.constraint_name = b.constraint_name and a.owner = b.owner" & _
                          " inner join all_constraints c" & _
-                         " on a.r_constraint_name = c.constraint_name" & _
+                         " on a.r_constraint_name = c.constraint_name and a.r_owner = c.owner" & _
                          " inner join all_cons_columns d" & _
-                         " on c.constraint_name = d.constraint_name" & _
+                         " on c.constraint_name = d.constraint_name and c.owner = d.owner" & _
                          " and b.POSITION = d.POSITION" & _
                                     " where a.r_constraint_name is not null  "
             ' The table is matched on c, the referenced constraint, so these rows are keys on
-            ' other tables that point at this one.
+            ' other tables, of any owner, that point at this one.
             If sTableName.IndexOf(".") <> -1 Then
-                sSQLString &= " and b.owner || '.' || c.table_name = '" & dbmgr.PadQuotes(sTableName) & "'"
+                sSQLString &= " and c.owner || '.' || c.table_name = '" & dbmgr.PadQuotes(sTableName) & "'"
             Else
-                sSQLString &= " and b.owner = '" & dbmgr.PadQuotes(sDatabaseName) & "' and c.table_name='" & dbmgr.PadQuotes(sTableName) & "'"
+                sSQLString &= " and c.owner = '" & dbmgr.PadQuotes(sDatabaseName) & "' and c.table_name='" & dbmgr.PadQuotes(sTableName) & "'"
 
             End If
+            sSQLString &= " order by a.constraint_name, b.position"
 
         ElseIf sDbName = "DB2" Then
             sSQLString = "select c.CONSTNAME as constraint_name, t.ENFORCED, f.COLNAME as column_name,  " & _

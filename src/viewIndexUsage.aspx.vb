@@ -30,8 +30,8 @@ Public Class viewIndexUsage
                  " I.[NAME] AS INDEX_NAME, " & _
                     "S.USER_SCANS, S.USER_SEEKS, S.USER_LOOKUPS, S.USER_UPDATES, " & _
                     " A.LEAF_INSERT_COUNT, A.LEAF_UPDATE_COUNT, A.LEAF_DELETE_COUNT " & _
-                    " FROM SYS.INDEXES I LEFT JOIN sys.tables T on T.[OBJECT_ID] = I.[OBJECT_ID] LEFT JOIN SYS.DM_DB_INDEX_OPERATIONAL_STATS (NULL,NULL,NULL,NULL ) A ON I.[OBJECT_ID] = A.[OBJECT_ID] AND I.INDEX_ID = A.INDEX_ID " & _
-                    " LEFT JOIN SYS.DM_DB_INDEX_USAGE_STATS S ON I.[OBJECT_ID] = S.[OBJECT_ID] AND I.INDEX_ID = S.INDEX_ID " & _
+                    " FROM SYS.INDEXES I LEFT JOIN sys.tables T on T.[OBJECT_ID] = I.[OBJECT_ID] LEFT JOIN SYS.DM_DB_INDEX_OPERATIONAL_STATS (DB_ID(),NULL,NULL,NULL ) A ON I.[OBJECT_ID] = A.[OBJECT_ID] AND I.INDEX_ID = A.INDEX_ID " & _
+                    " LEFT JOIN SYS.DM_DB_INDEX_USAGE_STATS S ON I.[OBJECT_ID] = S.[OBJECT_ID] AND I.INDEX_ID = S.INDEX_ID AND S.DATABASE_ID = DB_ID() " & _
                     "WHERE OBJECTPROPERTY(A.[OBJECT_ID],'IsUserTable') = 1 and I.[NAME] IS NOT NULL AND is_primary_key = 0"
             oColumnInfo = New Hashtable
             oColumnInfo.Add("USER_SCANS", "Number of scans by user queries.")

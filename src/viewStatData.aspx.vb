@@ -42,7 +42,7 @@ Public Class viewStatData
             End If
 
         Catch ex As Exception
-            Response.Write(ex.Message)
+            Response.Write(Server.HtmlEncode(ex.Message))
         End Try
 
     End Sub

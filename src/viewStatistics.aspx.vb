@@ -142,7 +142,7 @@ Public Class viewStatistics
             If Not dtTableCr Is Nothing Then
                 ' sp_helpstats results are optional; without a match the name still lists, with
                 ' empty columns.
-                Dim rColumns() As DataRow = dtTableCr.Select("statistics_name = '" & sName & "'")
+                Dim rColumns() As DataRow = dtTableCr.Select("statistics_name = '" & Replace(sName, "'", "''") & "'")
 
                 If rColumns.Length > 0 Then
                     ' Only the first matching row is used.

@@ -24,7 +24,7 @@ Public Class viewTable
     End Sub
 
     Public Function GetBackUrl() As String
-        Return "viewTable.aspx?connectionId=" & sConnectionId & "&table=" & Server.UrlEncode(sTableName) & "&db=" & Server.UrlEncode(sDatabaseName)
+        Return "viewTable.aspx?connectionId=" & Server.UrlEncode(sConnectionId) & "&table=" & Server.UrlEncode(sTableName) & "&db=" & Server.UrlEncode(sDatabaseName)
     End Function
     ''' <summary>
     ''' Get columns names
@@ -38,10 +38,13 @@ Public Class viewTable
         ' Get Table content
         Dim myDbManager As New DbManager(Application)
         ' Does table have catalog.schema.name format
+        Dim sSqlTable As String = sTableName
         sTableName = myDbManager.PadColumnName(sTableName, sDbName, False)
         If sDbName = "ORA" And sTableName.IndexOf(".") = -1 Then
             sTableName = sDatabaseName & "." & sTableName
+            sSqlTable = sDatabaseName & "." & sSqlTable
         End If
+        sSqlTable = QuoteName(sSqlTable)
 
 
         ' generate DataTable which has only Name, DCount, DMin,DMax
@@ -51,7 +54,7 @@ Public Class viewTable
         myDataTable.Columns.Add(New DataColumn("DMin"))
         myDataTable.Columns.Add(New DataColumn("DMax"))
         ' use tableinfo to pull column names
-        Dim mySql As String = "select * from " & sTableName & " where 0=1"
+        Dim mySql As String = "select * from " & sSqlTable & " where 0=1"
         Dim myDataRows As DataRowCollection = myDbManager.GetDataRowCollection(mySql, sConnectionString, iConnectionType)
         Dim iDx As Integer
         Dim sColumnName As String
@@ -67,7 +70,7 @@ Public Class viewTable
             sDMax = ""
             If sDbName = "JET" Then
                 ' for Jet, distinct count does not work, do min/max and count separately
-                mySql = "select min(" & sColumnName & ") AS DMin, max(" & sColumnName & ") AS DMax from " & sTableName
+                mySql = "select min(" & sColumnName & ") AS DMin, max(" & sColumnName & ") AS DMax from " & sSqlTable
                 Try
                     Dim myDataReader As New GenericDataReader(Application)
                     myDataReader.SetCommonDataReader(mySql, sConnectionString, iConnectionType)
@@ -79,14 +82,14 @@ Public Class viewTable
                     myDataReader.Close()
                 Catch ex As Exception
                 End Try
-                mySql = "select count (*) from (SELECT distinct " & sColumnName & " from " & sTableName & ")"
+                mySql = "select count (*) from (SELECT distinct " & sColumnName & " from " & sSqlTable & ")"
                 Try
                     iCount = myDbManager.GetSingleSqlValue(mySql, sConnectionString, iConnectionType)
                 Catch ex As Exception
                 End Try
 
             Else
-                mySql = "select count(distinct " & sColumnName & ") AS DCount, min(" & sColumnName & ") AS DMin, max(" & sColumnName & ") AS DMax from " & sTableName
+                mySql = "select count(distinct " & sColumnName & ") AS DCount, min(" & sColumnName & ") AS DMin, max(" & sColumnName & ") AS DMax from " & sSqlTable
                 Try
 
                     Dim myDataReader As New GenericDataReader(Application)
@@ -127,7 +130,7 @@ Public Class viewTable
     End Sub
 
     Private Function GetBaseUrl() As String
-        Return "connectionId=" & sConnectionId & "&table=" & Server.UrlEncode(sTableName) & "&db=" & Server.UrlEncode(sDatabaseName)
+        Return "connectionId=" & Server.UrlEncode(sConnectionId) & "&table=" & Server.UrlEncode(sTableName) & "&db=" & Server.UrlEncode(sDatabaseName)
     End Function
 
 
@@ -152,10 +155,10 @@ Public Class viewTable
         For iDx = 0 To oDataView.Count - 1
             Response.Write("<tr " & sClass & ">")
             sColumnName = oDataView(iDx).Item("Name")
-            Response.Write("<td><a target=_parent href='viewColumnStat.aspx?connectionId=" & sConnectionId & "&table=" & Server.UrlEncode(sTableName) & "&db=" & Server.UrlEncode(sDatabaseName) & "&column=" & Server.UrlEncode(sColumnName) & "'>" & sColumnName & "</a></td>")
+            Response.Write("<td><a target=_parent href='viewColumnStat.aspx?connectionId=" & Server.UrlEncode(sConnectionId) & "&table=" & Server.UrlEncode(sTableName) & "&db=" & Server.UrlEncode(sDatabaseName) & "&column=" & Server.UrlEncode(sColumnName) & "'>" & Server.HtmlEncode(sColumnName) & "</a></td>")
             Response.Write("<td align=right>" & FormatNumber(oDataView(iDx).Item("DCount"), 0) & "</td>")
-            Response.Write("<td align=right>" & oDataView(iDx).Item("DMin") & "</td>")
-            Response.Write("<td align=right>" & oDataView(iDx).Item("DMax") & "</td>")
+            Response.Write("<td align=right>" & Server.HtmlEncode(oDataView(iDx).Item("DMin") & "") & "</td>")
+            Response.Write("<td align=right>" & Server.HtmlEncode(oDataView(iDx).Item("DMax") & "") & "</td>")
             Response.Write("</tr>" & vbCrLf)
             If sClass = "" Then
                 sClass = " class=Shade"

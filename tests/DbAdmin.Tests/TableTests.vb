@@ -133,6 +133,12 @@ Public Class TableTests
         Assert.Contains("sDbName == ""MySql"" ? ""DROP FOREIGN KEY ?""", keys)
         Run("ALTER TABLE `t5_order` DROP FOREIGN KEY `fk_t5_ship`")
         Assert.DoesNotContain("fk_t5_ship", Page("viewFKs.aspx?table=t5_customer"))
+
+        ' Two keys of two columns each to the same table: one box a key, on both sides.
+        Run("CREATE TABLE t5_return (a INT, b INT, c INT, d INT, CONSTRAINT fk_t5_a FOREIGN KEY (a, b) REFERENCES t5_order (order_id, line)," &
+            " CONSTRAINT fk_t5_c FOREIGN KEY (c, d) REFERENCES t5_order (order_id, line))")
+        Assert.Equal(2, Regex.Matches(Page("viewFKs.aspx?table=t5_return"), "margin-bottom:4px").Count)
+        Assert.Equal(3, Regex.Matches(Page("viewFKs.aspx?table=t5_order"), "margin-bottom:4px").Count)
     End Sub
 
     <Fact>
@@ -144,7 +150,9 @@ Public Class TableTests
 
     <Fact>
     Public Sub Job7_ListViews_EditViewSql_DropView()
+        Site.Sql("CREATE VIEW `t5_r&d` AS SELECT 1 AS x", "t5_shop")
         Dim list = Page("viewViews.aspx")
+        Assert.Contains("> t5_r&amp;d</a>", list)
         Assert.Contains("""DROP VIEW "" + Pad(Text(""dtName"" + i), sDbName, sDb)", list)
         Dim view = Browser.Get("DbAdmin/" & Link(list, "view=t5_big_orders"))
         Dim sql = WebUtility.HtmlDecode(Regex.Match(view, "(?s)<textarea name=""txtSql""[^>]*>(.*?)</textarea>").Groups(1).Value)
@@ -158,10 +166,12 @@ Public Class TableTests
 
     <Fact>
     Public Sub Job8_ColumnProfile_ValuesWithCounts_SortedByValueAndCount()
+        Site.Sql("UPDATE t5_order SET note = 'R&D' WHERE amount = 20", "t5_shop")
         Dim profile = Browser.Get(Link(Page("viewTable.aspx?table=t5_order"), "DbAnalyzer/viewTable.aspx").Replace("../", ""))
         Assert.Contains(">t5_order</td><td align=right>5</td>", profile)
         Assert.Contains(">amount</a></td><td align=right>4</td><td align=right>20.00</td><td align=right>300.00</td>", profile)
         Assert.Contains(">customer_id</a></td><td align=right>3</td><td align=right>1</td><td align=right>3</td>", profile)
+        Assert.Contains(">note</a></td><td align=right>1</td><td align=right>R&amp;D</td>", profile)
         Assert.Contains("<a target=_parent href='viewColumnStat.aspx?", profile)
         Dim values = Browser.Get("DbAnalyzer/" & Link(profile, "column=amount"))
         Assert.Matches("Count</a>[^\n]*\n<tr ><td>300.00</td><td align=right>2</td>", values)
