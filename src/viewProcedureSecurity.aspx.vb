@@ -128,9 +128,9 @@ Public Class viewProcedureSecurity
             ElseIf sDbName = "MySql" Then
                 sGrant = sPermission & " ON " & dtData.Rows(iCounter)("state_desc") & " ? FROM  " & sName
             End If
-            Response.Write("<td>" & sName & "</td>" & vbCrLf)
+            Response.Write("<td>" & Server.HtmlEncode(sName) & "</td>" & vbCrLf)
             Response.Write("<td>" & sPermission & "</td>" & vbCrLf)
-            Response.Write("<td>" & sState & "<input type=hidden name=hdnDel" & iCounter & " value=""" & sGrant & """></td>" & vbCrLf)
+            Response.Write("<td>" & sState & "<input type=hidden name=hdnDel" & iCounter & " value=""" & Server.HtmlEncode(sGrant) & """></td>" & vbCrLf)
             Response.Write("<td align=center><img src='../images/del.gif' width=11 height=12 onclick='Delete(" & iCounter & ")' style='cursor:pointer'></td>")
             Response.Write("</tr>" & vbCrLf)
         Next

@@ -62,7 +62,7 @@ Public Class viewRoles
 
             Response.Write("<tr " & sClass & ">")
             Response.Write("<td id='dtName" & i & "'><a href='viewRole.aspx?connectionId=" & Server.UrlEncode(MyBase.sConnectionId & "") & "&db=" & Server.UrlEncode(sDb) & _
-                "&role=" & Server.UrlEncode(sRole) & "'><img src='../images/ext/men.gif' border='0' width=16 height=16> " & sRole & "</a></td>")
+                "&role=" & Server.UrlEncode(sRole) & "'><img src='../images/ext/men.gif' border='0' width=16 height=16> " & Server.HtmlEncode(sRole) & "</a></td>")
             Response.Write("<td>" & sCreateTime & "</td>")
             Response.Write("<td align=center><img src='../images/del.gif' width=11 height=12 onclick='Delete(" & i & ")' style='cursor:pointer'></td>")
             Response.Write("</tr>" & vbCrLf)
@@ -105,7 +105,7 @@ Public Class viewRoles
 
             Response.Write("<tr " & sClass & ">")
             Response.Write("<td><a href='viewRole.aspx?connectionId=" & Server.UrlEncode(MyBase.sConnectionId & "") & "&db=" & Server.UrlEncode(sDb) & _
-                "&role=" & Server.UrlEncode(sRole) & "'><img src='../images/ext/men.gif' border='0' width=16 height=16> " & sRole & "</a></td>")
+                "&role=" & Server.UrlEncode(sRole) & "'><img src='../images/ext/men.gif' border='0' width=16 height=16> " & Server.HtmlEncode(sRole) & "</a></td>")
             Response.Write("</tr>" & vbCrLf)
 
             If sClass = "" Then

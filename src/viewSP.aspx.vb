@@ -45,11 +45,10 @@ Public Class viewSP
 		End If
 
 		If Left(sDbName, 3) = "SQL" Then
-			' The text compare matches any case and replaces every occurrence, including matches
-			' inside the body.
-			Return Replace(s, "CREATE " & sObjectType, "ALTER " & sObjectType, , , CompareMethod.Text)
+			' The text compare matches any case and replaces only the first occurrence, the header.
+			Return Replace(s, "CREATE " & sObjectType, "ALTER " & sObjectType, , 1, CompareMethod.Text)
 		ElseIf sDbName = "DB2" Then
-			Return Replace(s, "CREATE " & sObjectType, "CREATE OR REPLACE " & sObjectType, , , CompareMethod.Text)
+			Return Replace(s, "CREATE " & sObjectType, "CREATE OR REPLACE " & sObjectType, , 1, CompareMethod.Text)
 		ElseIf sDbName = "MySql" Then
 			If sType = "t" Then ' Trigger
 				' MySql don't have alter command
@@ -117,7 +116,7 @@ Public Class viewSP
 					"' AND owner = '" & SqlLiteral(sOwner) & "'"
 			Else
 				sSql = "select TEXT from all_source where name = '" & SqlLiteral(sSpName) & _
-					"' AND owner = '" & SqlLiteral(sOwner) & "'"
+					"' AND owner = '" & SqlLiteral(sOwner) & "' ORDER BY line"
 			End If
 
 			' Added only when no ChunkSize is present, so a value already set wins. For example,
@@ -136,15 +135,14 @@ Public Class viewSP
 					Dim sEvent As String = oGdr.GetValue(oGdr.GetOrdinal("TRIGGERING_EVENT"))
 
 					Dim sTriggerType As String = oGdr.GetValue(oGdr.GetOrdinal("trigger_type"))
-					' "BEFORE EACH ROW" splits at the first space into "BEFORE" and "EACH ROW". A
-					' value with no space makes Substring throw, and the error ends up in sError.
-					Dim iIndex As Integer = sTriggerType.IndexOf(" ")
-					Dim sTriggerTime As String = sTriggerType.Substring(0, iIndex)
-					Dim sTriggerStep As String = sTriggerType.Substring(iIndex + 1)
+					' "BEFORE EACH ROW" gives "BEFORE" and a FOR EACH ROW clause; "AFTER STATEMENT"
+					' gives "AFTER" and no clause; "INSTEAD OF" stays whole.
+					Dim sTriggerTime As String = Replace(Replace(sTriggerType, " EACH ROW", ""), " STATEMENT", "")
+					Dim sTriggerStep As String = IIf(sTriggerType.EndsWith("EACH ROW"), "FOR EACH ROW", "")
 
 					Me.sViewSql = "CREATE OR REPLACE TRIGGER " & sOwner & "." & sTableName & vbLf
 					Me.sViewSql &= sTriggerTime & " " & sEvent & " on " & sOwner & "." & sOnTable & " " & vbLf
-					Me.sViewSql &= "FOR " & sTriggerStep & vbLf
+					Me.sViewSql &= sTriggerStep & vbLf
 					Me.sViewSql &= oGdr.GetValue(oGdr.GetOrdinal("TRIGGER_BODY"))
 
 				End If ' Trigger

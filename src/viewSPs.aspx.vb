@@ -114,7 +114,7 @@ Public Class viewSPs
                 sModified = dtvData(iCounter)("modified") & ""
 
                 Response.Write("<tr " & sWords & ">")
-                Response.Write("<td id='dtName" & iCounter & "'><a href='viewProcedure.aspx?connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDb) & "&sp=" & Server.UrlEncode(sName) & "'><img src='../images/data_scroll.gif' border='0' width=16 height=16> " & sName & "</a></td>")
+                Response.Write("<td id='dtName" & iCounter & "'><a href='viewProcedure.aspx?connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDb) & "&sp=" & Server.UrlEncode(sName) & "'><img src='../images/data_scroll.gif' border='0' width=16 height=16> " & Server.HtmlEncode(sName) & "</a></td>")
                 Response.Write("<td align=center>" & sCreationDate & "</td>")
                 Response.Write("<td align=center>" & sModified & "</td>")
                 Response.Write("<td align=center><img src='../images/del.gif' width=11 height=12 onclick='Delete(" & iCounter & ")' style='cursor:pointer'></td>")
@@ -166,7 +166,7 @@ Public Class viewSPs
             sName = dtvData(iCounter)("OBJECT_NAME") & ""
 
             Response.Write("<tr " & sWords & ">")
-            Response.Write("<td id='dtName" & iCounter & "'><a href='viewProcedure.aspx?connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDb) & "&sp=" & Server.UrlEncode(sName) & "'><img src='../images/data_scroll.gif' border='0' width=16 height=16> " & sName & "</a></td>")
+            Response.Write("<td id='dtName" & iCounter & "'><a href='viewProcedure.aspx?connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDb) & "&sp=" & Server.UrlEncode(sName) & "'><img src='../images/data_scroll.gif' border='0' width=16 height=16> " & Server.HtmlEncode(sName) & "</a></td>")
             Response.Write("<td align=center><img src='../images/del.gif' width=11 height=12 onclick='Delete(" & iCounter & ")' style='cursor:pointer'></td>")
             Response.Write("</tr>" & vbCrLf)
 
@@ -225,8 +225,8 @@ Public Class viewSPs
             sTable = dtvData(iCounter)("crdate") & ""
             Dim sFullProcName As String = sRoutineSchema & "." & sName
             Response.Write("<tr " & sWords & ">")
-            Response.Write("<td id='dtName" & iCounter & "'><a href='viewProcedure.aspx?connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDb) & "&sp=" & Server.UrlEncode(sFullProcName) & "'><img src='../images/data_scroll.gif' border='0' width=16 height=16> " & sName & "</a></td>")
-            Response.Write("<td>" & sRoutineSchema & "</td>")
+            Response.Write("<td id='dtName" & iCounter & "'><a href='viewProcedure.aspx?connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDb) & "&sp=" & Server.UrlEncode(sFullProcName) & "'><img src='../images/data_scroll.gif' border='0' width=16 height=16> " & Server.HtmlEncode(sName) & "</a></td>")
+            Response.Write("<td>" & Server.HtmlEncode(sRoutineSchema) & "</td>")
             Response.Write("<td align=center>" & sTable & "</td>")
             Response.Write("<td align=center><img src='../images/del.gif' width=11 height=12 onclick='Delete(" & iCounter & ")' style='cursor:pointer'></td>")
             Response.Write("</tr>" & vbCrLf)

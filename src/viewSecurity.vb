@@ -86,7 +86,7 @@ Public Class viewSecurity
         Response.Write("<th>Type</th>" & vbCrLf)
         Response.Write("<th>Is Grantable</th>" & vbCrLf)
         Response.Write("<th><br></th>" & vbCrLf)
-        Response.Write("<tr>" & vbCrLf)
+        Response.Write("</tr>" & vbCrLf)
         For i = 0 To myTable.Rows.Count - 1
             Response.Write("<tr>" & vbCrLf)
             sGrantee = myTable.Rows.Item(i).Item("GRANTEE") & ""
@@ -97,9 +97,9 @@ Public Class viewSecurity
                 sIsGrantable5 &= " CASCADE"
             End If
 
-            Response.Write("<td>" & sGrantee & "</td>" & vbCrLf)
+            Response.Write("<td>" & Server.HtmlEncode(sGrantee) & "</td>" & vbCrLf)
             Response.Write("<td>" & sPrivilegeType & "</td>" & vbCrLf)
-            Response.Write("<td>" & sIsGrantable & "<input type=hidden name=hdnDel" & i & " value=" & Chr(34) & sIsGrantable5 & Chr(34) & "></td>" & vbCrLf)
+            Response.Write("<td>" & sIsGrantable & "<input type=hidden name=hdnDel" & i & " value=" & Chr(34) & Server.HtmlEncode(sIsGrantable5) & Chr(34) & "></td>" & vbCrLf)
             Response.Write("<td align=center><img src='../images/del.gif' width=11 height=12 onclick='Delete(" & i & ")' style='cursor:pointer'></td>")
 
             Response.Write("</tr>" & vbCrLf)

@@ -65,9 +65,9 @@ Public Class viewTriggers
             sValid = dv(i).Item("VALID") & ""
 
             Response.Write("<tr " & sClassName & ">")
-            Response.Write("<td id='dtName" & i & "'><a href='viewProcedure.aspx?type=t&connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDatabaseName) & "&sp=" & Server.UrlEncode(sOwner & "." & sTriggerName) & "'><img src='../images/Trigger.gif' width=17 height=16 border=0> " & sTriggerName & "</a></td>")
-            Response.Write("<td>" & sOwner & "</td>")
-            Response.Write("<td>" & sTable & "</td>")
+            Response.Write("<td id='dtName" & i & "'><a href='viewProcedure.aspx?type=t&connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDatabaseName) & "&sp=" & Server.UrlEncode(sOwner & "." & sTriggerName) & "'><img src='../images/Trigger.gif' width=17 height=16 border=0> " & Server.HtmlEncode(sTriggerName) & "</a></td>")
+            Response.Write("<td>" & Server.HtmlEncode(sOwner) & "</td>")
+            Response.Write("<td>" & Server.HtmlEncode(sTable) & "</td>")
 
             Response.Write("<td>")
             Select Case sType
@@ -150,8 +150,8 @@ Public Class viewTriggers
             sStatus = dv(i).Item("status") & ""
 
             Response.Write("<tr " & sClassName & ">")
-            Response.Write("<td id='dtName" & i & "'><a href='viewProcedure.aspx?type=t&connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sOwner) & "&sp=" & Server.UrlEncode(sTriggerName) & "'><img src='../images/Trigger.gif' width=17 height=16 border=0> " & sTriggerName & "</a></td>")
-            Response.Write("<td>" & sTable & "</td>")
+            Response.Write("<td id='dtName" & i & "'><a href='viewProcedure.aspx?type=t&connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sOwner) & "&sp=" & Server.UrlEncode(sTriggerName) & "'><img src='../images/Trigger.gif' width=17 height=16 border=0> " & Server.HtmlEncode(sTriggerName) & "</a></td>")
+            Response.Write("<td>" & Server.HtmlEncode(sTable) & "</td>")
             Response.Write("<td>" & sType & "</td>")
             Response.Write("<td>" & sEvent & "</td>")
             Response.Write("<td>" & sStatus & "</td>")
@@ -201,8 +201,8 @@ Public Class viewTriggers
             sCreated = dv(i).Item("created") & ""
 
             Response.Write("<tr " & sClassName & ">")
-            Response.Write("<td id='dtName" & i & "'><a href='viewProcedure.aspx?type=t&connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDbName) & "&sp=" & Server.UrlEncode(sTriggerName) & "'><img src='../images/Trigger.gif' width=17 height=16 border=0> " & sTriggerName & "</a></td>")
-            Response.Write("<td align=center>" & sTable & "</td>")
+            Response.Write("<td id='dtName" & i & "'><a href='viewProcedure.aspx?type=t&connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDbName) & "&sp=" & Server.UrlEncode(sTriggerName) & "'><img src='../images/Trigger.gif' width=17 height=16 border=0> " & Server.HtmlEncode(sTriggerName) & "</a></td>")
+            Response.Write("<td align=center>" & Server.HtmlEncode(sTable) & "</td>")
             Response.Write("<td align=center>" & sEvent & "</td>")
             Response.Write("<td align=center>" & sTimming & "</td>")
             Response.Write("<td align=center>" & sCreated & "</td>")
@@ -258,9 +258,9 @@ Public Class viewTriggers
             sTriggerFullName = sTriggerName
             If sOwner <> "" Then sTriggerFullName = sOwner & "." & sTriggerName
             Response.Write("<tr " & sClassName & ">")
-            Response.Write("<td id='dtName" & i & "'><a href='viewProcedure.aspx?type=t&connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDb) & "&sp=" & Server.UrlEncode(sTriggerFullName) & "'><img src='../images/Trigger.gif' width=17 height=16 border=0> " & sTriggerFullName & "</a></td>")
-            Response.Write("<td>" & sTable & "</td>")
-            Response.Write("<td>" & sOwnerTable & "</td>")
+            Response.Write("<td id='dtName" & i & "'><a href='viewProcedure.aspx?type=t&connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDb) & "&sp=" & Server.UrlEncode(sTriggerFullName) & "'><img src='../images/Trigger.gif' width=17 height=16 border=0> " & Server.HtmlEncode(sTriggerFullName) & "</a></td>")
+            Response.Write("<td>" & Server.HtmlEncode(sTable) & "</td>")
+            Response.Write("<td>" & Server.HtmlEncode(sOwnerTable) & "</td>")
             Response.Write("<td align=center>" & sCreatedDate & "</td>")
             Response.Write("<td align=center><img src='../images/del.gif' width=11 height=12 onclick='Delete(" & i & ")' style='cursor:pointer'></td>")
             Response.Write("</tr>" & vbCrLf)
