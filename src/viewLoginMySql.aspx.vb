@@ -85,7 +85,7 @@ Public Class viewLogin_MySql
             End If
         Else
             sSql = "select PRIVILEGE_TYPE from INFORMATION_SCHEMA.SCHEMA_PRIVILEGES " & _
-             " where GRANTEE like '%" & oManager.PadQuotes(sUser) & "%'"
+             " where GRANTEE like '''" & oManager.PadQuotes(sUser) & "''@%'"
             oTable = oManager.GetTable(sSql, sConnectionString, iConnectionType)
         End If
 

@@ -55,7 +55,7 @@ Public Class viewUser
         ElseIf sDbName = "MySql" Then
             sQuery = "SELECT TABLE_NAME, PRIVILEGE_TYPE, IS_GRANTABLE " & _
                 " FROM INFORMATION_SCHEMA.TABLE_PRIVILEGES " & _
-                "WHERE GRANTEE like '%" & oDb.PadQuotes(sUser) & "%' and TABLE_SCHEMA = '" & oDb.PadQuotes(sDatabaseName) & "'"
+                "WHERE GRANTEE like '''" & oDb.PadQuotes(sUser) & "''@%' and TABLE_SCHEMA = '" & oDb.PadQuotes(sDatabaseName) & "'"
         End If
 
         If sQuery = "" Then
@@ -128,19 +128,13 @@ Public Class viewUser
         Catch eX As Exception
             bMySqlDbAccess = False
         End Try
-        If bMySqlDbAccess Then
-            ' When mysql.db is readable but has no row for this user and database, nothing is
-            ' rendered.
-            If dt.Rows.Count = 0 Then
-                Exit Sub
-            End If
-        Else
+        ' When mysql.db is readable but has no row for this user and database, the boxes show
+        ' unchecked and hdnNew marks the row for insert.
+        If Not bMySqlDbAccess Then
             sQuery = "select PRIVILEGE_TYPE from INFORMATION_SCHEMA.SCHEMA_PRIVILEGES " & _
-                " where GRANTEE like '%" & oDb.PadQuotes(sUser) & "%'"
+                " where GRANTEE like '''" & oDb.PadQuotes(sUser) & "''@%' and TABLE_SCHEMA = '" & oDb.PadQuotes(sDatabaseName) & "'"
             dt = oDb.GetTable(sQuery, sConnectionString, iConnectionType)
         End If
-        ' Zero rows reach this point only from the INFORMATION_SCHEMA branch, because the mysql.db
-        ' branch exits when it is empty.
         Dim bNew As Boolean = (dt.Rows.Count = 0)
 
         Response.Write("<table border=0 cellspacing=1>")

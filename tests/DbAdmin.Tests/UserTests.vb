@@ -35,6 +35,13 @@ Public Class UserTests
         Assert.Contains("name='chkSelect' id='chkSelect' type=checkbox value='Y' checked", page)
         Assert.Contains("name='chkInsert' id='chkInsert' type=checkbox value='Y'>", page)
         Assert.Equal("YN", Site.Sql("SELECT CONCAT(Select_priv, Insert_priv) FROM mysql.db WHERE User = 't8_user' AND Db = 't8_db'").ToString())
+
+        ' A user with no row for the database yet gets the boxes, and Update inserts the row.
+        Site.Sql("CREATE USER 't8_login'@'%'")
+        url = url.Replace("user=t8_user", "user=t8_login")
+        Assert.Contains("<input type='hidden' name='hdnNew' value='1'>", browser.Get(url))
+        browser.Post(url, "chkSelect", "Y", "hdnNew", "1", "btnUpdate", "Update")
+        Assert.Equal("YN", Site.Sql("SELECT CONCAT(Select_priv, Insert_priv) FROM mysql.db WHERE User = 't8_login' AND Db = 't8_db'").ToString())
     End Sub
 
     <Fact>
