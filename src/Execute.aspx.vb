@@ -29,7 +29,8 @@ Public Class Execute
         Dim aSql() As String
         Dim sChkSql As String
 
-        aSql = System.Text.RegularExpressions.Regex.Split(sSql, "\bGO\b" & vbCrLf)
+        ' A batch ends at a line that holds only GO, in any case, with CRLF or LF line ends.
+        aSql = System.Text.RegularExpressions.Regex.Split(sSql, "^[ \t]*GO[ \t]*(?:\r?\n|$)", System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Multiline)
 
         Dim i As Integer
         For i = 0 To aSql.Length - 1

@@ -66,7 +66,7 @@ Public Class ExportTable
                         Response.Write(",")
                     End If
                 End If
-                Response.Write(sColumnName)
+                Response.Write(PadCsvValue(sColumnName))
             ElseIf sExportMode = "sql" Then
                 If iColumn <> 0 Then sSqlInsert &= ", "
                 sSqlInsert &= dbManager.PadColumnName(sColumnName, sDbName)
@@ -216,7 +216,7 @@ Public Class ExportTable
                 Return "'" & stValue.Replace("'", "''") & "'"
             End If
         ElseIf stName = "System.DateTime" Then
-            Return "'" & obj.ToString & "'"
+            Return "'" & CDate(obj).ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
         ElseIf stName = "System.Drawing.Image" Then
             Return "NULL"
         ElseIf stName = "System.Drawing.Bitmap" Then
@@ -226,7 +226,7 @@ Public Class ExportTable
             If stValue = "" Then Return "0x"
             Return stValue
         Else
-            Return obj.ToString
+            Return Convert.ToString(obj, System.Globalization.CultureInfo.InvariantCulture)
         End If
 
     End Function

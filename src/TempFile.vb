@@ -29,10 +29,11 @@ Public Class TempFile
         Dim fi2 As System.IO.FileInfo
         Dim sFile As String
         ' Each call to Path.GetTempFileName creates an empty file in the system temp folder. Only
-        ' its name is reused here.
+        ' its name is reused here, so that file is deleted at once.
         For n = 1 To 10
             sFile = System.IO.Path.GetTempFileName
             fi2 = New System.IO.FileInfo(sFile)
+            fi2.Delete()
 
             ' A file named tmpAB12.tmp becomes tmpAB12 plus "." and sExt inside our folder.
             ' Replace removes every ".tmp" in the name.

@@ -196,7 +196,7 @@ Public Class UploadData
 
 	Private Function GetDataTableFromExcel(ByVal sFilePath As String) As DataTable
 
-		Dim sConnectionString As String = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & sFilePath & ";Extended Properties=""Excel 8.0;"""
+		Dim sConnectionString As String = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & sFilePath & ";Extended Properties=""Excel 8.0;HDR=" & IIf(Request.Form("chkTop") <> "", "Yes", "No") & ";"""
 
 		Dim dal As OleDb.OleDbConnection = New OleDb.OleDbConnection(sConnectionString)
 		dal.Open()
@@ -214,11 +214,12 @@ Public Class UploadData
 				Dim dt2 As DataTable = ds.Tables(0)
 				dal.Close()
 
-				If dt2.Rows.Count > 0 And dt2.Columns.Count > 5 Then Return dt2
+				If dt2.Rows.Count > 0 And dt2.Columns.Count > 0 Then Return dt2
 
 			End If
 		Next
 
+		dal.Close()
 		Return Nothing
 
 	End Function
@@ -284,6 +285,8 @@ Public Class UploadData
 				oChildNode = oNode.ChildNodes.Item(k)
 				Dim sThisField As String
 				sThisField = oChildNode.Name
+				' An element that names no column of the table gets no value.
+				If Not oDataType.ContainsKey(sThisField) Then Continue For
 				Dim sThisValue As String
 				sThisValue = Trim(oChildNode.InnerText & "")
 				Dim sThisDataType As String
@@ -503,7 +506,7 @@ NextOldCsvField:
 					Me.sError &= sResult & ", SQL: " & sInsertSql
 
 					iTotalErrors += 1
-					If iTotalErrors >= iMaxErrors Then Exit Sub
+					If iTotalErrors >= iMaxErrors Then oStreamReader.Close() : Exit Sub
 				End If
 
 			End If
@@ -776,8 +779,9 @@ NextLine:
 					Dim sDataType As String = oDb.GetDataType(oSchemaTable(i).Item("DATATYPE").FullName)
 					Dim bAllowNull As Boolean = CBool(oSchemaTable(i).Item("AllowDBNull"))
 
-					oDataType.Add(sColumn, sDataType)
-					oAllowNulls.Add(sColumn, bAllowNull)
+					' Keyed by the file's own name, which the callers look up.
+					oDataType.Add(s, sDataType)
+					oAllowNulls.Add(s, bAllowNull)
 
 					If sReturn <> "" Then sReturn &= ", "
 					sReturn &= oDb.PadColumnName(sColumn, Me.sDbName, False)

@@ -1,3 +1,4 @@
+Imports System.IO
 Imports System.Net.Http
 Imports System.Text
 Imports System.Text.RegularExpressions
@@ -47,7 +48,7 @@ Public Class DataTests
             ({"xml", "", "", "", "<row>" & vbCrLf & "<id>1</id>" & vbCrLf & "<name>Apple, &quot;red&quot;</name>" & vbCrLf & "<price>1.50</price>" & vbCrLf & "<born>01/15/2024</born>" & vbCrLf & "</row>" & vbCrLf & "<row>" & vbCrLf & "<id>2</id>" & vbCrLf & "<name></name>" & vbCrLf & "<price></price>" & vbCrLf & "<born></born>" & vbCrLf & "</row>" & vbCrLf & "</data>"}),
             ({"htm", "", "", "", "<th>id</th><th>name</th><th>price</th><th>born</th></tr>" & vbCrLf & "<tr>" & vbCrLf & "<td>1</td>" & vbCrLf & "<td>Apple, &quot;red&quot;</td>" & vbCrLf & "<td>1.50</td>" & vbCrLf & "<td>01/15/2024</td>" & vbCrLf & "</tr>" & vbCrLf & "<tr>" & vbCrLf & "<td>2</td>" & vbCrLf & "<td></td>" & vbCrLf & "<td></td>" & vbCrLf & "<td></td>" & vbCrLf & "</tr>" & vbCrLf & "</table>"}),
             ({"xls", "", "", "", "<td>Apple, &quot;red&quot;</td>"}),
-            ({"sql", "", "", "", "INSERT INTO `my items` (id, name, price, born) VALUES (1, 'Apple, ""red""', 1.50, '01/15/2024 00:00:00')" & vbCrLf & "INSERT INTO `my items` (id, name, price, born) VALUES (2, NULL, NULL, NULL)" & vbCrLf})}
+            ({"sql", "", "", "", "INSERT INTO `my items` (id, name, price, born) VALUES (1, 'Apple, ""red""', 1.50, '2024-01-15 00:00:00')" & vbCrLf & "INSERT INTO `my items` (id, name, price, born) VALUES (2, NULL, NULL, NULL)" & vbCrLf})}
             Dim response = browser.Send("DbAdmin/ExportTable.aspx" & q, New FormUrlEncodedContent(New Dictionary(Of String, String) From {
                 {"hdnTable", "my items"}, {"hdnConnectionId", connectionId}, {"hdnExportMode", v(0)}, {"hdnCvsTop", v(1)}, {"hdnCvsFieldTerm", v(2)}, {"hdnCvsLineTerm", v(3)}}))
             Dim text = response.Content.ReadAsStringAsync().Result
@@ -67,6 +68,16 @@ Public Class DataTests
         Assert.EndsWith(";11|kiwi|NULL|NULL;20|fig|3.50|2020-05-05", Rows())
         Assert.Equal("", Upload("c.xml", "<data><row><id>30</id><name>a &amp; b</name><born>2022-02-02</born></row></data>", "chkTruncate", "1", "selMaxErrors", "10"))
         Assert.Equal("30|a & b|NULL|2022-02-02", Rows())
+        ' Elements named in another case than the columns, and one that names no column.
+        Assert.Equal("", Upload("e.xml", "<data><row><ID>40</ID><colour>red</colour><NAME>e</NAME></row></data>", "chkTruncate", "1", "selMaxErrors", "10"))
+        Assert.Equal("40|e|NULL|NULL", Rows())
+    End Sub
+
+    <Fact>
+    Public Sub ExcelUploadLeavesNoEmptyFileInTheTempFolder()
+        Dim before = Directory.GetFiles(Path.GetTempPath(), "tmp*.tmp").Length
+        Upload("f.xls", "x", "chkTop", "1", "selMaxErrors", "10")
+        Assert.Equal(before, Directory.GetFiles(Path.GetTempPath(), "tmp*.tmp").Length)
     End Sub
 
     <Fact>
