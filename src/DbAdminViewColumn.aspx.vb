@@ -164,15 +164,18 @@ Public Class DbAdminViewColumn
 				" AND COLUMN_NAME = '" & oDbManager.PadQuotes(sColumnName) & "'"
 		End If
 		dr.SetCommonDataReader(sSql, sConnectionString, iConnectionType)
-		While dr.Read()
-			sDataType = dr.GetValue(dr.GetOrdinal("DATA_TYPE"))
-			bAllowDBNull = (dr.GetValue(dr.GetOrdinal("IS_NULLABLE")) = "YES")
-			sColumnSize = dr.GetValue(dr.GetOrdinal("CHARACTER_MAXIMUM_LENGTH"))
-			sDefaultValue = dr.GetValue(dr.GetOrdinal("COLUMN_DEFAULT"))
-			sPrecision = dr.GetValue(dr.GetOrdinal("NUMERIC_PRECISION"))
-			sScale = dr.GetValue(dr.GetOrdinal("NUMERIC_SCALE"))
-		End While
-		dr.Close()
+		Try
+			While dr.Read()
+				sDataType = dr.GetValue(dr.GetOrdinal("DATA_TYPE"))
+				bAllowDBNull = (dr.GetValue(dr.GetOrdinal("IS_NULLABLE")) = "YES")
+				sColumnSize = dr.GetValue(dr.GetOrdinal("CHARACTER_MAXIMUM_LENGTH"))
+				sDefaultValue = dr.GetValue(dr.GetOrdinal("COLUMN_DEFAULT"))
+				sPrecision = dr.GetValue(dr.GetOrdinal("NUMERIC_PRECISION"))
+				sScale = dr.GetValue(dr.GetOrdinal("NUMERIC_SCALE"))
+			End While
+		Finally
+			dr.Close()
+		End Try
 
 		' get basic information
 		sSql = "select * from " & oDbManager.PadColumnName(sTableName, sDbName, True) & " where 0=1"
