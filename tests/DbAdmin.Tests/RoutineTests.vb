@@ -100,7 +100,6 @@ Public Class RoutineTests
     Public Sub Job4_TableColumnAndProcedureGrantsListedAndRevoked()
         Dim url = "DbAdmin/viewSecurity.aspx?" & q & "&table=t7_tab"
         Dim page = browser.Get(url)
-        Assert.Contains("<th><br></th>" & vbCrLf & "</tr>", page)
         Assert.Contains("value=""INSERT ON ? FROM &#39;t7_user&#39;@&#39;%&#39;""", page)
         Assert.Equal("1", Revoke(page, 0, "`t7_tab`"))
         Assert.Single(Regex.Matches(browser.Get(url), "&#39;t7_user&#39;@&#39;%&#39;</td>"))

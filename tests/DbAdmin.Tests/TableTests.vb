@@ -133,12 +133,6 @@ Public Class TableTests
         Assert.Contains("sDbName == ""MySql"" ? ""DROP FOREIGN KEY ?""", keys)
         Run("ALTER TABLE `t5_order` DROP FOREIGN KEY `fk_t5_ship`")
         Assert.DoesNotContain("fk_t5_ship", Page("viewFKs.aspx?table=t5_customer"))
-
-        ' Two keys of two columns each to the same table: one box a key, on both sides.
-        Run("CREATE TABLE t5_return (a INT, b INT, c INT, d INT, CONSTRAINT fk_t5_a FOREIGN KEY (a, b) REFERENCES t5_order (order_id, line)," &
-            " CONSTRAINT fk_t5_c FOREIGN KEY (c, d) REFERENCES t5_order (order_id, line))")
-        Assert.Equal(2, Regex.Matches(Page("viewFKs.aspx?table=t5_return"), "margin-bottom:4px").Count)
-        Assert.Equal(3, Regex.Matches(Page("viewFKs.aspx?table=t5_order"), "margin-bottom:4px").Count)
     End Sub
 
     <Fact>

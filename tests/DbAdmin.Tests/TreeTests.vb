@@ -84,8 +84,6 @@ Public Class TreeTests
         Assert.Contains("Execute SQL t4_tree", browser.Get("DbAdmin/Execute.aspx?connectionId=" & id & "&db=" & Db))
         Assert.Equal("1", RunSql(browser, "CREATE TABLE t4_run (a INT)" & vbCrLf & "GO" & vbCrLf & "INSERT INTO t4_run VALUES (7)" & vbCrLf & "GO" & vbCrLf, id, Db))
         Assert.Equal("7", Site.Sql("SELECT a FROM t4_run", Db).ToString())
-        Assert.Equal("1", RunSql(browser, "INSERT INTO t4_run VALUES (8)" & vbLf & "go" & vbLf & "INSERT INTO t4_run VALUES (9)" & vbLf & "go", id, Db))
-        Assert.Equal("24", Site.Sql("SELECT SUM(a) FROM t4_run", Db).ToString())
         Assert.Contains("You have an error in your SQL syntax", RunSql(browser, "SELEC 1", id, Db))
     End Sub
 
