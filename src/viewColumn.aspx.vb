@@ -30,8 +30,6 @@ Public Class viewColumn
 			sSort = Request.QueryString("sort")
 		End If
 
-		Dim oDbManager As New DbManager(Application)
-
 		Dim sCol As String = QuoteName(sColumnName)
 		Dim sSql As String = "select " & sCol & " AS Name, count(*) AS DCount" & _
 		   " from " & QuoteName(sTableName) & _

@@ -38,13 +38,11 @@ Public Class viewTable
         ' Get Table content
         Dim myDbManager As New DbManager(Application)
         ' Does table have catalog.schema.name format
-        Dim sSqlTable As String = sTableName
         sTableName = myDbManager.PadColumnName(sTableName, sDbName, False)
         If sDbName = "ORA" And sTableName.IndexOf(".") = -1 Then
             sTableName = sDatabaseName & "." & sTableName
-            sSqlTable = sDatabaseName & "." & sSqlTable
         End If
-        sSqlTable = QuoteName(sSqlTable)
+        Dim sSqlTable As String = QuoteName(sTableName)
 
 
         ' generate DataTable which has only Name, DCount, DMin,DMax
