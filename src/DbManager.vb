@@ -452,7 +452,7 @@ Public Class DbManager
     End Function
 
     Function GetDataRowCollection(ByVal sSql As String, ByVal sConnectionString As String, ByVal iConnectionType As Integer) As DataRowCollection
-        Dim oDataTable As DataRowCollection
+        Dim oRows As DataRowCollection
         Dim sProvider As String
         Dim oDataReader1 As SqlDataReader
         Dim oDataReader2 As Odbc.OdbcDataReader
@@ -461,22 +461,22 @@ Public Class DbManager
         sProvider = GetProvider(iConnectionType)
         If sProvider = "SQL" Then
             oDataReader1 = GetSqlDataReader(sSql, sConnectionString)
-            oDataTable = oDataReader1.GetSchemaTable.Rows
+            oRows = oDataReader1.GetSchemaTable.Rows
             oDataReader1.Close()
         ElseIf sProvider = "ODBC" Then
             oDataReader2 = GetOdbcDataReader(sSql, sConnectionString)
-            oDataTable = oDataReader2.GetSchemaTable.Rows
+            oRows = oDataReader2.GetSchemaTable.Rows
             oDataReader2.Close()
         Else
             oDataReader3 = GetOleDbDataReader(sSql, sConnectionString)
-            oDataTable = oDataReader3.GetSchemaTable.Rows
+            oRows = oDataReader3.GetSchemaTable.Rows
             oDataReader3.Close()
         End If
-        CloseConnecton()
-        Return oDataTable
+        CloseConnection()
+        Return oRows
     End Function
 
-    Private Sub CloseConnecton()
+    Private Sub CloseConnection()
         If Not bKeyInfo Then
             Exit Sub
         End If
@@ -495,7 +495,7 @@ Public Class DbManager
         End If
     End Sub
 
-    Private Function GetHashtableFormList(ByVal sList As String) As Hashtable
+    Private Function GetHashtableFromList(ByVal sList As String) As Hashtable
         Dim i As Integer
         Dim slValues() As String
         Dim oHt As New Hashtable
@@ -514,12 +514,12 @@ Public Class DbManager
         Return oHt
     End Function
 
-    Function GetSelectFromColumns(ByVal sSql As String, ByRef selectedItem As String, ByVal sConnectionString As String, ByVal sExcudedColumnNames As String, ByVal iConnectionType As Integer) As String
+    Function GetSelectFromColumns(ByVal sSql As String, ByRef selectedItem As String, ByVal sConnectionString As String, ByVal sExcludedColumnNames As String, ByVal iConnectionType As Integer) As String
         Dim i As Integer
         Dim sSelected As String = ""
         Dim sValue As String
         Dim sOption As String
-        Dim oDataTable As DataRowCollection
+        Dim oRows As DataRowCollection
         Dim sColumnName As String
         Dim sTypeName As String
         Dim oEntry As DictionaryEntry
@@ -528,7 +528,7 @@ Public Class DbManager
         Dim oSorted As SortedList
         Dim oSb As StringBuilder
 
-        oHt = GetHashtableFormList(sExcudedColumnNames)
+        oHt = GetHashtableFromList(sExcludedColumnNames)
         If InStr(1, UCase(sSql), "WHERE ") <> 0 Then
             sSql = Replace(sSql, "WHERE ", "WHERE 1=0 AND ", , , CompareMethod.Text)
         ElseIf InStr(1, UCase(sSql), "GROUP BY") <> 0 Then
@@ -538,15 +538,15 @@ Public Class DbManager
         End If
 
         Try
-            oDataTable = GetDataRowCollection(sSql, sConnectionString, iConnectionType)
+            oRows = GetDataRowCollection(sSql, sConnectionString, iConnectionType)
         Catch oEx As Exception
             Return "<OPTION>" & HttpUtility.HtmlEncode(Err.Description)
         End Try
 
         oSorted = New SortedList
-        For i = 0 To oDataTable.Count - 1
-            sColumnName = CStr(oDataTable(i)("ColumnName"))
-            sTypeName = GetDataType(CStr(oDataTable(i)("DATATYPE").FullName))
+        For i = 0 To oRows.Count - 1
+            sColumnName = CStr(oRows(i)("ColumnName"))
+            sTypeName = GetDataType(CStr(oRows(i)("DATATYPE").FullName))
             sColor = GetDataTypeColor(sTypeName)
             If Not oHt.ContainsKey(sColumnName) Then
                 If sColor <> "" Then
@@ -791,7 +791,7 @@ Public Class DbManager
 
     End Function
 
-    Function GetTablesSelect(ByVal sConnectionString As String, ByRef selectedItem As String, ByVal sDbName As String, ByVal iConnectionType As Integer, ByVal sSchemaName As String, Optional ByVal sExcudedNames As String = "") As String
+    Function GetTablesSelect(ByVal sConnectionString As String, ByRef selectedItem As String, ByVal sDbName As String, ByVal iConnectionType As Integer, ByVal sSchemaName As String, Optional ByVal sExcludedNames As String = "") As String
         Dim l As Long
         Dim sSelected As String = ""
         Dim sValue As String
@@ -805,7 +805,7 @@ Public Class DbManager
         Dim oSb As StringBuilder
         Dim oEntry As DictionaryEntry
 
-        oHt = GetHashtableFormList(sExcudedNames)
+        oHt = GetHashtableFromList(sExcludedNames)
         Try
             oTable = GetSchemaTable(sConnectionString, iConnectionType)
         Catch oEx As Exception
@@ -917,16 +917,16 @@ Public Class DbManager
 
     Function GetColumnList(ByVal sTable As String, ByVal sConnectionString As String, ByVal iConnectionType As Integer) As Hashtable
         Dim oHt As New Hashtable
-        Dim oDataTable As DataRowCollection
+        Dim oRows As DataRowCollection
         Dim sColumnName As String
         Dim sSql As String
         Dim i As Integer
 
         sSql = "select * from " & sTable & " where 0=1"
-        oDataTable = GetDataRowCollection(sSql, sConnectionString, iConnectionType)
+        oRows = GetDataRowCollection(sSql, sConnectionString, iConnectionType)
 
-        For i = 0 To oDataTable.Count - 1
-            sColumnName = CStr(oDataTable(i)("ColumnName"))
+        For i = 0 To oRows.Count - 1
+            sColumnName = CStr(oRows(i)("ColumnName"))
             oHt.Add(UCase(sColumnName), True)
         Next
 
@@ -935,7 +935,7 @@ Public Class DbManager
 
     Function GetColumnSchemaList(ByVal sSql As String, ByVal sConnectionString As String, ByVal iConnectionType As String, ByVal sDbName As String) As Hashtable
         Dim oHt As New Hashtable
-        Dim oDataTable As DataRowCollection = GetDataRowCollection(sSql, sConnectionString, iConnectionType)
+        Dim oRows As DataRowCollection = GetDataRowCollection(sSql, sConnectionString, iConnectionType)
         Dim i As Integer
         Dim sColumnName As String
         Dim iSize As Integer
@@ -951,12 +951,12 @@ Public Class DbManager
 
         sProvider = GetProvider(iConnectionType)
         If sProvider = "SQL" Then
-            For i = 0 To oDataTable.Count - 1
-                sColumnName = CStr(oDataTable(i)("ColumnName") & "")
-                iSize = CInt(oDataTable(i)("ColumnSize"))
-                iNumericPrecision = CInt(oDataTable(i)("NumericPrecision"))
-                iNumericScale = CInt(oDataTable(i)("NumericScale"))
-                oProviderType = CInt(oDataTable(i)("ProviderType"))
+            For i = 0 To oRows.Count - 1
+                sColumnName = CStr(oRows(i)("ColumnName") & "")
+                iSize = CInt(oRows(i)("ColumnSize"))
+                iNumericPrecision = CInt(oRows(i)("NumericPrecision"))
+                iNumericScale = CInt(oRows(i)("NumericScale"))
+                oProviderType = CInt(oRows(i)("ProviderType"))
                 If oProviderType = SqlDbType.Decimal Then
                     sSqlType = oProviderType.ToString & "(" & iNumericPrecision & "," & iNumericScale & ")"
                 ElseIf oProviderType = SqlDbType.Char Or oProviderType = SqlDbType.NVarChar Or oProviderType = SqlDbType.VarChar Then
@@ -967,12 +967,12 @@ Public Class DbManager
                 oHt.Add(sColumnName, FixDataTypeName(sSqlType, sDbName))
             Next
         ElseIf sProvider = "ODBC" Then
-            For i = 0 To oDataTable.Count - 1
-                sColumnName = CStr(oDataTable(i)("ColumnName") & "")
-                iSize = CInt(oDataTable(i)("ColumnSize"))
-                iNumericPrecision = CInt(oDataTable(i)("NumericPrecision"))
-                iNumericScale = CInt(oDataTable(i)("NumericScale"))
-                oProviderTypeOdbc = CInt(oDataTable(i)("ProviderType"))
+            For i = 0 To oRows.Count - 1
+                sColumnName = CStr(oRows(i)("ColumnName") & "")
+                iSize = CInt(oRows(i)("ColumnSize"))
+                iNumericPrecision = CInt(oRows(i)("NumericPrecision"))
+                iNumericScale = CInt(oRows(i)("NumericScale"))
+                oProviderTypeOdbc = CInt(oRows(i)("ProviderType"))
                 If oProviderTypeOdbc = Odbc.OdbcType.Decimal Or oProviderTypeOdbc = Odbc.OdbcType.Numeric Then
                     sOdbcType = oProviderTypeOdbc.ToString & "(" & iNumericPrecision & "," & iNumericScale & ")"
                 ElseIf oProviderTypeOdbc = Odbc.OdbcType.Char Or oProviderTypeOdbc = Odbc.OdbcType.VarChar Then
@@ -985,12 +985,12 @@ Public Class DbManager
                 oHt.Add(sColumnName, FixDataTypeName(sOdbcType, sDbName))
             Next
         Else
-            For i = 0 To oDataTable.Count - 1
-                sColumnName = CStr(oDataTable(i)("ColumnName") & "")
-                iSize = CInt(oDataTable(i)("ColumnSize"))
-                iNumericPrecision = CInt(oDataTable(i)("NumericPrecision"))
-                iNumericScale = CInt(oDataTable(i)("NumericScale"))
-                oProviderTypeOleDb = CInt(oDataTable(i)("ProviderType"))
+            For i = 0 To oRows.Count - 1
+                sColumnName = CStr(oRows(i)("ColumnName") & "")
+                iSize = CInt(oRows(i)("ColumnSize"))
+                iNumericPrecision = CInt(oRows(i)("NumericPrecision"))
+                iNumericScale = CInt(oRows(i)("NumericScale"))
+                oProviderTypeOleDb = CInt(oRows(i)("ProviderType"))
                 If oProviderTypeOleDb = OleDbType.Decimal Or oProviderTypeOleDb = OleDbType.Numeric Then
                     sOleDbType = oProviderTypeOleDb.ToString & "(" & iNumericPrecision & "," & iNumericScale & ")"
                 ElseIf oProviderTypeOleDb = OleDbType.Currency Then
@@ -1030,18 +1030,16 @@ Public Class DbManager
     End Function
 
     Function GetColumnDataType(ByVal sSql As String, ByVal sColumnName As String, ByVal sConnectionString As String, ByVal iConnectionType As Integer) As String
-        Dim oDataTable As DataRowCollection
+        Dim oRows As DataRowCollection
         Dim sColName As String
-        Dim sSql2 As String
         Dim sType As String = ""
         Dim i As Integer
 
-        sSql2 = "select * from (" & sSql & ") x where 0=1"
-        oDataTable = GetDataRowCollection(sSql, sConnectionString, iConnectionType)
-        For i = 0 To oDataTable.Count - 1
-            sColName = CStr(oDataTable(i)("ColumnName"))
+        oRows = GetDataRowCollection(sSql, sConnectionString, iConnectionType)
+        For i = 0 To oRows.Count - 1
+            sColName = CStr(oRows(i)("ColumnName"))
             If LCase(Trim(sColumnName)) = LCase(Trim(sColName)) Then
-                sType = CStr(oDataTable(i)("DATATYPE").FullName)
+                sType = CStr(oRows(i)("DATATYPE").FullName)
                 Exit For
             End If
         Next

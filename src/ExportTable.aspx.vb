@@ -94,8 +94,8 @@ Public Class ExportTable
                 If Not ht(iColumn) = "System.Byte[]" Then
                     sValue = dataReader.GetValue(iColumn) & ""
                 Else
-                    If Not IsDBNull(dataReader.GetValue2(iColumn)) Then
-                        Dim bytes As Byte() = dataReader.GetValue2(iColumn)
+                    If Not IsDBNull(dataReader.GetRawValue(iColumn)) Then
+                        Dim bytes As Byte() = dataReader.GetRawValue(iColumn)
                         sValue = GetHexString(bytes)
                     Else
                         sValue = ""
@@ -123,7 +123,7 @@ Public Class ExportTable
                     Response.Write(PadCsvValue(sValue))
                 ElseIf sExportMode = "sql" Then
                     If stValues <> "" Then stValues &= ", "
-                    stValues &= GetValueString(dataReader.GetValue2(iColumn))
+                    stValues &= GetValueString(dataReader.GetRawValue(iColumn))
                 End If
             Next
 

@@ -236,7 +236,7 @@ Public Class GenericDataReader
     ''' <summary>
     ''' Gives the raw provider value, including DBNull; GetValue gives display text instead.
     ''' </summary>
-    Public Function GetValue2 (ByVal i As Integer) As Object
+    Public Function GetRawValue (ByVal i As Integer) As Object
 
         Select Case _sProvider
             

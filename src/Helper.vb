@@ -111,11 +111,11 @@ Public Class Helper
 
     End Sub
 
-    Public Function PadQuotes(ByVal bodyString As String) As String
-        If bodyString = "" Then
+    Public Function PadQuotes(ByVal sValue As String) As String
+        If sValue = "" Then
             Return ""
         End If
-        Return (bodyString & "").Replace("'", "''")
+        Return (sValue & "").Replace("'", "''")
     End Function
 
     Public Function GetSelect(ByVal sSql As String, ByRef selectedItem As String) As String
@@ -281,17 +281,17 @@ Public Class Helper
         Dim bMultipleValue As Boolean
         Dim oDT As DataTable = GetTable(sSql)
         bMultipleValue = oDT.Columns.Count > 1
-        Dim oValue As String
-        Dim code As String
+        Dim sText As String
+        Dim sValue As String
         Dim i As Integer
         For i = 0 To oDT.Rows.Count - 1
-            code = oDT.Rows(i)(0).ToString
+            sValue = oDT.Rows(i)(0).ToString
             If bMultipleValue Then
-                oValue = oDT.Rows(i)(1).ToString
+                sText = oDT.Rows(i)(1).ToString
             Else
-                oValue = code
+                sText = sValue
             End If
-            oSelect.Items.Add(New ListItem(oValue, code))
+            oSelect.Items.Add(New ListItem(sText, sValue))
         Next
     End Sub
 
@@ -299,17 +299,17 @@ Public Class Helper
         Dim bMultipleValue As Boolean
         Dim oDT As DataTable = GetTable(sSql)
         bMultipleValue = oDT.Columns.Count > 1
-        Dim oValue As String
-        Dim code As String
+        Dim sText As String
+        Dim sValue As String
         Dim i As Integer
         For i = 0 To oDT.Rows.Count - 1
-            code = oDT.Rows(i)(0).ToString
+            sValue = oDT.Rows(i)(0).ToString
             If bMultipleValue Then
-                oValue = oDT.Rows(i)(1).ToString
+                sText = oDT.Rows(i)(1).ToString
             Else
-                oValue = code
+                sText = sValue
             End If
-            oSelect.Items.Add(New ListItem(oValue, code))
+            oSelect.Items.Add(New ListItem(sText, sValue))
         Next
         If sSelected <> "" Then
             Try
@@ -334,7 +334,7 @@ Public Class Helper
     Public Function GetTablesSelect(ByVal sConnectionString As String, ByRef selectedItem As String) As String
         Dim oSchemaTable As DataTable
         Dim oSB As New System.Text.StringBuilder
-        Dim oSchemaName As String
+        Dim sSchemaName As String
         Dim sTableName As String
         Dim sValue As String
         Dim sSelected As String = ""
@@ -346,12 +346,12 @@ Public Class Helper
         End Try
         Dim i As Long
         For i = 0 To oSchemaTable.Rows.Count - 1
-            oSchemaName = oSchemaTable.Rows(i)("TABLE_SCHEMA") & ""
+            sSchemaName = oSchemaTable.Rows(i)("TABLE_SCHEMA") & ""
             sTableName = oSchemaTable.Rows(i)("TABLE_NAME") & ""
-            If oSchemaName = "" Or oSchemaName = "dbo" Then
+            If sSchemaName = "" Or sSchemaName = "dbo" Then
                 sValue = sTableName
             Else
-                sValue = oSchemaName & "." & sTableName
+                sValue = sSchemaName & "." & sTableName
             End If
             If Trim(sValue) = Trim(selectedItem) Then
                 sSelected = " SELECTED "
@@ -367,18 +367,17 @@ Public Class Helper
     End Function
 
     Public Function GetColumnDataType(ByVal sSql As String, ByVal sColumnName As String, ByVal sConnectionString As String) As String
-        Dim sEmptySql As String = "select * from (" & sSql & ") x where 0=1"
         Dim oReader As OleDbDataReader
         oReader = GetDataReader(sSql, sConnectionString)
         Dim oRows As DataRowCollection
         oRows = oReader.GetSchemaTable.Rows
         Dim sResult As String
         Dim i As Integer
-        Dim oValue As String
+        Dim sColName As String
         sResult = ""
         For i = 0 To oRows.Count - 1
-            oValue = oRows(i)("ColumnName")
-            If LCase(Trim(sColumnName)) = LCase(Trim(oValue)) Then
+            sColName = oRows(i)("ColumnName")
+            If LCase(Trim(sColumnName)) = LCase(Trim(sColName)) Then
                 sResult = oRows(i)("DATATYPE").FullName
                 Exit For
             End If

@@ -33,12 +33,12 @@ Public Class RpBase
     End Function
 
 
-    Public Sub RestoreSession(Optional ByVal bRedirectOnFailre As Boolean = False, Optional ByVal bCanBePublic As Boolean = False)
+    Public Sub RestoreSession(Optional ByVal bRedirectOnFailure As Boolean = False, Optional ByVal bCanBePublic As Boolean = False)
         Response.Expires = 0
         If Trim(Session("UserId")) <> "" Then
             Exit Sub
         End If
-        If bRedirectOnFailre Then
+        If bRedirectOnFailure Then
             Response.Redirect("../login.aspx?redirect=" & Request.ServerVariables("SCRIPT_NAME"))
         End If
     End Sub

@@ -239,16 +239,16 @@ Public Class SendEmail
             ' only attach something if we dont have to 'download'
 
             'Add the attachment
-            Dim ct2 As ContentType = New ContentType
-            ct2.MediaType = MediaTypeNames.Text.Html
+            Dim ct As ContentType = New ContentType
+            ct.MediaType = MediaTypeNames.Text.Html
 
             'This Rename is for an invalid end of file issue with Thunderbird
             'Thunderbird wants extension and name the same eg. donutreport.htm
             'Or as a second option dont include .htm in the report name as this file is renamed from the download anyway
 
-            Dim data2 = Attachment.CreateAttachmentFromString(sFileContents, ct2)
-            data2.Name = sReportName & ".htm"
-            eMessage.Attachments.Add(data2)
+            Dim data = Attachment.CreateAttachmentFromString(sFileContents, ct)
+            data.Name = sReportName & ".htm"
+            eMessage.Attachments.Add(data)
 
         ElseIf Not sFilePath = "" Then
 

@@ -26,18 +26,18 @@ Public Class TempFile
         End If
 
         'the .tmp file seems to be different everytime, but this lot  always works better
-        Dim fi2 As System.IO.FileInfo
+        Dim fi As System.IO.FileInfo
         Dim sFile As String
         ' Each call to Path.GetTempFileName creates an empty file in the system temp folder. Only
         ' its name is reused here, so that file is deleted at once.
         For n = 1 To 10
             sFile = System.IO.Path.GetTempFileName
-            fi2 = New System.IO.FileInfo(sFile)
-            fi2.Delete()
+            fi = New System.IO.FileInfo(sFile)
+            fi.Delete()
 
             ' A file named tmpAB12.tmp becomes tmpAB12 plus "." and sExt inside our folder.
             ' Replace removes every ".tmp" in the name.
-            sFile = sOutputPath & "\" & Replace(fi2.Name, ".tmp", "") & "." & sExt
+            sFile = sOutputPath & "\" & Replace(fi.Name, ".tmp", "") & "." & sExt
 
             If Not File.Exists(sFile) Then
                 ' Only the name is returned; the file itself is not created.

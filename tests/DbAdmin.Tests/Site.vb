@@ -16,7 +16,7 @@ Public Class Site
         _client = New HttpClient(New HttpClientHandler With {.CookieContainer = Cookies, .AllowAutoRedirect = True})
         _client.Timeout = TimeSpan.FromMinutes(3)
         If user IsNot Nothing Then
-            Dim page = Post("login.aspx", "txtUserName", user, "txtPassword", password, "btnLogin", "Login")
+            Post("login.aspx", "txtUserName", user, "txtPassword", password, "btnLogin", "Login")
             Assert.EndsWith("DbAdmin/design.aspx", LastUrl)
         End If
     End Sub
