@@ -105,10 +105,6 @@ Public Class role
 
 	Private Function GetRoleString(ByVal iRoleId As String, ByVal iSelectedRoleId As String, ByVal sRoleName As String)
 		Dim sbControl As New StringBuilder
-		Dim sDisabled As String
-		If iRoleId = "0" Then
-			sDisabled = " disabled "
-		End If
 
 		If iRoleId = iSelectedRoleId Then
 			sbControl.Append("<input input type=checkbox name=chkDelete value='" + iRoleId + "' checked >")
@@ -153,7 +149,6 @@ Public Class role
 		sSql = "SELECT RoleName FROM Role Where RoleId = " & Me.iRoleId
 
 		Dim objMyHelper As New Helper(Me.Application)
-		Dim objEncoder As New Encoder()
 		Dim objDataReader As OleDb.OleDbDataReader
 
 		objDataReader = objMyHelper.GetDataReader(sSql)

@@ -290,8 +290,8 @@ Public Class connections
     Public Function GetSchemaSelect() As String
         If sConnectionString = "" Then Return ""
 
-        Dim helper As New DbManager(Application)
-        Return helper.GetSchemaSelect(sConnectionString, sSchemaName, sDBName, iConnectionType)
+        Dim dbManager As New DbManager(Application)
+        Return dbManager.GetSchemaSelect(sConnectionString, sSchemaName, sDBName, iConnectionType)
     End Function
 
 

@@ -49,20 +49,20 @@ Public Class forgotPassword
 	End Sub
 
 	Private Sub EmailMessage(ByVal sTitle As String, ByVal sFromEmail As String, ByVal sToEmail As String, ByVal sBody As String)
-		Dim dh As New SendEmail()
-		dh.sSmtpServer = System.Configuration.ConfigurationManager.AppSettings("SmtpServer")
-		dh.sPortNumber = System.Configuration.ConfigurationManager.AppSettings("EmailPortNumber")
-		dh.sUser = System.Configuration.ConfigurationManager.AppSettings("EmailUser")
-		dh.sPassword = Decrypt(System.Configuration.ConfigurationManager.AppSettings("EmailPassword"))
-		dh.bEnableSsl = (System.Configuration.ConfigurationManager.AppSettings("EmailSSL") = "True")
-		dh.bPickupDirectory = (System.Configuration.ConfigurationManager.AppSettings("PickupDirectory") = "True")
-		dh.sPickupDir = System.Configuration.ConfigurationManager.AppSettings("SmtpPickupDir")
-		sMsg = dh.EmailMessage(sTitle, sFromEmail, sToEmail, sBody)
+		Dim oEmail As New SendEmail()
+		oEmail.sSmtpServer = System.Configuration.ConfigurationManager.AppSettings("SmtpServer")
+		oEmail.sPortNumber = System.Configuration.ConfigurationManager.AppSettings("EmailPortNumber")
+		oEmail.sUser = System.Configuration.ConfigurationManager.AppSettings("EmailUser")
+		oEmail.sPassword = Decrypt(System.Configuration.ConfigurationManager.AppSettings("EmailPassword"))
+		oEmail.bEnableSsl = (System.Configuration.ConfigurationManager.AppSettings("EmailSSL") = "True")
+		oEmail.bPickupDirectory = (System.Configuration.ConfigurationManager.AppSettings("PickupDirectory") = "True")
+		oEmail.sPickupDir = System.Configuration.ConfigurationManager.AppSettings("SmtpPickupDir")
+		sMsg = oEmail.EmailMessage(sTitle, sFromEmail, sToEmail, sBody)
 	End Sub
 
-	Private Function Decrypt(ByVal sMsg As String) As String
-		If Trim(sMsg) = "" Then Return ""
+	Private Function Decrypt(ByVal sValue As String) As String
+		If Trim(sValue) = "" Then Return ""
 		Dim cEncoder As Encoder = New Encoder
-		Return cEncoder.Decrypt(sMsg)
+		Return cEncoder.Decrypt(sValue)
 	End Function
 End Class

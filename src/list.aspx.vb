@@ -61,15 +61,15 @@ Public Class list
         Dim sName As String
         Dim sLink As String
         Dim bChildren As Boolean
-        Dim sChildren As XmlNodeList
+        Dim oChildren As XmlNodeList
         Dim i As Long
         Dim sStyle As String
 
         sName = GetXmlNodeText(oNode, "name")
         sLink = GetXmlNodeText(oNode, "link")
 
-        sChildren = oNode.SelectNodes("children/item")
-        bChildren = CBool(sChildren.Count > 0)
+        oChildren = oNode.SelectNodes("children/item")
+        bChildren = oChildren.Count > 0
 
         iItem = iItem + 1
 
@@ -90,19 +90,19 @@ Public Class list
 
         If bChildren Then
             sb.Append("<div style='display:none; margin-left:15px' id='div" & iItem & "'>" & vbNewLine)
-            For i = 0 To sChildren.Count - 1
-                SetItemText(sChildren(CInt(i)), sb)
+            For i = 0 To oChildren.Count - 1
+                SetItemText(oChildren(CInt(i)), sb)
             Next i
             sb.Append("</div>" & vbNewLine)
         End If
     End Sub
 
    
-    Private Function GetXmlNodeText(ByRef oDoc As System.Xml.XmlElement, ByVal sXPath As String) As String
+    Private Function GetXmlNodeText(ByRef oElement As System.Xml.XmlElement, ByVal sXPath As String) As String
         Dim oNode As System.Xml.XmlNode
 
-        oNode = oDoc.SelectSingleNode(sXPath)
-        If Not (oNode Is Nothing) And Not (IsNothing(oNode)) Then
+        oNode = oElement.SelectSingleNode(sXPath)
+        If Not oNode Is Nothing Then
             Return oNode.InnerText
         Else
             Return ""

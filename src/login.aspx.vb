@@ -93,7 +93,7 @@ Public Class login
         'Read database creation file, break into sql statement, and run against database.
         Dim sFile As String
         Dim e As Exception
-        Dim sReader As IO.StreamReader
+        Dim oReader As IO.StreamReader
         Dim sLine As String
         Dim sCmd As String
 
@@ -103,8 +103,8 @@ Public Class login
             Response.End()
         End If
 
-        sReader = New IO.StreamReader(sFile)
-        sLine = sReader.ReadLine()
+        oReader = New IO.StreamReader(sFile)
+        sLine = oReader.ReadLine()
         sCmd = ""
         Dim oHelper As New Helper(Application)
         While Not (sLine Is Nothing)
@@ -121,12 +121,12 @@ Public Class login
             Else
                 sCmd = sCmd & sLine & vbCrLf
             End If
-            sLine = sReader.ReadLine()
+            sLine = oReader.ReadLine()
             ' The end of the file closes a last batch that no go line follows.
             If sLine Is Nothing AndAlso sCmd <> "" Then sLine = "go"
         End While
 
-        sReader.Close()
+        oReader.Close()
     End Sub
 
     Private Function Login(ByVal sUserName As String, ByVal sPassword As String, Optional ByVal bAdminOnly As Boolean = False, Optional ByVal bShowMsg As Boolean = True) As Boolean
@@ -177,8 +177,6 @@ Public Class login
 
 
     Private Sub LoginWithDr(ByRef dr As System.Data.OleDb.OleDbDataReader, Optional ByVal bResetNtUser As Boolean = True, Optional ByVal bPasswordExpirationWarn As Boolean = False)
-        Dim oEnc As New Encoder
-
         Session("Password") = (dr.GetValue(dr.GetOrdinal("Password")) & "")
         Session("UserId") = dr.GetValue(dr.GetOrdinal("UserId")) & ""
         Session("UserName") = dr.GetValue(dr.GetOrdinal("UserName")) & ""

@@ -1,4 +1,4 @@
-' Issue 3: the admin menu, connections (with their test), app users and roles.
+' The admin menu, connections (with their test), app users and roles.
 Public Class AdminTests
 
     Private Shared Function Count(ByVal table As String, ByVal where As String) As String
@@ -12,9 +12,9 @@ Public Class AdminTests
 
     <Fact>
     Public Sub ConnectionIsAddedStoredEncryptedUpdatedGrantedAndDeleted()
-        Dim db = Site.NewDatabase("t3_sample")
-        Site.Sql("CREATE TABLE t3_table (id int)", db)
-        Dim name = "t3_conn" & Environment.TickCount Mod 100000
+        Dim db = Site.NewDatabase("admin_sample")
+        Site.Sql("CREATE TABLE admin_table (id int)", db)
+        Dim name = "admin_conn" & Environment.TickCount Mod 100000
         Dim cs = Site.Odbc & ";Database=" & db
         Dim roleId = NewRole(name)
         Dim userId = Site.AddAppUser(name)
@@ -46,7 +46,7 @@ Public Class AdminTests
 
     <Fact>
     Public Sub ConnectionTestAnswersOneOrTheDriverError()
-        Dim cs = Site.Odbc & ";Database=" & Site.NewDatabase("t3_test")
+        Dim cs = Site.Odbc & ";Database=" & Site.NewDatabase("admin_test")
         Dim admin As New Site("admin", "admin")
         Assert.Contains("<textarea name=txtError>1</textarea>",
                         admin.Post("admin/connectiontest.aspx", "hdnConnectionString", cs, "hdnConnectionType", "4"))
@@ -56,7 +56,7 @@ Public Class AdminTests
 
     <Fact>
     Public Sub UserIsAddedLogsInIsUpdatedAndDeleted_DuplicateNameRefused()
-        Dim name = "t3_user" & Environment.TickCount Mod 100000
+        Dim name = "admin_user" & Environment.TickCount Mod 100000
         Dim roleId = NewRole(name)
         Dim admin As New Site("admin", "admin")
 
@@ -86,7 +86,7 @@ Public Class AdminTests
 
     <Fact>
     Public Sub RoleIsAddedWithMembers_DuplicateNameAndDeletingItWithUsersRefused()
-        Dim name = "t3_role" & Environment.TickCount Mod 100000
+        Dim name = "admin_role" & Environment.TickCount Mod 100000
         Dim userId = Site.AddAppUser(name)
         Dim admin As New Site("admin", "admin")
 
@@ -109,7 +109,7 @@ Public Class AdminTests
 
     <Fact>
     Public Sub AdminPagesSendNonAdminToDesign_MenuListsThemForAdmin()
-        Dim name = "t3_plain" & Environment.TickCount Mod 100000
+        Dim name = "admin_plain" & Environment.TickCount Mod 100000
         Dim userId = Site.AddAppUser(name)
         Dim plain As New Site(name, "admin")
         For Each page In {"connections", "user", "role"}

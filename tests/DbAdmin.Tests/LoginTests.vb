@@ -1,6 +1,6 @@
 Imports System.IO
 
-' Issue 2: log in, first start, log out, forgotten and changed passwords.
+' Log in, first start, log out, forgotten and changed passwords.
 Public Class LoginTests
 
     <Fact>
