@@ -3,8 +3,8 @@ Public Class DbAdminTree
 
     Protected iConnectionCount As Integer = 0
     Protected sConnectionSelect As String = ""
-    Protected sOldDatabaseKey As String = ""
-    Dim sOldDatabaseName As String = ""
+    Protected sSelectedDatabaseKey As String = ""
+    Dim sSelectedDatabaseName As String = ""
 
     Protected Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         RestoreSession(False, True)
@@ -21,9 +21,9 @@ Public Class DbAdminTree
 
         SetConnection()
 
-        sOldDatabaseName = Me.GetDatabaseName
+        sSelectedDatabaseName = Me.GetDatabaseName
         If Request.QueryString("db") <> "" Then
-            sOldDatabaseName = Request.QueryString("db")
+            sSelectedDatabaseName = Request.QueryString("db")
         End If
 
         If Request.QueryString("type") <> "" Then
@@ -82,16 +82,16 @@ Public Class DbAdminTree
         End If
 
         Try
-            GetDatabaseList2()
+            GetDatabaseTree()
         Catch ex As Exception
             Response.Write(ex.Message)
             Response.End()
         End Try
     End Sub
 
-    Private Sub GetDatabaseList2()
+    Private Sub GetDatabaseTree()
         If sDbName = "DB2" Then
-            GetDatabaseNode(sOldDatabaseName, 0, True)
+            GetDatabaseNode(sSelectedDatabaseName, 0, True)
             Exit Sub
         ElseIf sDbName = "JET" Then
             GetDatabaseNode("Database", 0, True)
@@ -112,18 +112,15 @@ Public Class DbAdminTree
             Exit Sub
         End If
 
-        Dim sResult As New System.Text.StringBuilder
-        Dim dbm As New DbManager(Application)
-
         Dim dreader As New GenericDataReader(Application)
         dreader.SetCommonDataReader(sSql, sConnectionString, iConnectionType)
 
         Dim i As Integer
 
         If Not dreader.HasRows Then
-            sOldDatabaseKey = "0"
+            sSelectedDatabaseKey = "0"
             GetDatabasesFolder()
-            GetDatabaseNode(sOldDatabaseName, 0, True)
+            GetDatabaseNode(sSelectedDatabaseName, 0, True)
             Response.Write("</div>" & vbCrLf)
             GetLoginsFolder()
 
@@ -142,8 +139,8 @@ Public Class DbAdminTree
                 sDatabaseName = dreader.GetValue(dreader.GetOrdinal("DATABASE_NAME"))
             End If
 
-            If LCase(Trim(sDatabaseName)) = LCase(Trim(sOldDatabaseName)) Then
-                sOldDatabaseKey = CStr(i)
+            If LCase(Trim(sDatabaseName)) = LCase(Trim(sSelectedDatabaseName)) Then
+                sSelectedDatabaseKey = CStr(i)
             End If
             GetDatabaseNode(sDatabaseName, i)
 
@@ -246,13 +243,13 @@ Public Class DbAdminTree
 
     Private Function GetConnectionSelect() As String
         If Session("UserId") = "" Then
-            ' Jika belum login (tdk punya session) return empty
+            ' Not logged in (no session): return empty
             Return ""
         End If
 
         Dim dbm As New DbManager(Application)
 
-        Dim sText As New System.Text.StringBuilder
+        Dim sb As New System.Text.StringBuilder
         Dim dt As DataTable = dbm.GetTable(Me.GetReportConnectionSql)
         Dim iCount As Integer
 
@@ -274,15 +271,15 @@ Public Class DbAdminTree
                 Me.sConnectionId = sConnectionId
             End If
 
-            sText.Append("<OPTION " & sSelected & " value=""" & Server.HtmlEncode(sConnectionId) & """>" & Server.HtmlEncode(sConnectionName) & "</OPTION>" & vbCrLf)
+            sb.Append("<OPTION " & sSelected & " value=""" & Server.HtmlEncode(sConnectionId) & """>" & Server.HtmlEncode(sConnectionName) & "</OPTION>" & vbCrLf)
         Next
 
-        Return sText.ToString
+        Return sb.ToString
 
     End Function
 
     ''' <summary>
-    ''' UserId
+    ''' The connections the signed-in user may use: every one for an administrator.
     ''' </summary>
     Private Function GetReportConnectionSql() As String
         If Session("IsAdmin") = True Then
@@ -296,8 +293,8 @@ Public Class DbAdminTree
     End Function
 
     Private Function GetColumnXml(ByVal sTable As String) As String
-        If sDbName = "ORA" AndAlso sTable.IndexOf(".") = -1 AndAlso sOldDatabaseName <> "" Then
-            sTableName = sOldDatabaseName & "." & sTable     ' schema
+        If sDbName = "ORA" AndAlso sTable.IndexOf(".") = -1 AndAlso sSelectedDatabaseName <> "" Then
+            sTableName = sSelectedDatabaseName & "." & sTable     ' schema
         Else
             sTableName = sTable
         End If
@@ -308,16 +305,16 @@ Public Class DbAdminTree
         sSql = "select * from " & dbm.PadColumnName(sTableName, sDbName, True) & " where 0=1"
 
         dbm.bKeyInfo = True
-        Dim dr As DataRowCollection = dbm.GetDataRowCollection(sSql, sConnectionString, iConnectionType)
+        Dim oRows As DataRowCollection = dbm.GetDataRowCollection(sSql, sConnectionString, iConnectionType)
 
         Dim i As Integer
-        For i = 0 To dr.Count - 1
-            Dim sColName As String = dr(i)("ColumnName")
-            Dim sDataType As String = dbm.GetDataType(dr(i)("DATATYPE").FullName)
-            Dim bAllowDbNull As Boolean = dr(i)("AllowDBNull")
-            Dim sColSize As String = dr(i)("ColumnSize")
-            Dim bIsKey As Boolean = dr(i)("IsKey")
-            Dim bIsAutoInc As Boolean = dr(i)("IsAutoIncrement")
+        For i = 0 To oRows.Count - 1
+            Dim sColName As String = oRows(i)("ColumnName")
+            Dim sDataType As String = dbm.GetDataType(oRows(i)("DATATYPE").FullName)
+            Dim bAllowDbNull As Boolean = oRows(i)("AllowDBNull")
+            Dim sColSize As String = oRows(i)("ColumnSize")
+            Dim bIsKey As Boolean = oRows(i)("IsKey")
+            Dim bIsAutoInc As Boolean = oRows(i)("IsAutoIncrement")
 
             If LCase(sColName) = "rowid" And UCase(sDbName) = "ORA" Then
                 Continue For
@@ -449,9 +446,9 @@ Public Class DbAdminTree
             Return Err.Description
         End Try
 
-        Dim sOldDatabaseFullName As String = Trim(Request.QueryString("db") & "")
-        If sDbName = "ORA" AndAlso sOldDatabaseFullName <> "" Then
-            sSchemaName = sOldDatabaseFullName
+        Dim sRequestedDatabaseName As String = Trim(Request.QueryString("db") & "")
+        If sDbName = "ORA" AndAlso sRequestedDatabaseName <> "" Then
+            sSchemaName = sRequestedDatabaseName
         End If
 
         Dim dv As New DataView(dt)
@@ -552,9 +549,9 @@ Public Class DbAdminTree
             dv.Sort = "ROUTINE_SCHEMA, name"
         ElseIf sDbName = "MySql" Then
             dv.Sort = "name"
-            Dim sOldDatabaseFullName As String = Trim(Request.QueryString("db") & "")
-            If sOldDatabaseFullName <> "" Then
-                dv.RowFilter = "Db = '" & Replace(sOldDatabaseFullName, "'", "''") & "'"
+            Dim sRequestedDatabaseName As String = Trim(Request.QueryString("db") & "")
+            If sRequestedDatabaseName <> "" Then
+                dv.RowFilter = "Db = '" & Replace(sRequestedDatabaseName, "'", "''") & "'"
             End If
         End If
 
@@ -598,7 +595,7 @@ Public Class DbAdminTree
             Return ""
         End If
 
-        Dim sOldDatabaseFullName As String = Trim(Request.QueryString("db") & "")
+        Dim sRequestedDatabaseName As String = Trim(Request.QueryString("db") & "")
         Dim dbm As New DbManager(Application)
 
         Dim sResult As New System.Text.StringBuilder
@@ -618,7 +615,7 @@ Public Class DbAdminTree
 
         ElseIf sDbName = "ORA" Then
             sql = "select OBJECT_NAME as name from dba_objects " & _
-                "where object_type = 'FUNCTION' and owner = '" & Replace(sOldDatabaseFullName, "'", "''") & "'"
+                "where object_type = 'FUNCTION' and owner = '" & Replace(sRequestedDatabaseName, "'", "''") & "'"
 
         ElseIf sDbName = "DB2" Then
             sql = "select CONCAT(CONCAT(ROUTINESCHEMA,'.'), ROUTINENAME) as name from SYSCAT.ROUTINES " & _
@@ -645,8 +642,8 @@ Public Class DbAdminTree
         ElseIf sDbName = "MySql" Then
             dv.Sort = "name"
 
-            If sOldDatabaseFullName <> "" Then
-                dv.RowFilter = "Db = '" & Replace(sOldDatabaseFullName, "'", "''") & "'"
+            If sRequestedDatabaseName <> "" Then
+                dv.RowFilter = "Db = '" & Replace(sRequestedDatabaseName, "'", "''") & "'"
             End If
         End If
 
@@ -699,7 +696,7 @@ Public Class DbAdminTree
             Return ""
         End If
 
-        Dim sOldDatabaseFullName As String = Trim(Request.QueryString("db") & "")
+        Dim sRequestedDatabaseName As String = Trim(Request.QueryString("db") & "")
         Dim dbm As New DbManager(Application)
 
         Dim sResult As New System.Text.StringBuilder
@@ -718,7 +715,7 @@ Public Class DbAdminTree
                 "where xtype = 'TR'"
 
         ElseIf sDbName = "ORA" Then
-            sql = "select trigger_name from dba_triggers where owner = '" & Replace(sOldDatabaseFullName, "'", "''") & "'"
+            sql = "select trigger_name from dba_triggers where owner = '" & Replace(sRequestedDatabaseName, "'", "''") & "'"
 
         ElseIf sDbName = "DB2" Then
             sql = "select TRIGNAME AS name, TABSCHEMA AS ROUTINE_SCHEMA from" & vbTab & _
@@ -914,14 +911,14 @@ Public Class DbAdminTree
         Dim dt As DataTable = dbm.GetTable(sql, sConnectionString, iConnectionType)
         Dim dv As New DataView(dt)
 
-        Dim sRoleName As String
+        Dim sLoginName As String
         Dim sOnclickTable As String
         Dim j As Long
         For j = 0 To dv.Count - 1
-            sRoleName = dv(j)("name") & ""
+            sLoginName = dv(j)("name") & ""
 
             If sDbName = "MySql" Then
-                sRoleName = PadMySqlUser(sRoleName)
+                sLoginName = PadMySqlUser(sLoginName)
             End If
 
             sOnclickTable = " onclick='SelectLogin(" & j & ")' " & _
@@ -929,7 +926,7 @@ Public Class DbAdminTree
 
             sResult.Append("<tr><td>" & _
                 "<img " & sOnclickTable & " src='../images/ext/person2.gif' border='0' width=16 height=16 style='cursor: pointer;'></td>")
-            sResult.Append("<td nowrap id='tdLogin" & j & "' class=Hand " & sOnclickTable & ">" & Server.HtmlEncode(sRoleName) & "</td></tr>" & vbCrLf)
+            sResult.Append("<td nowrap id='tdLogin" & j & "' class=Hand " & sOnclickTable & ">" & Server.HtmlEncode(sLoginName) & "</td></tr>" & vbCrLf)
         Next
 
         dv.Dispose()

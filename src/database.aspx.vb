@@ -52,11 +52,10 @@ Public Class viewDB
     End Sub
 
     Private Sub SetDatabaseProps_DB2()
-        Dim dreader As GenericDataReader, dbman As DbManager
+        Dim dreader As GenericDataReader
         Dim sql As String
 
         dreader = New GenericDataReader(Application)
-        dbman = New DbManager(Application)
 
         ' The earliest table creation time in syscat.tables is what is shown as the created date.
         sql = "select min(create_time) from syscat.tables"

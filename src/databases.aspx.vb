@@ -29,9 +29,7 @@ Public Class viewDatabases
 
     Private Sub GetTable_MySql()
         Dim dtDatabases As DataTable, oView As DataView
-        ' The local sDbName hides the inherited field of the same name. Inside this method it
-        ' holds each schema name, not the server type.
-        Dim iCount As Long, sRow As String, sDbName As String
+        Dim iCount As Long, sRow As String, sDatabase As String
         Dim sql As String = "select * from INFORMATION_SCHEMA.SCHEMATA", sCharSet As String, sCollation As String
 
         Dim dbman As New DbManager(Application)
@@ -51,19 +49,19 @@ Public Class viewDatabases
 
         sRow = ""
 
-        oView = New DataView(CType(dtDatabases, DataTable))
+        oView = New DataView(dtDatabases)
         oView.Sort = "SCHEMA_NAME"
 
         For iCount = 0 To oView.Count - 1
             ' Concatenating with "" turns a DBNull column into an empty string.
-            sDbName = oView.Item(iCount).Item("SCHEMA_NAME") & ""
+            sDatabase = oView.Item(iCount).Item("SCHEMA_NAME") & ""
             sCharSet = oView.Item(iCount).Item("DEFAULT_CHARACTER_SET_NAME") & ""
             sCollation = oView.Item(iCount).Item("DEFAULT_COLLATION_NAME") & ""
             Response.Write("<tr " & sRow & ">")
             ' iCount is the position in the sorted view. The cell id and the Delete argument share
             ' it, so each delete icon matches its name cell. Query values are URL-encoded first,
             ' then the whole href is attribute-encoded.
-            Response.Write("<td id='dtName" & iCount & "'><a href='" & System.Web.HttpUtility.HtmlAttributeEncode("viewDB.aspx?connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDbName)) & "'><img src='../images/database_blue.gif' border='0' width=14 height=18> " & Server.HtmlEncode(sDbName) & "</a></td>")
+            Response.Write("<td id='dtName" & iCount & "'><a href='" & System.Web.HttpUtility.HtmlAttributeEncode("viewDB.aspx?connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDatabase)) & "'><img src='../images/database_blue.gif' border='0' width=14 height=18> " & Server.HtmlEncode(sDatabase) & "</a></td>")
             Response.Write("<td align=center>" & Server.HtmlEncode(sCharSet) & "</td>")
             Response.Write("<td align=center>" & Server.HtmlEncode(sCollation) & "</td>")
             Response.Write("<td align=center><img src='../images/del.gif' width=11 height=12 onclick='Delete(" & iCount & ")' style='cursor:pointer'></td>")
@@ -85,7 +83,7 @@ Public Class viewDatabases
 
     Private Sub GetTable_SqlServer()
         Dim dtDatabases As DataTable, oView As DataView
-        Dim iCount As Long, sRow As String, sDbName As String, sDbSize As String
+        Dim iCount As Long, sRow As String, sDatabase As String, sDbSize As String
         Dim sql As String = "sp_databases"
 
         Dim dbman As New DbManager(Application)
@@ -103,18 +101,18 @@ Public Class viewDatabases
 
         sRow = ""
 
-        oView = New DataView(CType(dtDatabases, DataTable))
+        oView = New DataView(dtDatabases)
         oView.Sort = "DATABASE_NAME"
 
         For iCount = 0 To oView.Count - 1
-            sDbName = oView.Item(iCount).Item("DATABASE_NAME") & ""
+            sDatabase = oView.Item(iCount).Item("DATABASE_NAME") & ""
             ' sp_databases reports DATABASE_SIZE in kilobytes, so dividing by 1024 gives
             ' megabytes. For example, 204800 shows as 200.00.
             sDbSize = FormatNumber(CInt(oView.Item(iCount).Item("DATABASE_SIZE")) / 1024, 2)
             Response.Write("<tr " & sRow & ">")
             ' The cell id and the Delete argument use the same sorted row index, as in the MySQL
             ' listing.
-            Response.Write("<td id='dtName" & iCount & "'><a href='" & System.Web.HttpUtility.HtmlAttributeEncode("viewDB.aspx?connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDbName)) & "'><img src='../images/database_blue.gif' border='0' width=14 height=18> " & Server.HtmlEncode(sDbName) & "</a></td>")
+            Response.Write("<td id='dtName" & iCount & "'><a href='" & System.Web.HttpUtility.HtmlAttributeEncode("viewDB.aspx?connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDatabase)) & "'><img src='../images/database_blue.gif' border='0' width=14 height=18> " & Server.HtmlEncode(sDatabase) & "</a></td>")
             Response.Write("<td align=center>" & sDbSize & "</td>")
             Response.Write("<td align=center><img src='../images/del.gif' width=11 height=12 onclick='Delete(" & iCount & ")' style='cursor:pointer'></td>")
             Response.Write("</tr>" & vbCrLf)

@@ -108,8 +108,8 @@ function OutItem(o) { o.style.textDecoration = ""; }
 <% GetDatabaseList(); %>
 <script>
 // The connection's own database starts open.
-var sOldDatabaseKey = "<%= sOldDatabaseKey %>";
-if (sOldDatabaseKey != "" && document.getElementById("divDB" + sOldDatabaseKey).style.display == "none") ExpandDB(sOldDatabaseKey);
+var sSelectedDatabaseKey = "<%= sSelectedDatabaseKey %>";
+if (sSelectedDatabaseKey != "" && document.getElementById("divDB" + sSelectedDatabaseKey).style.display == "none") ExpandDB(sSelectedDatabaseKey);
 </script>
 </body>
 </html>
