@@ -50,11 +50,11 @@ Public Class DbAdminViewTables
         sClass = ""
         Dim bIsView As Boolean
         Dim sRows As String
-        Dim sDataSpace As Long
-        Dim sIndexSpace As Long
+        Dim lDataSpace As Long
+        Dim lIndexSpace As Long
         For iDx = 0 To oDataView.Count - 1
             sTable = oDataView(iDx).Item("Name")
-            bIsView = If(sDbName = "MySql" AndAlso IsDBNull(oDataView(iDx).Item("Data_length")), True, False)
+            bIsView = sDbName = "MySql" AndAlso IsDBNull(oDataView(iDx).Item("Data_length"))
             If Not bIsView Then
                 Response.Write("<tr " & sClass & ">")
                 Response.Write("<td id='dtName" & iDx & "'><a href='viewTable.aspx?connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDatabase) & "&table=" & Server.UrlEncode(sTable) & "'><img src='../images/rolap/Dim.gif' border='0' width=17 height=18> " & Server.HtmlEncode(sTable) & "</a></td>")
@@ -65,14 +65,14 @@ Public Class DbAdminViewTables
                     Response.Write("<td align=right>" & FormatNumber(sRows, 0) & "</td>")
                 End If
                 If bShowSpace Then
-                    sDataSpace = oDataView(iDx).Item("Data_length")
-                    sIndexSpace = oDataView(iDx).Item("Index_length")
+                    lDataSpace = oDataView(iDx).Item("Data_length")
+                    lIndexSpace = oDataView(iDx).Item("Index_length")
                     If sDbName = "MySql" Then
-                        sDataSpace = CInt(sDataSpace / 1024)
-                        sIndexSpace = CInt(sIndexSpace / 1024)
+                        lDataSpace = CInt(lDataSpace / 1024)
+                        lIndexSpace = CInt(lIndexSpace / 1024)
                     End If
-                    Response.Write("<td align=right>" & FormatNumber(sDataSpace, 0) & "</td>")
-                    Response.Write("<td align=right>" & FormatNumber(sIndexSpace, 0) & "</td>")
+                    Response.Write("<td align=right>" & FormatNumber(lDataSpace, 0) & "</td>")
+                    Response.Write("<td align=right>" & FormatNumber(lIndexSpace, 0) & "</td>")
                 End If
                 Response.Write("<td align=center><img src='../images/del.gif' width=11 height=12 onclick='Delete(" & iDx & ")' style='cursor:pointer'></td>")
                 Response.Write("</tr>" & vbCrLf)

@@ -1,4 +1,3 @@
-Imports DbAdmin.DbAdminBase
 Imports System.Text
 
 Public Class addFK
@@ -13,7 +12,6 @@ Public Class addFK
         SetConnection()
         UpdateConnectionStringDb()
         If Request.QueryString("table") <> "" And Request.QueryString("getKeyCols") = "1" Then
-            UpdateConnectionStringDb()
             Response.ContentType = "text/xml"
 
             Response.Write(EncloseTag("root", GetColumnXml(Request.QueryString("table"))))

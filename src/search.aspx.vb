@@ -19,33 +19,33 @@ Public Class viewView
 			sError = ex.Message
 		End Try
 
-		Dim dh As New DbManager(Application)
-		sFormattedTable = dh.PadColumnName(sTableName, sDbName, True)
+		Dim dbm As New DbManager(Application)
+		sFormattedTable = dbm.PadColumnName(sTableName, sDbName, True)
 	End Sub
 
 	Private Sub SetViewSql()
 		If sTableName = "" Then Exit Sub
 		sViewSql = ""
-		Dim dh As New GenericDataReader(Application)
-		Dim dhParent As New DbManager(Application)
+		Dim dr As New GenericDataReader(Application)
+		Dim dbm As New DbManager(Application)
 
 		Dim sSql As String = ""
 		If Left(sDbName, 3) = "SQL" Then
-			sSql = "sp_helptext N'" & Replace(dhParent.PadTableName(Trim(sTableName), sDbName), "'", "''") & "'"
-			Call dh.SetCommonDataReader(sSql, sConnectionString, iConnectionType)
-			Do While dh.Read
-				sViewSql = sViewSql & dh.GetValue(0) & ""
+			sSql = "sp_helptext N'" & Replace(dbm.PadTableName(Trim(sTableName), sDbName), "'", "''") & "'"
+			Call dr.SetCommonDataReader(sSql, sConnectionString, iConnectionType)
+			Do While dr.Read
+				sViewSql = sViewSql & dr.GetValue(0) & ""
 			Loop
-			dh.Close()
+			dr.Close()
 		ElseIf sDbName = "MySql" Then
 			sSql = "SHOW CREATE VIEW " & QuoteMySqlName(sTableName)
-			Call dh.SetCommonDataReader(sSql, sConnectionString, iConnectionType)
-			If dh.Read Then
-				sViewSql = "DROP VIEW IF EXISTS " & dhParent.PadTableName(Trim(sTableName), sDbName) & ";" & vbCrLf
+			Call dr.SetCommonDataReader(sSql, sConnectionString, iConnectionType)
+			If dr.Read Then
+				sViewSql = "DROP VIEW IF EXISTS " & dbm.PadTableName(Trim(sTableName), sDbName) & ";" & vbCrLf
 				sViewSql &= "GO" & vbCrLf
-				sViewSql &= dh.GetValue(1)
+				sViewSql &= dr.GetValue(1)
 			End If
-			dh.Close()
+			dr.Close()
 		ElseIf sDbName = "DB2" Then
 			sSql = "select  CAST(CAST(TEXT AS CLOB(4096)) as varchar(6000)) from SYSCAT.VIEWS"
 			If sTableName.IndexOf(".") = -1 Then
@@ -53,11 +53,11 @@ Public Class viewView
 			Else
 				sSql = sSql & " where CONCAT(CONCAT(VIEWSCHEMA,'.'), VIEWNAME) = '" & Replace(sTableName, "'", "''") & "'"
 			End If
-			Call dh.SetCommonDataReader(sSql, sConnectionString, iConnectionType)
-			If dh.Read Then
-				sViewSql &= dh.GetValue(0)
+			Call dr.SetCommonDataReader(sSql, sConnectionString, iConnectionType)
+			If dr.Read Then
+				sViewSql &= dr.GetValue(0)
 			End If
-			dh.Close()
+			dr.Close()
 			sViewSql = Replace(sViewSql, "CREATE VIEW", "CREATE OR REPLACE VIEW")
 		ElseIf sDbName = "ORA" Then
 			If sTableName.IndexOf(".") = -1 Then
@@ -69,21 +69,21 @@ Public Class viewView
 				If Right(Trim(sConnectionString), 1) <> ";" Then sConnectionString &= ";"
 				sConnectionString &= "ChunkSize=2000"
 			End If
-			Call dh.SetCommonDataReader(sSql, sConnectionString, iConnectionType)
-			If dh.Read Then
+			Call dr.SetCommonDataReader(sSql, sConnectionString, iConnectionType)
+			If dr.Read Then
 				sViewSql &= "CREATE OR REPLACE VIEW " & sTableName & " AS" & vbCrLf
-				sViewSql &= dh.GetValue(0)
+				sViewSql &= dr.GetValue(0)
 			End If
-			dh.Close()
+			dr.Close()
 		ElseIf sDbName = "JET" AndAlso iConnectionType = 1 Then
-			dhParent.bShowViewsOnly = True
-			Dim dt As DataTable = dhParent.GetSchemaTable(sConnectionString, iConnectionType, sDbName)
+			dbm.bShowViewsOnly = True
+			Dim dt As DataTable = dbm.GetSchemaTable(sConnectionString, iConnectionType, sDbName)
 			For i As Long = 0 To dt.Rows.Count - 1
 				Dim sCurName As String = dt.Rows(i)("TABLE_NAME") & ""
 				If sCurName = RemoveBrackets(sTableName) Then
-					sViewSql = "DROP VIEW " & dhParent.PadTableName(Trim(sTableName), sDbName) & vbCrLf
+					sViewSql = "DROP VIEW " & dbm.PadTableName(Trim(sTableName), sDbName) & vbCrLf
 					sViewSql &= "GO" & vbCrLf
-					sViewSql &= "CREATE VIEW " & dhParent.PadTableName(Trim(sTableName), sDbName) & " AS " & vbCrLf
+					sViewSql &= "CREATE VIEW " & dbm.PadTableName(Trim(sTableName), sDbName) & " AS " & vbCrLf
 					sViewSql += dt.Rows(i)("VIEW_DEFINITION") & ""
 					Exit Sub
 				End If
@@ -126,9 +126,8 @@ Public Class viewView
 	End Function
 
 	Public Function PadEditSql(ByVal s As String) As String
-		Dim sView As String = "VIEW"
 		If Left(sDbName, 3) = "SQL" Then
-			Return Replace(s, "CREATE " & sView, "ALTER " & sView, , , CompareMethod.Text)
+			Return Replace(s, "CREATE VIEW", "ALTER VIEW", , , CompareMethod.Text)
 		ElseIf sDbName = "MySql" Then
 			Return s
 		End If
@@ -165,22 +164,22 @@ Public Class viewViews
 		Response.Write("<th>Delete</th>" & vbCrLf)
 		Response.Write("</tr>" & vbCrLf)
 
-		Dim dh As New DbManager(Application)
+		Dim dbm As New DbManager(Application)
 		Dim sSql As String = "SELECT TABSCHEMA AS TABLE_SCHEMA, TABNAME AS TABLE_NAME, CREATE_TIME, ALTER_TIME FROM SYSCAT.TABLES WHERE TABSCHEMA NOT LIKE 'SYS%' AND TYPE = 'V' ORDER BY TABSCHEMA, TABNAME"
-		Dim dt As DataTable = dh.GetTable(sSql, sConnectionString, iConnectionType)
+		Dim dt As DataTable = dbm.GetTable(sSql, sConnectionString, iConnectionType)
 		Dim sClass As String = ""
-		Dim sDbName As String = Trim(Request.QueryString("db") & "")
+		Dim sDb As String = Trim(Request.QueryString("db") & "")
 		For i As Long = 0 To dt.Rows.Count - 1
 			Dim sSchema As String = dt.Rows(i)("TABLE_SCHEMA") & ""
 			Dim sName As String = dt.Rows(i)("TABLE_NAME") & ""
 			Dim sDateCreated As String = dt.Rows(i)("CREATE_TIME") & ""
 			Dim sDateAltered As String = dt.Rows(i)("ALTER_TIME") & ""
-			sName = dh.PadColumnName(sName, Me.sDbName, False)
+			sName = dbm.PadColumnName(sName, Me.sDbName, False)
 
 			Dim sDisplayName As String = sSchema & "." & sName
 
 			Response.Write("<tr " & sClass & ">")
-			Response.Write("<td id='dtName" & i & "'><a href='viewView.aspx?connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDbName) & "&view=" & Server.UrlEncode(sDisplayName) & "'><img src='../images/table_sql_view.gif' border='0' width=16 height=16> " & Server.HtmlEncode(sDisplayName) & "</a></td>")
+			Response.Write("<td id='dtName" & i & "'><a href='viewView.aspx?connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDb) & "&view=" & Server.UrlEncode(sDisplayName) & "'><img src='../images/table_sql_view.gif' border='0' width=16 height=16> " & Server.HtmlEncode(sDisplayName) & "</a></td>")
 			Response.Write("<td>" & sDateCreated & "</td>")
 			Response.Write("<td>" & sDateAltered & "</td>")
 			Response.Write("<td align=center><img src='../images/del.gif' width=11 height=12 onclick='Delete(" & i & ")' style='cursor:pointer'></td>")
@@ -202,27 +201,27 @@ Public Class viewViews
 		Response.Write("<th>Delete</th>" & vbCrLf)
 		Response.Write("</tr>" & vbCrLf)
 
-		Dim dh As New DbManager(Application)
-		dh.bShowViewsOnly = True
-		Dim dt As DataTable = dh.GetSchemaTable(sConnectionString, iConnectionType, "")
+		Dim dbm As New DbManager(Application)
+		dbm.bShowViewsOnly = True
+		Dim dt As DataTable = dbm.GetSchemaTable(sConnectionString, iConnectionType, "")
 		Dim sClass As String = ""
-		Dim sOne As String = ""
-		Dim sDbName As String = Trim(Request.QueryString("db") & "")
-		If Me.sDbName = "ORA" AndAlso sDbName <> "" Then
-			Me.sSchemaName = sDbName
+		Dim sFullName As String = ""
+		Dim sDb As String = Trim(Request.QueryString("db") & "")
+		If Me.sDbName = "ORA" AndAlso sDb <> "" Then
+			Me.sSchemaName = sDb
 		End If
 		For i As Long = 0 To dt.Rows.Count - 1
 			Dim sSchema As String = dt.Rows(i)("TABLE_SCHEMA") & ""
 			Dim sName As String = dt.Rows(i)("TABLE_NAME") & ""
-			sName = dh.PadColumnName(sName, Me.sDbName, False)
+			sName = dbm.PadColumnName(sName, Me.sDbName, False)
 			If Me.sSchemaName = "" Or Me.sSchemaName = sSchema Then
 				If sSchema = "" Or sSchema = "dbo" Then
-					sOne = sName
+					sFullName = sName
 				Else
-					sOne = sSchema & "." & sName
+					sFullName = sSchema & "." & sName
 				End If
 				Response.Write("<tr " & sClass & ">")
-				Response.Write("<td id='dtName" & i & "'><a href='viewView.aspx?connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDbName) & "&view=" & Server.UrlEncode(sOne) & "'><img src='../images/table_sql_view.gif' border='0' width=16 height=16> " & Server.HtmlEncode(sOne) & "</a></td>")
+				Response.Write("<td id='dtName" & i & "'><a href='viewView.aspx?connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDb) & "&view=" & Server.UrlEncode(sFullName) & "'><img src='../images/table_sql_view.gif' border='0' width=16 height=16> " & Server.HtmlEncode(sFullName) & "</a></td>")
 				Response.Write("<td align=center><img src='../images/del.gif' width=11 height=12 onclick='Delete(" & i & ")' style='cursor:pointer'></td>")
 				Response.Write("</tr>" & vbCrLf)
 				If sClass = "" Then

@@ -55,7 +55,7 @@ Public Class viewCheckConstraints
         Else
             sSelect = sSelect & " TABNAME = '" + oDbMgr.PadQuotes(sTableName) + "' AND TABSCHEMA = '" + oDbMgr.PadQuotes(sDatabaseName) + "'"
         End If
-        dt = oDbMgr.GetTable(sSelect, sConnectionstring, iConnectionType)
+        dt = oDbMgr.GetTable(sSelect, sConnectionString, iConnectionType)
 
         GetTable(dt.Select())
         dt.Dispose()
@@ -82,7 +82,7 @@ Public Class viewCheckConstraints
             sSelect = sSelect & " TABLE_NAME = '" + oDbMgr.PadQuotes(sTableName) + "' AND OWNER = '" + oDbMgr.PadQuotes(sDatabaseName) + "'"
         End If
 
-        dt = oDbMgr.GetTable(sSelect, sConnectionstring, iConnectionType)
+        dt = oDbMgr.GetTable(sSelect, sConnectionString, iConnectionType)
 
         GetTable(dt.Select())
         dt.Dispose()
@@ -98,7 +98,7 @@ Public Class viewCheckConstraints
         ' sp_helpconstraint returns every constraint kind, and 'nomsg' suppresses its
         ' informational message. Only rows whose type starts with CHECK are kept below.
         sSQLTable = "sp_helpconstraint " & oDbMgr.PadTableName(sTableName, sDbName) & ", 'nomsg'"
-        dt = oDbMgr.GetTable(sSQLTable, sConnectionstring, iConnectionType)
+        dt = oDbMgr.GetTable(sSQLTable, sConnectionString, iConnectionType)
         If Not (dt Is Nothing) Then
             oDataRows = dt.Select("constraint_type LIKE 'CHECK%'")
             GetTable(oDataRows)
@@ -111,7 +111,7 @@ Public Class viewCheckConstraints
         Dim sClass As String
         Dim lCount As Long
         Dim sName As String
-        Dim sType As String
+        Dim sExpression As String
 
         'Show Tables ---------------------------------------------------
 
@@ -133,13 +133,13 @@ Public Class viewCheckConstraints
 
         For lCount = 0 To oDataRows.Length - 1
             sName = oDataRows(lCount).Item("constraint_name") & ""  'Ensure Not Null
-            sType = oDataRows(lCount).Item("constraint_keys") & ""  'Ensure Not Null
+            sExpression = oDataRows(lCount).Item("constraint_keys") & ""  'Ensure Not Null
 
             Response.Write("<tr " & sClass & ">")
             ' The dtName index and the Delete argument share lCount, which lets client script find
             ' the name cell for the clicked row.
             Response.Write("<td id='dtName" & lCount & "'> <img src='../images/CheckConstraint.gif' border='0' width=16 height=17> " & Server.HtmlEncode(sName) & "</td>")
-            Response.Write("<td align=center>" & Server.HtmlEncode(sType) & "</td>")
+            Response.Write("<td align=center>" & Server.HtmlEncode(sExpression) & "</td>")
             Response.Write("<td align=center><img src='../images/del.gif' width=11 height=12 onclick='Delete(" & lCount & ")' style='cursor:pointer'></td>")
             Response.Write("</tr>" & vbCrLf)
             ' Every second row gets the Shade class, starting with the second.
@@ -149,7 +149,6 @@ Public Class viewCheckConstraints
     End Sub
 
     Private Sub GetTable_JET()
-        Dim oDbMgr As DbManager
         Dim dt As DataTable
         Dim sClass As String
         Dim lCount As Long
@@ -158,8 +157,6 @@ Public Class viewCheckConstraints
         Dim sValidationText As String
 
         'Show Tables ---------------------------------------------------
-
-        oDbMgr = New DbManager(Application)
 
         sClass = ""
 
@@ -301,22 +298,22 @@ Public Class viewCheckConstraints
     End Sub
 
     Public Function GetColumnSelect() As String
-        Dim bGetTables As Boolean
+        Dim bAddSchema As Boolean
 
-        bGetTables = 0
+        bAddSchema = False
         ' An Oracle name without a schema is qualified with sDatabaseName, so a table outside the
         ' default schema is still found.
         If sDbName = "ORA" _
           AndAlso sTableName.IndexOf(".") = -1 _
           AndAlso sDatabaseName <> "" Then
-            bGetTables = 1
+            bAddSchema = True
         End If
 
         'Adjust Table Name
-        If bGetTables Then sTableName = sDatabaseName & "." & sTableName
+        If bAddSchema Then sTableName = sDatabaseName & "." & sTableName
 
         Dim oDbMgr As DbManager
-        Dim dr As DataRowCollection
+        Dim oRows As DataRowCollection
         Dim sSelect As String
 
         oDbMgr = New DbManager(Application)
@@ -325,13 +322,13 @@ Public Class viewCheckConstraints
 
         'Use the full table name - to support non-default schemas
         sSelect = "select * from " & oDbMgr.PadColumnName(sTableName, sDbName, True) & " where 0=1"
-        dr = oDbMgr.GetDataRowCollection(sSelect, sConnectionstring, iConnectionType)
+        oRows = oDbMgr.GetDataRowCollection(sSelect, sConnectionString, iConnectionType)
 
         Dim sColumn As String
 
-        For x As Integer = 0 To dr.Count - 1
+        For x As Integer = 0 To oRows.Count - 1
 
-            sColumn = dr(x)("ColumnName")
+            sColumn = oRows(x)("ColumnName")
 
             ' ROWID is left out for Oracle. Other databases keep a column of that name.
             If LCase(sColumn) = "rowid" And UCase(sDbName) = "ORA" Then

@@ -45,8 +45,8 @@ Public Class viewFKs
     '  Description: Build html table of the key and foreign key columns
     ' ==================================================================
     Public Function GetColumnTable() As String
-        Dim iStart As Integer
-        Dim dtTemp As DataRowCollection
+        Dim i As Integer
+        Dim oRows As DataRowCollection
         Dim dbmgr As DbManager
         Dim sFieldName As String
         Dim sbBody As StringBuilder
@@ -71,20 +71,20 @@ Public Class viewFKs
         sbBody.Append("<tr><th>" & HttpUtility.HtmlEncode(sTableName) & "</th></tr>" & vbCrLf)
 
         ' The condition 0=1 returns no rows, only the column schema. Because bKeyInfo is set,
-        ' each schema row carries IsKey. dtTemp then holds one row per column, not data rows.
+        ' each schema row carries IsKey. oRows then holds one row per column, not data rows.
         sSQLString = "select * from " & dbmgr.PadColumnName(sTableName, sDbName, True) & " where 0=1"
-        dtTemp = dbmgr.GetDataRowCollection( _
+        oRows = dbmgr.GetDataRowCollection( _
                   sSQLString, _
                   sConnectionString, _
                   iConnectionType)
 
         iRow = 0
         ' Iterate through records in result set
-        For iStart = 0 To dtTemp.Count - 1                 ' For each column
+        For i = 0 To oRows.Count - 1                 ' For each column
             ' Appending "" turns a DBNull column name into an empty string instead of failing
             ' the string assignment.
-            sFieldName = dtTemp(iStart)("ColumnName") & ""       ' Get column name
-            blnIsKey = dtTemp(iStart)("IsKey")                       'Find out if key column 
+            sFieldName = oRows(i)("ColumnName") & ""       ' Get column name
+            blnIsKey = oRows(i)("IsKey")                       'Find out if key column 
 
             ' A column is listed if it is part of the table key or if it appeared in either
             ' foreign key list.

@@ -6,7 +6,6 @@ Public Class viewIndexUsage
 #Region "Page_Load"
     Protected Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         RestoreSession(False, True)
-        RestoreSession(False, False)
         sDatabaseName = Request.QueryString("db")
         sConnectionId = Request.QueryString.Item("connectionId")
         SetConnection()

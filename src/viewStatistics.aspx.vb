@@ -34,18 +34,18 @@ Public Class viewStatistics
 
     ' DB2
     Private Sub GetTable_DB2()
-        Dim objAdmin As New DbManager(Application)
+        Dim oDbManager As New DbManager(Application)
         Dim sSql As String = "SELECT COLNAME, COLCARD, HIGH2KEY, LOW2KEY, AVGCOLLEN, NUMNULLS, PCTINLINED, SUB_COUNT, SUB_DELIM_LENGTH, AVGCOLLENCHAR  FROM SYSSTAT.COLUMNS WHERE "
         ' A dotted name is matched as schema.table; otherwise the database name is used as the
         ' schema.
         If sTableName.IndexOf(".") <> -1 Then
-            sSql += " TABSCHEMA || '.' || TABNAME = '" & objAdmin.PadQuotes(sTableName) & "'"
+            sSql += " TABSCHEMA || '.' || TABNAME = '" & oDbManager.PadQuotes(sTableName) & "'"
         Else
-            sSql += " TABNAME = '" & objAdmin.PadQuotes(sTableName) & "' AND TABSCHEMA = '" & objAdmin.PadQuotes(sDatabaseName) & "'"
+            sSql += " TABNAME = '" & oDbManager.PadQuotes(sTableName) & "' AND TABSCHEMA = '" & oDbManager.PadQuotes(sDatabaseName) & "'"
         End If
 
         If sColumnName <> "" Then
-            sSql += " AND COLNAME = '" & objAdmin.PadQuotes(sColumnName) & "'"
+            sSql += " AND COLNAME = '" & oDbManager.PadQuotes(sColumnName) & "'"
         End If
 
         sStatColumn = "COLNAME"
@@ -55,12 +55,12 @@ Public Class viewStatistics
 
     ' Oracle
     Private Sub GetTable_ORA()
-        Dim objAdmin As New DbManager(Application)
+        Dim oDbManager As New DbManager(Application)
         Dim sSql As String = "SELECT * FROM DBA_TAB_STATISTICS WHERE "
         If sTableName.IndexOf(".") <> -1 Then
-            sSql += " OWNER || '.' || TABLE_NAME = '" & objAdmin.PadQuotes(sTableName) & "'"
+            sSql += " OWNER || '.' || TABLE_NAME = '" & oDbManager.PadQuotes(sTableName) & "'"
         Else
-            sSql += " TABLE_NAME = '" & objAdmin.PadQuotes(sTableName) & "' AND OWNER = '" & objAdmin.PadQuotes(sDatabaseName) & "'"
+            sSql += " TABLE_NAME = '" & oDbManager.PadQuotes(sTableName) & "' AND OWNER = '" & oDbManager.PadQuotes(sDatabaseName) & "'"
         End If
 
         ' Table-level statistics are written first as one row, then column statistics below.
@@ -70,13 +70,13 @@ Public Class viewStatistics
 
         sSql = "SELECT COLUMN_NAME, NUM_DISTINCT, LOW_VALUE, HIGH_VALUE, DENSITY, NUM_NULLS, NUM_BUCKETS, LAST_ANALYZED, SAMPLE_SIZE, GLOBAL_STATS, USER_STATS, AVG_COL_LEN, HISTOGRAM  FROM DBA_TAB_COL_STATISTICS WHERE "
         If sTableName.IndexOf(".") <> -1 Then
-            sSql += " OWNER || '.' || TABLE_NAME = '" & objAdmin.PadQuotes(sTableName) & "'"
+            sSql += " OWNER || '.' || TABLE_NAME = '" & oDbManager.PadQuotes(sTableName) & "'"
         Else
-            sSql += " TABLE_NAME = '" & objAdmin.PadQuotes(sTableName) & "' AND OWNER = '" & objAdmin.PadQuotes(sDatabaseName) & "'"
+            sSql += " TABLE_NAME = '" & oDbManager.PadQuotes(sTableName) & "' AND OWNER = '" & oDbManager.PadQuotes(sDatabaseName) & "'"
         End If
 
         If sColumnName <> "" Then
-            sSql += " AND COLUMN_NAME = '" & objAdmin.PadQuotes(sColumnName) & "'"
+            sSql += " AND COLUMN_NAME = '" & oDbManager.PadQuotes(sColumnName) & "'"
         End If
 
         sStatColumn = "COLUMN_NAME"
@@ -86,19 +86,19 @@ Public Class viewStatistics
 
     ' MySQL
     Private Sub GetTable_MySql()
-        Dim objAdmin As New DbManager(Application)
+        Dim oDbManager As New DbManager(Application)
         ' sColumnName and dotted table names are not applied; every index statistic for the table
         ' in this schema is listed.
-        Dim sSql As String = "SELECT INDEX_NAME, NON_UNIQUE, SEQ_IN_INDEX, COLUMN_NAME, COLLATION, CARDINALITY, INDEX_TYPE  FROM INFORMATION_SCHEMA.STATISTICS WHERE TABLE_NAME = '" & objAdmin.PadQuotes(sTableName) & "' and TABLE_SCHEMA = '" & objAdmin.PadQuotes(sDatabaseName) & "'"
+        Dim sSql As String = "SELECT INDEX_NAME, NON_UNIQUE, SEQ_IN_INDEX, COLUMN_NAME, COLLATION, CARDINALITY, INDEX_TYPE  FROM INFORMATION_SCHEMA.STATISTICS WHERE TABLE_NAME = '" & oDbManager.PadQuotes(sTableName) & "' and TABLE_SCHEMA = '" & oDbManager.PadQuotes(sDatabaseName) & "'"
 
         Response.Write(GetSimpleTable(sSql))
     End Sub
 
     ' SQL Server
     Private Sub GetTable_SqlServer()
-        Dim objAdmin As New dbManager(Application)
+        Dim oDbManager As New DbManager(Application)
         Dim dtTable As DataTable
-        Dim dtTableCr As DataTable
+        Dim dtStatColumns As DataTable
         
         Dim sSql As String
         Dim sStyle As String
@@ -108,11 +108,11 @@ Public Class viewStatistics
         Dim sUpdated As String
 
         ' Get stats by column
-        sSql = "exec sp_helpstats " + objAdmin.PadTableName(sTableName, sDbName)
-        dtTableCr = objAdmin.GetTable(sSql, sConnectionString, iConnectionType)
+        sSql = "exec sp_helpstats " + oDbManager.PadTableName(sTableName, sDbName)
+        dtStatColumns = oDbManager.GetTable(sSql, sConnectionString, iConnectionType)
 
-        sSql = "exec sp_autostats " + objAdmin.PadTableName(sTableName, sDbName)
-        dtTable = objAdmin.GetTable(sSql, sConnectionString, iConnectionType)
+        sSql = "exec sp_autostats " + oDbManager.PadTableName(sTableName, sDbName)
+        dtTable = oDbManager.GetTable(sSql, sConnectionString, iConnectionType)
         sStyle = ""
 
         ' Nothing at all is written when sp_autostats returns no rows or no table.
@@ -139,10 +139,10 @@ Public Class viewStatistics
             sName = Replace(Replace(sName, "[", ""), "]", "")
             sColumns = ""
 
-            If Not dtTableCr Is Nothing Then
+            If Not dtStatColumns Is Nothing Then
                 ' sp_helpstats results are optional; without a match the name still lists, with
                 ' empty columns.
-                Dim rColumns() As DataRow = dtTableCr.Select("statistics_name = '" & Replace(sName, "'", "''") & "'")
+                Dim rColumns() As DataRow = dtStatColumns.Select("statistics_name = '" & Replace(sName, "'", "''") & "'")
 
                 If rColumns.Length > 0 Then
                     ' Only the first matching row is used.

@@ -62,7 +62,6 @@ Public Class DbAdminViewTable
 
 	Private Sub GetIndexTable_MySql()
 		Dim r As New GenericDataReader(Application)
-		Dim i As Integer
 		Dim iCnt As Integer
 		Dim dm As New DbManager(Application)
 		Dim dt As DataTable
@@ -74,7 +73,7 @@ Public Class DbAdminViewTable
 		Dim sName As String
 		Dim sIdx As String
 		Dim sNonUnique As String
-		Dim i2 As Integer
+		Dim j As Integer
 		Dim sColName As String
 
 		sSql = "SELECT INDEX_NAME, COLUMN_NAME " & _
@@ -122,8 +121,8 @@ Public Class DbAdminViewTable
 				' Each index's column names are joined with commas. For example, rows (IX1, a)
 				' and (IX1, b) give "a,b" in the hidden field.
 				drS = dt.Select("INDEX_NAME = '" & sIdx & "'")
-				For i2 = 0 To drS.Length - 1
-					sColName = drS(i2)("COLUMN_NAME")
+				For j = 0 To drS.Length - 1
+					sColName = drS(j)("COLUMN_NAME")
 
 					If Not sName = "" Then sName = sName & ","
 					sName = sName & sColName
@@ -307,7 +306,7 @@ Public Class DbAdminViewTable
 		Dim sIdx As String
 		Dim sColumns As String
 		Dim sColName As String
-		Dim i2 As Integer
+		Dim j As Integer
 
 		sSql = "select COLUMN_NAME, INDEX_NAME " & _
 			" from ALL_IND_COLUMNS " & _
@@ -343,8 +342,8 @@ Public Class DbAdminViewTable
 
 				sColumns = ""
 				drS = dt.Select("INDEX_NAME = '" & sIdx & "'")
-				For i2 = 0 To drS.Length - 1
-					sColName = drS(i2)("COLUMN_NAME")
+				For j = 0 To drS.Length - 1
+					sColName = drS(j)("COLUMN_NAME")
 
 					If Not sColumns = "" Then sColumns = sColumns & ","
 					sColumns = sColumns & sColName
@@ -378,8 +377,7 @@ Public Class DbAdminViewTable
 		Dim sDesc As String
 		Dim sIdx As String
 		Dim sColumns As String
-		Dim bEnabeDel As Integer
-		Dim sEndNum As String
+		Dim iConstraint As Integer
 
 		sSql = "EXEC sp_helpindex '" & dm.PadQuotes(sTableName) & "'"
 		r.SetCommonDataReader(sSql, sConnectionString, iConnectionType)
@@ -397,7 +395,7 @@ Public Class DbAdminViewTable
 				sIdx = r.GetValue(r.GetOrdinal("index_name"))
 				sColumns = r.GetValue(r.GetOrdinal("index_keys"))
 				sDesc = r.GetValue(r.GetOrdinal("index_description"))
-				bEnabeDel = 0
+				iConstraint = 0
 
 				i = i + 1
 				sIcon = "Index.gif"
@@ -408,7 +406,7 @@ Public Class DbAdminViewTable
 				Else
 					If sDesc.IndexOf("unique key") <> -1 Then
 						sIcon = "UniqueConstraint.gif"
-						bEnabeDel = 1
+						iConstraint = 1
 					End If
 				End If
 
@@ -420,7 +418,7 @@ Public Class DbAdminViewTable
 				Response.Write("<input type=hidden name=hdnIndex" & i & " value=""" & Server.HtmlEncode(sColumns) & """></td>" & vbCrLf)
 				' The second argument to DeleteIndex is 1 for a unique key and 0 for any other
 				' index.
-				Response.Write("<td id='dtDeleteIndex" & i & "' align=center><img src='../images/del.gif' width=11 height=12 onclick='DeleteIndex(" & i & "," & bEnabeDel & ")' style='cursor:pointer'></td>")
+				Response.Write("<td id='dtDeleteIndex" & i & "' align=center><img src='../images/del.gif' width=11 height=12 onclick='DeleteIndex(" & i & "," & iConstraint & ")' style='cursor:pointer'></td>")
 				Response.Write("</tr>" & vbCrLf)
 			Loop
 			r.Close()
@@ -666,28 +664,28 @@ Public Class DbAdminViewTable
 			' This schema-only query returns no data rows, and bKeyInfo makes the IsKey and
 			' IsAutoIncrement values available.
 			Dim sSql As String = "select * from " & .PadColumnName(sTableName, sDbName, True) & " where 0=1"
-			Dim dr As DataRowCollection
+			Dim oRows As DataRowCollection
 			Dim b As Boolean
 			Dim i As Int32
 
 
 			.bKeyInfo = True
-			dr = .GetDataRowCollection(sSql, sConnectionString, iConnectionType)
+			oRows = .GetDataRowCollection(sSql, sConnectionString, iConnectionType)
 
 			' Keys are counted in their own pass before any row is written, so every row's
 			' prime value carries the table's full key count rather than a running total.
-			For i = 0 To dr.Count - 1
-				b = dr(i)("IsKey")
+			For i = 0 To oRows.Count - 1
+				b = oRows(i)("IsKey")
 				If b Then iPrimaryKeyCount = iPrimaryKeyCount + 1
 			Next
 
-			For i = 0 To dr.Count - 1
-				Dim sColumn As String = dr(i)("ColumnName")
-				Dim sSize As String = dr(i)("ColumnSize")
-				Dim sType As String = PadAccessDataType(dr(i)("DATATYPE").FullName, sSize)
-				Dim bNulls As Boolean = dr(i)("AllowDBNull")
-				Dim bKey As Boolean = dr(i)("IsKey")
-				Dim bAutoInc As Boolean = dr(i)("IsAutoIncrement")
+			For i = 0 To oRows.Count - 1
+				Dim sColumn As String = oRows(i)("ColumnName")
+				Dim sSize As String = oRows(i)("ColumnSize")
+				Dim sType As String = PadAccessDataType(oRows(i)("DATATYPE").FullName, sSize)
+				Dim bNulls As Boolean = oRows(i)("AllowDBNull")
+				Dim bKey As Boolean = oRows(i)("IsKey")
+				Dim bAutoInc As Boolean = oRows(i)("IsAutoIncrement")
 
 				Response.Write("<tr " & sClass & ">")
 				Response.Write("<td>")
@@ -844,7 +842,7 @@ Public Class DbAdminViewTable
 			' With the "where 0=1" filter no data rows come back, only schema rows. bKeyInfo
 			' asks for the IsKey and IsAutoIncrement values read below.
 			Dim sSql As String = "select * from " & .PadColumnName(sTableName, sDbName, True) & " where 0=1"
-			Dim dr As DataRowCollection
+			Dim oRows As DataRowCollection
 
 			Dim bAutoInc, bPrimaryKey As Boolean
 			Dim sColumn As String
@@ -852,18 +850,18 @@ Public Class DbAdminViewTable
 			Dim i As Int32
 
 			.bKeyInfo = True
-			dr = .GetDataRowCollection(sSql, sConnectionString, iConnectionType)
+			oRows = .GetDataRowCollection(sSql, sConnectionString, iConnectionType)
 
 			' Column codes are 2 for auto-increment, 1 for key and 0 for the rest.
 			' Auto-increment takes precedence over key, and the first entry for a name wins if
 			' it repeats.
-			For i = 0 To dr.Count - 1
-				bPrimaryKey = dr(i)("IsKey")
-				bAutoInc = dr(i)("IsAutoIncrement")
+			For i = 0 To oRows.Count - 1
+				bPrimaryKey = oRows(i)("IsKey")
+				bAutoInc = oRows(i)("IsAutoIncrement")
 				' Keys are stored as PadColumnName output, while the callers look them up by
 				' the column name read from the catalog. A key icon appears only where those
 				' two strings are the same.
-				sColumn = .PadColumnName(dr(i)("ColumnName"), sDbName, False)
+				sColumn = .PadColumnName(oRows(i)("ColumnName"), sDbName, False)
 
 				If bPrimaryKey Then iPrimaryKeyCount = iPrimaryKeyCount + 1
 

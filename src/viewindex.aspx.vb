@@ -58,8 +58,6 @@ Public Class viewIndex
     cn = CreateObject("ADODB.Connection")
     cat = CreateObject("ADOX.Catalog")
 
-    Dim sChar As String = ""
-
     cn.Open(sConnectionString)
     cat.ActiveConnection = cn
 

@@ -1,35 +1,35 @@
 Imports System.Net
 Imports System.Text.RegularExpressions
 
-' Issue 5: tables, views, columns, indexes, keys, statistics and the column profile, on the MariaDB database t5_shop.
-' The connection's own database is t5_home, so each page must follow the db of its URL, as the tree gives it.
+' Tables, views, columns, indexes, keys, statistics and the column profile, on the MariaDB database shop_db.
+' The connection's own database is shop_home, so each page must follow the db of its URL, as the tree gives it.
 Public Class TableTests
     Private Shared ReadOnly ConnectionId As String = NewConnection()
     Private ReadOnly Browser As New Site("admin", "admin")
 
     Private Shared Function NewConnection() As String
-        Site.NewDatabase("t5_home")
-        Return Site.AddConnection("t5_conn", "t5_home")
+        Site.NewDatabase("shop_home")
+        Return Site.AddConnection("shop_conn", "shop_home")
     End Function
 
     ' Customers and their orders joined by a foreign key, an index on the orders, a view of the big ones.
     Public Sub New()
-        Site.NewDatabase("t5_shop")
+        Site.NewDatabase("shop_db")
         For Each statement In {
-            "CREATE TABLE t5_customer (id INT AUTO_INCREMENT PRIMARY KEY, name VARCHAR(50) NOT NULL, city VARCHAR(30) DEFAULT 'Paris')",
-            "CREATE TABLE t5_order (order_id INT AUTO_INCREMENT, line INT NOT NULL, customer_id INT, ship_to INT, amount DECIMAL(10,2)," &
-                " note VARCHAR(20), PRIMARY KEY (order_id, line), CONSTRAINT fk_t5_customer FOREIGN KEY (customer_id) REFERENCES t5_customer (id))",
-            "CREATE INDEX ix_t5_amount ON t5_order (amount)",
-            "CREATE VIEW t5_big_orders AS SELECT order_id, amount FROM t5_order WHERE amount > 100",
-            "INSERT INTO t5_customer (name, city) VALUES ('Ann', 'Oslo'), ('Bob', 'Oslo'), ('Cid', 'Rome')",
-            "INSERT INTO t5_order (line, customer_id, amount) VALUES (1, 1, 50), (1, 1, 150), (1, 2, 300), (1, 3, 300), (1, 3, 20)",
-            "ANALYZE TABLE t5_customer, t5_order"}
-            Site.Sql(statement, "t5_shop")
+            "CREATE TABLE shop_customer (id INT AUTO_INCREMENT PRIMARY KEY, name VARCHAR(50) NOT NULL, city VARCHAR(30) DEFAULT 'Paris')",
+            "CREATE TABLE shop_order (order_id INT AUTO_INCREMENT, line INT NOT NULL, customer_id INT, ship_to INT, amount DECIMAL(10,2)," &
+                " note VARCHAR(20), PRIMARY KEY (order_id, line), CONSTRAINT fk_t5_customer FOREIGN KEY (customer_id) REFERENCES shop_customer (id))",
+            "CREATE INDEX ix_t5_amount ON shop_order (amount)",
+            "CREATE VIEW shop_big_orders AS SELECT order_id, amount FROM shop_order WHERE amount > 100",
+            "INSERT INTO shop_customer (name, city) VALUES ('Ann', 'Oslo'), ('Bob', 'Oslo'), ('Cid', 'Rome')",
+            "INSERT INTO shop_order (line, customer_id, amount) VALUES (1, 1, 50), (1, 1, 150), (1, 2, 300), (1, 3, 300), (1, 3, 20)",
+            "ANALYZE TABLE shop_customer, shop_order"}
+            Site.Sql(statement, "shop_db")
         Next
     End Sub
 
     Private Function Page(ByVal url As String) As String
-        Return Browser.Get("DbAdmin/" & url & If(url.Contains("?"), "&", "?") & "connectionId=" & ConnectionId & "&db=t5_shop")
+        Return Browser.Get("DbAdmin/" & url & If(url.Contains("?"), "&", "?") & "connectionId=" & ConnectionId & "&db=shop_db")
     End Function
 
     ' The href of the page's first link (single or double quoted) whose URL holds the text.
@@ -40,7 +40,7 @@ Public Class TableTests
     ' What the pages' RunSql posts; Execute answers "1" when the batch ran.
     Private Sub Run(ByVal sql As String)
         Assert.Contains("<textarea name=txtError>1</textarea>",
-            Browser.Post("DbAdmin/Execute.aspx?db=t5_shop", "hdnConnectionId", ConnectionId, "txtSqlCommand", sql))
+            Browser.Post("DbAdmin/Execute.aspx?db=shop_db", "hdnConnectionId", ConnectionId, "txtSqlCommand", sql))
     End Sub
 
     ' tables.js Pad for MySql: the part after a first dot in backticks.
@@ -50,41 +50,41 @@ Public Class TableTests
     End Function
 
     <Fact>
-    Public Sub Job1_TablesWithRowsAndSpace_SortedByNameAndRows_DropTable()
+    Public Sub TablesWithRowsAndSpace_SortedByNameAndRows_DropTable()
         Dim list = Page("viewTables.aspx")
-        Assert.Matches("t5_customer</a></td><td align=right>3</td><td align=right>\d+</td><td align=right>\d+</td>", list)
-        Assert.DoesNotContain("t5_big_orders", list)
+        Assert.Matches("shop_customer</a></td><td align=right>3</td><td align=right>\d+</td><td align=right>\d+</td>", list)
+        Assert.DoesNotContain("shop_big_orders", list)
         list = Browser.Get("DbAdmin/viewTables.aspx" & Link(list, "sort=Name"))
-        Assert.InRange(list.IndexOf("> t5_customer<"), 0, list.IndexOf("> t5_order<"))
+        Assert.InRange(list.IndexOf("> shop_customer<"), 0, list.IndexOf("> shop_order<"))
         list = Browser.Get("DbAdmin/viewTables.aspx" & Link(list, "sort=Rows"))
-        Assert.InRange(list.IndexOf("> t5_order<"), 0, list.IndexOf("> t5_customer<"))
+        Assert.InRange(list.IndexOf("> shop_order<"), 0, list.IndexOf("> shop_customer<"))
         Assert.Contains("""DROP TABLE "" + Pad(Text(""dtName"" + i), sDbName, sDb)", list)
-        Run("DROP TABLE `t5_order`")
-        Assert.DoesNotContain("t5_order", Page("viewTables.aspx"))
+        Run("DROP TABLE `shop_order`")
+        Assert.DoesNotContain("shop_order", Page("viewTables.aspx"))
     End Sub
 
     <Fact>
-    Public Sub Job2_ColumnsWithKeyAndAutoAndIndexes_DropColumnAndIndex()
-        Site.Sql("CREATE TABLE t5_order (line INT NULL, other_col INT)", Site.NewDatabase("t5_shop_copy"))
-        Assert.Contains("name=""chkNulls"" >", Page("viewColumn.aspx?table=t5_order&column=line&prime=1"))
-        Assert.Contains("name=""txtDataType"" value=""""", Page("viewColumn.aspx?table=t5_order&column=other_col&prime=1"))
-        Dim table = Page("viewTable.aspx?table=t5_order")
+    Public Sub ColumnsWithKeyAndAutoAndIndexes_DropColumnAndIndex()
+        Site.Sql("CREATE TABLE shop_order (line INT NULL, other_col INT)", Site.NewDatabase("shop_copy"))
+        Assert.Contains("name=""chkNulls"" >", Page("viewColumn.aspx?table=shop_order&column=line&prime=1"))
+        Assert.Contains("name=""txtDataType"" value=""""", Page("viewColumn.aspx?table=shop_order&column=other_col&prime=1"))
+        Dim table = Page("viewTable.aspx?table=shop_order")
         Assert.DoesNotContain("other_col", table)
         Assert.Matches("ColumnAuto.gif[^\n]*> order_id</a>", table)
         Assert.Matches("ColumnKey.gif[^\n]*> line</a>", table)
         Assert.Contains(">ix_t5_amount</a>", table)
-        Assert.Contains("sTable = ""`t5_order`""", table)
+        Assert.Contains("sTable = ""`shop_order`""", table)
         Assert.Contains("""ALTER TABLE "" + sTable + "" DROP COLUMN "" + Quote(Text(""dtName"" + i), sDbName)", table)
         Assert.Contains("""DROP INDEX "" + Quote(sIndex, sDbName) + "" ON "" + sTable", Browser.Get("DbAdmin/tables.js"))
-        Run("ALTER TABLE `t5_order` DROP COLUMN `note`")
-        Run("DROP INDEX `ix_t5_amount` ON `t5_order`")
-        table = Page("viewTable.aspx?table=t5_order")
+        Run("ALTER TABLE `shop_order` DROP COLUMN `note`")
+        Run("DROP INDEX `ix_t5_amount` ON `shop_order`")
+        table = Page("viewTable.aspx?table=shop_order")
         Assert.DoesNotContain("> note</a>", table)
         Assert.DoesNotContain("ix_t5_amount", table)
     End Sub
 
     <Fact>
-    Public Sub Job3_CreateTable_AddColumn_ChangeColumn()
+    Public Sub CreateTable_AddColumn_ChangeColumn()
         Assert.Contains("AUTO_INCREMENT PRIMARY KEY", Page("addTable.aspx"))
         Run("CREATE TABLE NewTable (" & vbCrLf & "    Id int NOT NULL AUTO_INCREMENT PRIMARY KEY," & vbCrLf & "    Name varchar(50) NULL" & vbCrLf & ")")
         Assert.Contains("> NewTable</a>", Page("viewTables.aspx"))
@@ -104,14 +104,14 @@ Public Class TableTests
     End Sub
 
     <Fact>
-    Public Sub Job4_CreateUniqueAndPlainIndex_ShowIndex()
-        Dim form = Page("addIndex.aspx?table=t5_customer")
+    Public Sub CreateUniqueAndPlainIndex_ShowIndex()
+        Dim form = Page("addIndex.aspx?table=shop_customer")
         Assert.Contains("<option value=""city"">city</option>", form)
         Assert.Contains("""INDEX "" + Quote(f.txtIndexName.value, sDbName)", form)
         Assert.Contains(""" ON "" + sTable + "" ("" + aColumns.join("", "") + "")""", form)
-        Run("CREATE UNIQUE INDEX `ux_t5_name` ON `t5_customer` (`name`)")
-        Run("CREATE INDEX `ix_t5_city` ON `t5_customer` (`name`, `city`)")
-        Dim table = Page("viewTable.aspx?table=t5_customer")
+        Run("CREATE UNIQUE INDEX `ux_t5_name` ON `shop_customer` (`name`)")
+        Run("CREATE INDEX `ix_t5_city` ON `shop_customer` (`name`, `city`)")
+        Dim table = Page("viewTable.aspx?table=shop_customer")
         Assert.Contains("IndexC.gif' title=""Unique"">ux_t5_name</a>", table)
         Assert.Contains("Index.gif' title=""Non Unique"">ix_t5_city</a>", table)
         Dim index = Browser.Get("DbAdmin/" & Link(table, "index=ix_t5_city"))
@@ -119,50 +119,50 @@ Public Class TableTests
     End Sub
 
     <Fact>
-    Public Sub Job5_AddForeignKey_ListedOnBothTables_Drop()
-        Dim form = Page("addFK.aspx?table=t5_order")
+    Public Sub AddForeignKey_ListedOnBothTables_Drop()
+        Dim form = Page("addFK.aspx?table=shop_order")
         Assert.Contains("<option value=""ship_to"">", form)
         Assert.Contains("FOREIGN KEY ("" + Quote(f.selColumn.value, sDbName) + "") REFERENCES "" + Pad(f.selRefTable.value, sDbName, sDb)", form)
-        Dim referenced = Regex.Match(form, "<option value=""([^""]*t5_customer)""").Groups(1).Value
+        Dim referenced = Regex.Match(form, "<option value=""([^""]*shop_customer)""").Groups(1).Value
         Assert.Contains("<Name>id</Name> <ColumnSize>4</ColumnSize> <AllowDBNull>0</AllowDBNull> <IsKey>1</IsKey>",
             Page("addFK.aspx?table=" & Uri.EscapeDataString(referenced) & "&getKeyCols=1"))
-        Run("ALTER TABLE `t5_order` ADD CONSTRAINT `fk_t5_ship` FOREIGN KEY (`ship_to`) REFERENCES " & Pad(referenced) & " (`id`)")
-        Assert.Matches("(?s)Referenced Tables.*>t5_customer</a>.*id='dtFK\d'>fk_t5_ship<", Page("viewFKs.aspx?table=t5_order"))
-        Dim keys = Page("viewFKs.aspx?table=t5_customer")
-        Assert.Matches("(?s)Referencing Tables.*>t5_order</a>.*DeleteFK\((\d),true\).*id='dtFK\1'>fk_t5_ship<", keys)
+        Run("ALTER TABLE `shop_order` ADD CONSTRAINT `fk_t5_ship` FOREIGN KEY (`ship_to`) REFERENCES " & Pad(referenced) & " (`id`)")
+        Assert.Matches("(?s)Referenced Tables.*>shop_customer</a>.*id='dtFK\d'>fk_t5_ship<", Page("viewFKs.aspx?table=shop_order"))
+        Dim keys = Page("viewFKs.aspx?table=shop_customer")
+        Assert.Matches("(?s)Referencing Tables.*>shop_order</a>.*DeleteFK\((\d),true\).*id='dtFK\1'>fk_t5_ship<", keys)
         Assert.Contains("sDbName == ""MySql"" ? ""DROP FOREIGN KEY ?""", keys)
-        Run("ALTER TABLE `t5_order` DROP FOREIGN KEY `fk_t5_ship`")
-        Assert.DoesNotContain("fk_t5_ship", Page("viewFKs.aspx?table=t5_customer"))
+        Run("ALTER TABLE `shop_order` DROP FOREIGN KEY `fk_t5_ship`")
+        Assert.DoesNotContain("fk_t5_ship", Page("viewFKs.aspx?table=shop_customer"))
     End Sub
 
     <Fact>
-    Public Sub Job6_StatisticsListIndexStatistics()
-        Dim stats = Browser.Get("DbAdmin/" & Link(Page("viewTable.aspx?table=t5_order"), "viewStatistics.aspx"))
+    Public Sub StatisticsListIndexStatistics()
+        Dim stats = Browser.Get("DbAdmin/" & Link(Page("viewTable.aspx?table=shop_order"), "viewStatistics.aspx"))
         Assert.Contains("<td>PRIMARY</td><td>0</td><td>2</td><td>line</td>", stats)
         Assert.Contains("<td>ix_t5_amount</td><td>1</td><td>1</td><td>amount</td><td>A</td><td>5</td><td>BTREE</td>", stats)
     End Sub
 
     <Fact>
-    Public Sub Job7_ListViews_EditViewSql_DropView()
-        Site.Sql("CREATE VIEW `t5_r&d` AS SELECT 1 AS x", "t5_shop")
+    Public Sub ListViews_EditViewSql_DropView()
+        Site.Sql("CREATE VIEW `shop_r&d` AS SELECT 1 AS x", "shop_db")
         Dim list = Page("viewViews.aspx")
-        Assert.Contains("> t5_r&amp;d</a>", list)
+        Assert.Contains("> shop_r&amp;d</a>", list)
         Assert.Contains("""DROP VIEW "" + Pad(Text(""dtName"" + i), sDbName, sDb)", list)
-        Dim view = Browser.Get("DbAdmin/" & Link(list, "view=t5_big_orders"))
+        Dim view = Browser.Get("DbAdmin/" & Link(list, "view=shop_big_orders"))
         Dim sql = WebUtility.HtmlDecode(Regex.Match(view, "(?s)<textarea name=""txtSql""[^>]*>(.*?)</textarea>").Groups(1).Value)
-        Assert.StartsWith("DROP VIEW IF EXISTS `t5_big_orders`;" & vbCrLf & "GO" & vbCrLf & "CREATE ", sql)
+        Assert.StartsWith("DROP VIEW IF EXISTS `shop_big_orders`;" & vbCrLf & "GO" & vbCrLf & "CREATE ", sql)
         Assert.Contains("id='dtName1'>amount</td>", view)
         Run(sql.Replace("> 100", "> 200"))
-        Assert.Contains("&gt; 200</textarea>", Page("viewView.aspx?view=t5_big_orders"))
-        Run("DROP VIEW `t5_big_orders`")
-        Assert.DoesNotContain("t5_big_orders", Page("viewViews.aspx"))
+        Assert.Contains("&gt; 200</textarea>", Page("viewView.aspx?view=shop_big_orders"))
+        Run("DROP VIEW `shop_big_orders`")
+        Assert.DoesNotContain("shop_big_orders", Page("viewViews.aspx"))
     End Sub
 
     <Fact>
-    Public Sub Job8_ColumnProfile_ValuesWithCounts_SortedByValueAndCount()
-        Site.Sql("UPDATE t5_order SET note = 'R&D' WHERE amount = 20", "t5_shop")
-        Dim profile = Browser.Get(Link(Page("viewTable.aspx?table=t5_order"), "DbAnalyzer/viewTable.aspx").Replace("../", ""))
-        Assert.Contains(">t5_order</td><td align=right>5</td>", profile)
+    Public Sub ColumnProfile_ValuesWithCounts_SortedByValueAndCount()
+        Site.Sql("UPDATE shop_order SET note = 'R&D' WHERE amount = 20", "shop_db")
+        Dim profile = Browser.Get(Link(Page("viewTable.aspx?table=shop_order"), "DbAnalyzer/viewTable.aspx").Replace("../", ""))
+        Assert.Contains(">shop_order</td><td align=right>5</td>", profile)
         Assert.Contains(">amount</a></td><td align=right>4</td><td align=right>20.00</td><td align=right>300.00</td>", profile)
         Assert.Contains(">customer_id</a></td><td align=right>3</td><td align=right>1</td><td align=right>3</td>", profile)
         Assert.Contains(">note</a></td><td align=right>1</td><td align=right>R&amp;D</td>", profile)
