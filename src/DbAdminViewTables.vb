@@ -13,7 +13,7 @@ Public Class DbAdminViewTables
         sConnectionId = Request.QueryString("connectionId")
         'Get Connection information
         SetConnection()
-        ' Load Databases to PullDown
+        ' Point the connection at the request's database
         UpdateConnectionStringDb()
 
     End Sub

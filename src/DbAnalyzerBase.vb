@@ -63,16 +63,16 @@ Public Class DbAnalyzerBase
         Dim lRowsSum As Long = 0
         Dim lDataSum As Long = 0
         Dim lIndexSum As Long = 0
-        Dim bShow As Boolean
+        Dim bIsView As Boolean
 
         For i = 0 To oDataView.Count - 1
 
             sTable = oDataView.Item(i).Item("Name")
 
             ' --- Bei MySql werden abgeleitete Tables nicht aufbereitet ---
-            bShow = sDbName = "MySql" AndAlso IsDBNull(oDataView.Item(i).Item("Data_length"))
+            bIsView = sDbName = "MySql" AndAlso IsDBNull(oDataView.Item(i).Item("Data_length"))
 
-            If (sTableName = "" OrElse sTableName = sTable) AndAlso Not bShow Then
+            If (sTableName = "" OrElse sTableName = sTable) AndAlso Not bIsView Then
                 Response.Write("<tr " & sClass & ">")
 
                 If sTableName = "" Then
@@ -179,13 +179,13 @@ Public Class DbAnalyzerBase
 
 
         ' --- Zunächst die Tables einlesen ------
-        Dim oTableTable As DataTable
+        Dim oTables As DataTable
 
         Dim sSqlTables As String = "SELECT TABSCHEMA, TABNAME, CARD " & _
                                     " FROM SYSCAT.TABLES " & _
                                     " WHERE TABSCHEMA NOT LIKE 'SYS%' AND TYPE = 'T'"
 
-        oTableTable = oManager.GetTable(sSqlTables, sConnectionString, iConnectionType)
+        oTables = oManager.GetTable(sSqlTables, sConnectionString, iConnectionType)
         Dim oDataTable As DataTable
 
         Dim sSql As String
@@ -202,11 +202,11 @@ Public Class DbAnalyzerBase
         Dim sTable As String
         Dim lRows As Long
 
-        For i = 0 To oTableTable.Rows.Count - 1
-            sSchema = oTableTable.Rows(i).Item("TABSCHEMA") & ""
+        For i = 0 To oTables.Rows.Count - 1
+            sSchema = oTables.Rows(i).Item("TABSCHEMA") & ""
 
-            sTable = oTableTable.Rows(i).Item("TABNAME") & ""
-            lRows = oTableTable.Rows(i).Item("CARD")
+            sTable = oTables.Rows(i).Item("TABNAME") & ""
+            lRows = oTables.Rows(i).Item("CARD")
 
             sTable = oManager.PadColumnName(sTable, sDbName, False)
             If sSchemaName = "" Or sSchemaName = sSchema Then
@@ -269,9 +269,6 @@ Public Class DbAnalyzerBase
         Dim oSchemaTable As DataTable
         oSchemaTable = oManager.GetSchemaTable(sConnectionString, iConnectionType, "")
 
-        Dim sSql As String
-
-        sSql = ""
         Dim oDataTable As DataTable
         oDataTable = New DataTable
         oDataTable.Columns.Add(New DataColumn("Name"))
@@ -334,9 +331,6 @@ Public Class DbAnalyzerBase
         Dim oSchemaTable As DataTable
         oSchemaTable = oManager.GetSchemaTable(sConnectionString, iConnectionType, "")
 
-        Dim sSql As String
-
-        sSql = ""
         Dim iCount As Integer = 0
 
         Dim oDataTable As DataTable

@@ -86,7 +86,7 @@ Public Class viewColumn
 		Response.Write("<tr>")
 		Response.Write("<th><a href='?" & GetBaseUrl() & "&sort=Name'>Value</a> " & GetSortIcon("Name", sSort) & " </th>")
 		Response.Write("<th><a href='?" & GetBaseUrl() & "&sort=DCount'>Distinct Count</a> " & GetSortIcon("DCount", sSort) & "</th>")
-		Response.Write("</tr>" & VbCrLf)
+		Response.Write("</tr>" & vbCrLf)
 		Dim sClass As String = ""
 		Dim iRows As Long = 0
 		While oDataReader.Read()

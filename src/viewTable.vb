@@ -18,7 +18,7 @@ Public Class viewTable
         sConnectionId = Request.QueryString("connectionId")
         'Get Connection information
         SetConnection()
-        ' Load Databases to PullDown
+        ' Point the connection at the request's database
         UpdateConnectionStringDb()
 
     End Sub
