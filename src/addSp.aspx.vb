@@ -1,5 +1,3 @@
-Imports DbAdmin.DbAdminBase
-
 Public Class addSp
     Inherits DbAdminBase
 

@@ -89,15 +89,14 @@ Public Class viewFunctions
   Private Sub GetTable_ORA()
     Dim dvTable As DataView
     Dim dbm As New DbManager(Application)
-    ' This local value hides the inherited sDatabaseName and is trimmed. It is used as the Oracle
-    ' owner whose functions are listed.
-    Dim sDatabaseName As String = Trim(Request.QueryString("db") & "")
+    ' The trimmed db value is the Oracle owner whose functions are listed.
+    Dim sDb As String = Trim(Request.QueryString("db") & "")
     Dim dTable As DataTable
     Dim sClass, sSql As String
     Dim i As Long
     Dim sProcName, sCreateDate, sImageName As String
     sSql = "select OBJECT_NAME, CREATED" & _
-        " from dba_objects where object_type = 'FUNCTION' and owner = '" & dbm.PadQuotes(sDatabaseName) & "'"
+        " from dba_objects where object_type = 'FUNCTION' and owner = '" & dbm.PadQuotes(sDb) & "'"
     dTable = dbm.GetTable(sSql, sConnectionString, iConnectionType)
     If dTable.Rows.Count = 0 Then
       Exit Sub
@@ -117,7 +116,7 @@ Public Class viewFunctions
       sCreateDate = dvTable(CInt(i))("CREATED") & ""
       sImageName = "Function.gif"
       Response.Write("<tr " & sClass & ">")
-      Response.Write("<td id='dtName" & i & "'><a href='viewProcedure.aspx?type=f&connectionId=" & Server.HtmlEncode(Server.UrlEncode(sConnectionId)) & "&db=" & Server.HtmlEncode(Server.UrlEncode(sDatabaseName)) & "&sp=" & Server.HtmlEncode(Server.UrlEncode(sProcName)) & "'><img src='../images/" & sImageName & "' border='0' width=16 height=16> " & Server.HtmlEncode(sProcName) & "</a></td>")
+      Response.Write("<td id='dtName" & i & "'><a href='viewProcedure.aspx?type=f&connectionId=" & Server.HtmlEncode(Server.UrlEncode(sConnectionId)) & "&db=" & Server.HtmlEncode(Server.UrlEncode(sDb)) & "&sp=" & Server.HtmlEncode(Server.UrlEncode(sProcName)) & "'><img src='../images/" & sImageName & "' border='0' width=16 height=16> " & Server.HtmlEncode(sProcName) & "</a></td>")
       Response.Write("<td align=center>" & sCreateDate & "</td>")
       Response.Write("<td align=center><img src='../images/del.gif' width=11 height=12 onclick='Delete(" & i & ")' style='cursor:pointer'></td>")
 
@@ -136,11 +135,11 @@ Public Class viewFunctions
   Private Sub GetTable_MySql()
     Dim dvTable As DataView
     Dim dbm As New DbManager(Application)
-    Dim sDatabaseName As String = Trim(Request.QueryString("db") & "")
+    Dim sDb As String = Trim(Request.QueryString("db") & "")
     Dim dTable As DataTable
     Dim sClass, sSql As String
     Dim i As Long
-    Dim sProcName, sCreateDate, modifiedDate As String
+    Dim sProcName, sCreateDate, sModifiedDate As String
     ' SHOW FUNCTION STATUS returns functions from every database. The Db check below keeps only
     ' the requested one.
     sSql = "SHOW FUNCTION STATUS"
@@ -161,16 +160,16 @@ Public Class viewFunctions
     For i = 0 To dvTable.Count - 1
       ' The match is on the exact trimmed name. If the result has rows but none match, a
       ' header-only table is still written.
-      If dvTable(CInt(i))("Db") & "" = sDatabaseName Then
+      If dvTable(CInt(i))("Db") & "" = sDb Then
         sProcName = dvTable(CInt(i))("name") & ""
         sCreateDate = dvTable(CInt(i))("created") & ""
-        modifiedDate = dvTable(CInt(i))("modified") & ""
+        sModifiedDate = dvTable(CInt(i))("modified") & ""
         Response.Write("<tr " & sClass & ">")
         ' The index i counts all rows, including skipped ones, so the dtName ids and Delete
         ' arguments can skip numbers. They still pair with each other.
-        Response.Write("<td id='dtName" & i & "'><a href='viewProcedure.aspx?type=f&connectionId=" & Server.HtmlEncode(Server.UrlEncode(sConnectionId)) & "&db=" & Server.HtmlEncode(Server.UrlEncode(sDatabaseName)) & "&sp=" & Server.HtmlEncode(Server.UrlEncode(sProcName)) & "'><img src='../images/Function.gif' border='0' width=16 height=16> " & Server.HtmlEncode(sProcName) & "</a></td>")
+        Response.Write("<td id='dtName" & i & "'><a href='viewProcedure.aspx?type=f&connectionId=" & Server.HtmlEncode(Server.UrlEncode(sConnectionId)) & "&db=" & Server.HtmlEncode(Server.UrlEncode(sDb)) & "&sp=" & Server.HtmlEncode(Server.UrlEncode(sProcName)) & "'><img src='../images/Function.gif' border='0' width=16 height=16> " & Server.HtmlEncode(sProcName) & "</a></td>")
         Response.Write("<td align=center>" & sCreateDate & "</td>")
-        Response.Write("<td align=center>" & modifiedDate & "</td>")
+        Response.Write("<td align=center>" & sModifiedDate & "</td>")
         Response.Write("<td align=center><img src='../images/del.gif' width=11 height=12 onclick='Delete(" & i & ")' style='cursor:pointer'></td>")
         Response.Write("</tr>" & vbCrLf)
         ' The shading toggles only for rows that are written, so the stripes stay even after
@@ -191,14 +190,14 @@ Public Class viewFunctions
     Dim dvTable As DataView
     Dim dbm As New DbManager(Application)
     Dim dTable As DataTable
-    Dim sSql, sClass, sCreateDate, sProcName, sFnName, sFnSchemaName, owner As String
+    Dim sSql, sClass, sCreateDate, sProcName, sFnName, sFnSchemaName, sSchemaField As String
     Dim i As Long
     ' SQL2000 resolves the owner with USER_NAME(uid). Later versions use schema_name(uid).
-    owner = "schema_name"
+    sSchemaField = "schema_name"
     If sDbName = "SQL2000" Then
-      owner = "USER_NAME"
+      sSchemaField = "USER_NAME"
     End If
-    sSql = "Select name, type, " + owner + "(uid) as ROUTINE_SCHEMA, crdate from dbo.sysobjects" & _
+    sSql = "Select name, type, " + sSchemaField + "(uid) as ROUTINE_SCHEMA, crdate from dbo.sysobjects" & _
                 " where type in ('FN', 'TF')"
     dTable = dbm.GetTable(sSql, sConnectionString, iConnectionType)
     If dTable.Rows.Count = 0 Then
@@ -212,7 +211,7 @@ Public Class viewFunctions
     Response.Write("<th>Delete</th>" & vbCrLf)
     Response.Write("</tr>" & vbCrLf)
     sClass = ""
-    Dim sDatabaseName As String = Trim(Request.QueryString("db") & "")
+    Dim sDb As String = Trim(Request.QueryString("db") & "")
     dvTable = New DataView(dTable)
     ' Functions sharing a name under different schemas end up next to each other.
     dvTable.Sort = "name, ROUTINE_SCHEMA"
@@ -226,7 +225,7 @@ Public Class viewFunctions
       Dim sType As String = dvTable(CInt(i))("type") & ""
       Dim sImageName As String = IIf(sType = "TF", "TableFunction.gif", "Function.gif")
       Response.Write("<tr " & sClass & ">")
-      Response.Write("<td id='dtName" & i & "'><a href='viewProcedure.aspx?type=f&connectionId=" & Server.HtmlEncode(Server.UrlEncode(sConnectionId)) & "&db=" & Server.HtmlEncode(Server.UrlEncode(sDatabaseName)) & "&sp=" & Server.HtmlEncode(Server.UrlEncode(sProcName)) & "'><img src='../images/" & sImageName & "' border='0' width=16 height=16> " & Server.HtmlEncode(sFnName) & "</a></td>")
+      Response.Write("<td id='dtName" & i & "'><a href='viewProcedure.aspx?type=f&connectionId=" & Server.HtmlEncode(Server.UrlEncode(sConnectionId)) & "&db=" & Server.HtmlEncode(Server.UrlEncode(sDb)) & "&sp=" & Server.HtmlEncode(Server.UrlEncode(sProcName)) & "'><img src='../images/" & sImageName & "' border='0' width=16 height=16> " & Server.HtmlEncode(sFnName) & "</a></td>")
       Response.Write("<td>" & Server.HtmlEncode(sFnSchemaName) & "</td>")
       Response.Write("<td align=center>" & sCreateDate & "</td>")
       Response.Write("<td align=center><img src='../images/del.gif' width=11 height=12 onclick='Delete(" & i & ")' style='cursor:pointer'></td>")

@@ -21,7 +21,7 @@ Public Class viewProcedureSecurity
             Exit Sub
         End If
 
-        Dim dbManagerCmd As New DbManager(Application)
+        Dim oDbManager As New DbManager(Application)
         Dim sSql As String = ""
         If Left(sDbName, 3) = "SQL" Then
             If sDbName = "SQL2000" Then
@@ -55,7 +55,7 @@ Public Class viewProcedureSecurity
                 End If
 
             End If
-            sSql &= " = '" & dbManagerCmd.PadQuotes(sTableName) & "'"
+            sSql &= " = '" & oDbManager.PadQuotes(sTableName) & "'"
         ElseIf sDbName = "ORA" Then
             sSql = "SELECT GRANTEE as user_name, " & _
                 "PRIVILEGE AS permission_name, " & _
@@ -63,10 +63,10 @@ Public Class viewProcedureSecurity
                 "FROM DBA_TAB_PRIVS WHERE "
 
             If Not sTableName.IndexOf(".") = -1 Then
-                sSql &= " OWNER || '.' || TABLE_NAME = '" & dbManagerCmd.PadQuotes(sTableName) & "'"
+                sSql &= " OWNER || '.' || TABLE_NAME = '" & oDbManager.PadQuotes(sTableName) & "'"
             Else
-                sSql &= " TABLE_NAME = '" & dbManagerCmd.PadQuotes(sTableName) & "' AND " & _
-                    "OWNER = '" & dbManagerCmd.PadQuotes(sDatabaseName) & "'"
+                sSql &= " TABLE_NAME = '" & oDbManager.PadQuotes(sTableName) & "' AND " & _
+                    "OWNER = '" & oDbManager.PadQuotes(sDatabaseName) & "'"
             End If
         ElseIf sDbName = "DB2" Then
             sSql = "SELECT GRANTEE AS user_name, " & _
@@ -74,15 +74,15 @@ Public Class viewProcedureSecurity
                 "FROM SYSCAT.ROUTINEAUTH WHERE "
 
             If Not sTableName.IndexOf(".") = -1 Then
-                sSql &= " SCHEMA || '.' || SPECIFICNAME = '" & dbManagerCmd.PadQuotes(sTableName) & "'"
+                sSql &= " SCHEMA || '.' || SPECIFICNAME = '" & oDbManager.PadQuotes(sTableName) & "'"
             Else
-                sSql &= " SPECIFICNAME = '" & dbManagerCmd.PadQuotes(sTableName) & "' AND " & _
-                    "SCHEMA = '" & dbManagerCmd.PadQuotes(sDatabaseName) & "'"
+                sSql &= " SPECIFICNAME = '" & oDbManager.PadQuotes(sTableName) & "' AND " & _
+                    "SCHEMA = '" & oDbManager.PadQuotes(sDatabaseName) & "'"
             End If
         ElseIf sDbName = "MySql" Then
             sSql = "select User  as `user_name`, Proc_Priv as permission_name, Routine_type AS state_desc " & _
-                " from `mysql`.`procs_priv` WHERE Routine_name = '" & dbManagerCmd.PadQuotes(sTableName) & _
-                    "' and Db = '" & dbManagerCmd.PadQuotes(sDatabaseName) & "'"
+                " from `mysql`.`procs_priv` WHERE Routine_name = '" & oDbManager.PadQuotes(sTableName) & _
+                    "' and Db = '" & oDbManager.PadQuotes(sDatabaseName) & "'"
 
         End If
         If sSql = "" Then
@@ -91,7 +91,7 @@ Public Class viewProcedureSecurity
 
         Dim dtData As Data.DataTable = Nothing
         Try
-            dtData = dbManagerCmd.GetTable(sSql, sConnectionString, iConnectionType)
+            dtData = oDbManager.GetTable(sSql, sConnectionString, iConnectionType)
         Catch ex As Exception
             Response.Write(ex.Message)
             Response.End()
@@ -100,7 +100,7 @@ Public Class viewProcedureSecurity
             Exit Sub
         End If
 
-        Dim sName, sPermission, sState, sGrant As String
+        Dim sName, sPermission, sState, sDelSql As String
         Response.Write("<table border=1 cellspacing=1 width='100%'>" & vbCrLf)
         Response.Write("<tr>" & vbCrLf)
         Response.Write("<th>Grantee</th>" & vbCrLf)
@@ -114,23 +114,23 @@ Public Class viewProcedureSecurity
             sName = dtData.Rows(iCounter)("user_name") & ""
             sPermission = dtData.Rows(iCounter)("permission_name") & ""
             sState = "GRANT"
-            sGrant = sPermission & " ON ? " & "FROM " & sName
+            sDelSql = sPermission & " ON ? " & "FROM " & sName
             If Left(sDbName, 3) = "SQL" Then
                 sState = dtData.Rows(iCounter)("state_desc")
                 If sState = "GRANT_WITH_GRANT_OPTION" OrElse sState = "Grant_WGO" Then
-                    sGrant &= " CASCADE"
+                    sDelSql &= " CASCADE"
                 End If
             ElseIf sDbName = "ORA" Then
                 sState = dtData.Rows(iCounter)("GRANTABLE") & ""
             ElseIf sDbName = "DB2" Then
                 sState = dtData.Rows(iCounter)("EXECUTEAUTH") & ""
-                sGrant = "EXECUTE ON PROCEDURE ? FROM " & sName & " RESTRICT "
+                sDelSql = "EXECUTE ON PROCEDURE ? FROM " & sName & " RESTRICT "
             ElseIf sDbName = "MySql" Then
-                sGrant = sPermission & " ON " & dtData.Rows(iCounter)("state_desc") & " ? FROM  " & sName
+                sDelSql = sPermission & " ON " & dtData.Rows(iCounter)("state_desc") & " ? FROM  " & sName
             End If
             Response.Write("<td>" & Server.HtmlEncode(sName) & "</td>" & vbCrLf)
             Response.Write("<td>" & sPermission & "</td>" & vbCrLf)
-            Response.Write("<td>" & sState & "<input type=hidden name=hdnDel" & iCounter & " value=""" & Server.HtmlEncode(sGrant) & """></td>" & vbCrLf)
+            Response.Write("<td>" & sState & "<input type=hidden name=hdnDel" & iCounter & " value=""" & Server.HtmlEncode(sDelSql) & """></td>" & vbCrLf)
             Response.Write("<td align=center><img src='../images/del.gif' width=11 height=12 onclick='Delete(" & iCounter & ")' style='cursor:pointer'></td>")
             Response.Write("</tr>" & vbCrLf)
         Next

@@ -19,15 +19,15 @@ Public Class viewSP
 		SetConnection()
 		UpdateConnectionStringDb()
 
-		Dim oReplicator As New DbManager(Application)
+		Dim oDbManager As New DbManager(Application)
 		' sSpName is the padded name used in lookups and generated text; sTableName keeps the raw
 		' query value for MySQL and for the Oracle trigger header.
-		sSpName = oReplicator.PadColumnName(Trim(sTableName), sDbName, False)
+		sSpName = oDbManager.PadColumnName(Trim(sTableName), sDbName, False)
 
 		Try
 			SetViewSql()
-		Catch e1 As Exception
-			sError = e1.Message
+		Catch ex As Exception
+			sError = ex.Message
 		End Try
 	End Sub
 
@@ -83,7 +83,6 @@ Public Class viewSP
 		Dim sType As String = Request.QueryString("type") & ""
 
 		Dim oGdr As New GenericDataReader(Application)
-		Dim oReplicator As New DbManager(Application)
 		Dim sSql As String = ""
 		If Left(sDbName, 3) = "SQL" Then
 			' sp_helptext returns the source split across rows, and the rows are joined in read
@@ -157,7 +156,7 @@ Public Class viewSP
 					' Qualifies both the bare form, name as, and the quoted form "name" with the
 					' owner, ignoring case.
 					sViewSql = Replace(sViewSql, sSpName & " as", sOwner & "." & sSpName & " as", , , CompareMethod.Text)
-					Dim sName As String = "" & """" & sSpName & """" & ""
+					Dim sName As String = """" & sSpName & """"
 					sViewSql = Replace(sViewSql, sName, sOwner & "." & sName, , , CompareMethod.Text)
 					sViewSql = "CREATE OR REPLACE " & sViewSql
 				End If

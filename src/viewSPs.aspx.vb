@@ -30,19 +30,19 @@ Public Class viewSPs
     End Sub
     Private Sub GetTable_DB2()
         Dim dtvData As DataView
-        Dim dbManagerCmd As DbManager
+        Dim oDbManager As DbManager
         Dim dtData As Data.DataTable
-        Dim sWords, sql As String
+        Dim sClass, sql As String
         Dim iCounter As Long
 
-        Dim u, v As String
+        Dim sSchema, sFullName As String
 
         sql = "select PROCSCHEMA, PROCNAME from SYSCAT.PROCEDURES " & _
             " where NOT PROCSCHEMA IN ('SYSCAT', 'SYSIBM', 'SYSIBMADM', 'SYSSTAT', 'SYSTOOLS','SYSPROC','SYSFUN') " & _
             " ORDER BY PROCSCHEMA, PROCNAME"
 
-        dbManagerCmd = New DbManager(Application)
-        dtData = dbManagerCmd.GetTable(sql, sConnectionString, iConnectionType)
+        oDbManager = New DbManager(Application)
+        dtData = oDbManager.GetTable(sql, sConnectionString, iConnectionType)
 
         If dtData.Rows.Count = 0 Then
             Exit Sub
@@ -54,23 +54,23 @@ Public Class viewSPs
         Response.Write("<th>Delete</th>" & vbCrLf)
         Response.Write("</tr>" & vbCrLf)
 
-        sWords = ""
+        sClass = ""
         dtvData = New DataView(dtData)
         For iCounter = 0 To dtvData.Count - 1
 
-            v = dtvData(iCounter)("PROCSCHEMA") & ""
+            sSchema = dtvData(iCounter)("PROCSCHEMA") & ""
 
-            u = Trim(v) & "." & dtvData(iCounter)("PROCNAME") & ""
+            sFullName = Trim(sSchema) & "." & dtvData(iCounter)("PROCNAME") & ""
 
-            Response.Write("<tr " & sWords & ">")
-            Response.Write("<td id='dtName" & iCounter & "'><a href='viewProcedure.aspx?connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDatabaseName) & "&sp=" & Server.UrlEncode(u) & "'><img src='../images/data_scroll.gif' border='0' width=16 height=16> " & u & "</a></td>")
+            Response.Write("<tr " & sClass & ">")
+            Response.Write("<td id='dtName" & iCounter & "'><a href='viewProcedure.aspx?connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDatabaseName) & "&sp=" & Server.UrlEncode(sFullName) & "'><img src='../images/data_scroll.gif' border='0' width=16 height=16> " & sFullName & "</a></td>")
             Response.Write("<td align=center><img src='../images/del.gif' width=11 height=12 onclick='Delete(" & iCounter & ")' style='cursor:pointer'></td>")
             Response.Write("</tr>" & vbCrLf)
 
-            If sWords = "" Then
-                sWords = " class=Shade"
+            If sClass = "" Then
+                sClass = " class=Shade"
             Else
-                sWords = ""
+                sClass = ""
             End If
         Next
         Response.Write("</table>")
@@ -79,18 +79,18 @@ Public Class viewSPs
         dtData.Dispose()
     End Sub
     Private Sub GetTable_MySql()
-        Dim dbManagerCmd As DbManager
+        Dim oDbManager As DbManager
         Dim dtvData As DataView
         Dim dtData As Data.DataTable
-        Dim sWords, sql As String
+        Dim sClass, sql As String
         Dim iCounter As Long
         Dim sDb As String = Trim(Request.QueryString("db") & "")
 
         ' mysql
         Dim sCreationDate, sModified, sName As String
         sql = "SHOW PROCEDURE STATUS"
-        dbManagerCmd = New DbManager(Application)
-        dtData = dbManagerCmd.GetTable(sql, sConnectionString, iConnectionType)
+        oDbManager = New DbManager(Application)
+        dtData = oDbManager.GetTable(sql, sConnectionString, iConnectionType)
 
         If dtData.Rows.Count = 0 Then
             Exit Sub
@@ -104,7 +104,7 @@ Public Class viewSPs
         Response.Write("<th>Delete</th>" & vbCrLf)
         Response.Write("</tr>" & vbCrLf)
 
-        sWords = ""
+        sClass = ""
         dtvData = New DataView(dtData)
         dtvData.Sort = "name"
         For iCounter = 0 To dtvData.Count - 1
@@ -113,17 +113,17 @@ Public Class viewSPs
                 sCreationDate = dtvData(iCounter)("created") & ""
                 sModified = dtvData(iCounter)("modified") & ""
 
-                Response.Write("<tr " & sWords & ">")
+                Response.Write("<tr " & sClass & ">")
                 Response.Write("<td id='dtName" & iCounter & "'><a href='viewProcedure.aspx?connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDb) & "&sp=" & Server.UrlEncode(sName) & "'><img src='../images/data_scroll.gif' border='0' width=16 height=16> " & Server.HtmlEncode(sName) & "</a></td>")
                 Response.Write("<td align=center>" & sCreationDate & "</td>")
                 Response.Write("<td align=center>" & sModified & "</td>")
                 Response.Write("<td align=center><img src='../images/del.gif' width=11 height=12 onclick='Delete(" & iCounter & ")' style='cursor:pointer'></td>")
                 Response.Write("</tr>" & vbCrLf)
 
-                If sWords = "" Then
-                    sWords = " class=Shade"
+                If sClass = "" Then
+                    sClass = " class=Shade"
                 Else
-                    sWords = ""
+                    sClass = ""
                 End If
             End If
         Next
@@ -135,19 +135,19 @@ Public Class viewSPs
     End Sub
 
     Private Sub GetTable_ORA()
-        Dim dbManagerCmd As DbManager
+        Dim oDbManager As DbManager
         Dim dtvData As DataView
         Dim dtData As Data.DataTable
-        Dim sWords, sql As String
+        Dim sClass, sql As String
         Dim iCounter As Long
         Dim sDb As String = Trim(Request.QueryString("db") & "")
 
         Dim sName As String
         sql = "select OBJECT_NAME from all_procedures " & _
             " where PROCEDURE_NAME IS NULL AND owner = '{0}' ORDER BY OBJECT_NAME"
-        dbManagerCmd = New DbManager(Application)
-        sql = String.Format(sql, Replace(dbManagerCmd.PadColumnName(sDb, sDbName, False), "'", "''"))
-        dtData = dbManagerCmd.GetTable(sql, sConnectionString, iConnectionType)
+        oDbManager = New DbManager(Application)
+        sql = String.Format(sql, Replace(oDbManager.PadColumnName(sDb, sDbName, False), "'", "''"))
+        dtData = oDbManager.GetTable(sql, sConnectionString, iConnectionType)
 
         If dtData.Rows.Count = 0 Then
             Exit Sub
@@ -159,21 +159,21 @@ Public Class viewSPs
         Response.Write("<th>Delete</th>" & vbCrLf)
         Response.Write("</tr>" & vbCrLf)
 
-        sWords = ""
+        sClass = ""
         dtvData = New DataView(dtData)
         dtvData.Sort = "OBJECT_NAME"
         For iCounter = 0 To dtvData.Count - 1
             sName = dtvData(iCounter)("OBJECT_NAME") & ""
 
-            Response.Write("<tr " & sWords & ">")
+            Response.Write("<tr " & sClass & ">")
             Response.Write("<td id='dtName" & iCounter & "'><a href='viewProcedure.aspx?connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDb) & "&sp=" & Server.UrlEncode(sName) & "'><img src='../images/data_scroll.gif' border='0' width=16 height=16> " & Server.HtmlEncode(sName) & "</a></td>")
             Response.Write("<td align=center><img src='../images/del.gif' width=11 height=12 onclick='Delete(" & iCounter & ")' style='cursor:pointer'></td>")
             Response.Write("</tr>" & vbCrLf)
 
-            If sWords = "" Then
-                sWords = " class=Shade"
+            If sClass = "" Then
+                sClass = " class=Shade"
             Else
-                sWords = ""
+                sClass = ""
             End If
         Next
         Response.Write("</table>")
@@ -184,10 +184,10 @@ Public Class viewSPs
     End Sub
 
     Private Sub GetTable_SqlServer()
-        Dim dbManagerCmd As DbManager
+        Dim oDbManager As DbManager
         Dim dtvData As DataView
         Dim dtData As Data.DataTable
-        Dim sWords, sql As String
+        Dim sClass, sql As String
         Dim iCounter As Long
 
         ' sql 2000
@@ -199,8 +199,8 @@ Public Class viewSPs
 
         sql = "Select name, " & sSchemaField & "(uid) as ROUTINE_SCHEMA, crdate from dbo.sysobjects where type = 'P' and category = 0"
 
-        dbManagerCmd = New DbManager(Application)
-        dtData = dbManagerCmd.GetTable(sql, sConnectionString, iConnectionType)
+        oDbManager = New DbManager(Application)
+        dtData = oDbManager.GetTable(sql, sConnectionString, iConnectionType)
 
         If dtData.Rows.Count = 0 Then
             Exit Sub
@@ -214,27 +214,27 @@ Public Class viewSPs
         Response.Write("<th>Delete</th>" & vbCrLf)
         Response.Write("</tr>" & vbCrLf)
 
-        sWords = ""
+        sClass = ""
         Dim sDb As String = Trim(Request.QueryString("db") & "")
-        Dim sTable As String
+        Dim sCreateDate As String
         dtvData = New DataView(dtData)
         dtvData.Sort = "name, ROUTINE_SCHEMA"
         For iCounter = 0 To dtvData.Count - 1
             sName = dtvData(iCounter)("name") & ""
             sRoutineSchema = dtvData(iCounter)("ROUTINE_SCHEMA") & ""
-            sTable = dtvData(iCounter)("crdate") & ""
+            sCreateDate = dtvData(iCounter)("crdate") & ""
             Dim sFullProcName As String = sRoutineSchema & "." & sName
-            Response.Write("<tr " & sWords & ">")
+            Response.Write("<tr " & sClass & ">")
             Response.Write("<td id='dtName" & iCounter & "'><a href='viewProcedure.aspx?connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDb) & "&sp=" & Server.UrlEncode(sFullProcName) & "'><img src='../images/data_scroll.gif' border='0' width=16 height=16> " & Server.HtmlEncode(sName) & "</a></td>")
             Response.Write("<td>" & Server.HtmlEncode(sRoutineSchema) & "</td>")
-            Response.Write("<td align=center>" & sTable & "</td>")
+            Response.Write("<td align=center>" & sCreateDate & "</td>")
             Response.Write("<td align=center><img src='../images/del.gif' width=11 height=12 onclick='Delete(" & iCounter & ")' style='cursor:pointer'></td>")
             Response.Write("</tr>" & vbCrLf)
 
-            If sWords = "" Then
-                sWords = " class=Shade"
+            If sClass = "" Then
+                sClass = " class=Shade"
             Else
-                sWords = ""
+                sClass = ""
             End If
         Next
         Response.Write("</table>")

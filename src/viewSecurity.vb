@@ -15,7 +15,7 @@ Public Class viewSecurity
         sTableName = Request.QueryString("table")
         'Get Connection information
         SetConnection()
-        ' Load Databases to PullDown
+        ' Point the connection at the request's database
         UpdateConnectionStringDb()
 
     End Sub
@@ -78,7 +78,7 @@ Public Class viewSecurity
         Dim i As Integer
         Dim sGrantee As String
         Dim sIsGrantable As String
-        Dim sIsGrantable5 As String
+        Dim sDelSql As String
         Dim sPrivilegeType As String
         Response.Write("<table border=1 cellspacing=1 width='100%'>" & vbCrLf)
         Response.Write("<tr>" & vbCrLf)
@@ -92,14 +92,14 @@ Public Class viewSecurity
             sGrantee = myTable.Rows.Item(i).Item("GRANTEE") & ""
             sPrivilegeType = myTable.Rows.Item(i).Item("PRIVILEGE_TYPE") & ""
             sIsGrantable = myTable.Rows.Item(i).Item("IS_GRANTABLE") & ""
-            sIsGrantable5 = sPrivilegeType & " ON ? FROM " & sGrantee
+            sDelSql = sPrivilegeType & " ON ? FROM " & sGrantee
             If Left(sDbName, 3) = "SQL" AndAlso sIsGrantable = "YES" Then
-                sIsGrantable5 &= " CASCADE"
+                sDelSql &= " CASCADE"
             End If
 
             Response.Write("<td>" & Server.HtmlEncode(sGrantee) & "</td>" & vbCrLf)
             Response.Write("<td>" & sPrivilegeType & "</td>" & vbCrLf)
-            Response.Write("<td>" & sIsGrantable & "<input type=hidden name=hdnDel" & i & " value=" & Chr(34) & Server.HtmlEncode(sIsGrantable5) & Chr(34) & "></td>" & vbCrLf)
+            Response.Write("<td>" & sIsGrantable & "<input type=hidden name=hdnDel" & i & " value=" & Chr(34) & Server.HtmlEncode(sDelSql) & Chr(34) & "></td>" & vbCrLf)
             Response.Write("<td align=center><img src='../images/del.gif' width=11 height=12 onclick='Delete(" & i & ")' style='cursor:pointer'></td>")
 
             Response.Write("</tr>" & vbCrLf)

@@ -7,7 +7,6 @@ Public Class viewSessions
     Protected Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         RestoreSession(False, True)
-        RestoreSession(False, False)
 
         Me.sDatabaseName = Request.QueryString("db")
         Me.sConnectionId = Request.QueryString("connectionId")
@@ -31,11 +30,11 @@ Public Class viewSessions
 
         If Me.sDbName = "ORA" Then
             sDeleteColumn = "session_id"
-            Dim s As String
-            s = "SELECT sess.sid || ',' || sess.serial# AS session_id, sess.process, sess.status, sess.state, sess.wait_class, blocking_session_status, sess.seconds_in_wait, sess.username, sess.schemaname, sql.sql_text " & _
+            Dim sSql As String
+            sSql = "SELECT sess.sid || ',' || sess.serial# AS session_id, sess.process, sess.status, sess.state, sess.wait_class, blocking_session_status, sess.seconds_in_wait, sess.username, sess.schemaname, sql.sql_text " & _
                 " FROM v$session sess, v$sql sql " & _
                 " WHERE sql.sql_id(+) = sess.sql_id AND sess.type = 'USER' and sess.schemaname = '" & oDbManager.PadQuotes(Me.sDatabaseName) & "'"
-            Return GetSimpleTable(s)
+            Return GetSimpleTable(sSql)
         End If
 
         If Me.sDbName = "DB2" Then

@@ -26,11 +26,11 @@ Public Class viewTriggers
     End Sub
 
     Private Sub GetTable_DB2()
-        Dim g_DBCn As New DbManager(Application)
+        Dim dbm As New DbManager(Application)
         Dim sSql As String
         sSql = "select TRIGNAME, TABSCHEMA, TABNAME, TRIGTIME, TRIGEVENT, GRANULARITY, VALID, CREATE_TIME from" & vbTab & "SYSCAT.TRIGGERS " & _
                 " where" & vbTab & "TABSCHEMA NOT LIKE 'SYS%'"
-        Dim dt As DataTable = g_DBCn.GetTable(sSql, sConnectionString, iConnectionType)
+        Dim dt As DataTable = dbm.GetTable(sSql, sConnectionString, iConnectionType)
         If (dt.Rows.Count = 0) Then
             Exit Sub
         End If
@@ -117,11 +117,11 @@ Public Class viewTriggers
     Private Sub GetTable_ORA()
         Dim sOwner As String
         sOwner = Trim("" & Request.QueryString("db"))
-        Dim g_DBCn As New DbManager(Application)
+        Dim dbm As New DbManager(Application)
         Dim sSql As String
         sSql = "select trigger_name, trigger_type, TRIGGERING_EVENT, table_name, status from" & vbTab & "dba_triggers " & _
                 " where" & vbTab & "owner = '" & sOwner.Replace("'", "''") & "'"
-        Dim dt As DataTable = g_DBCn.GetTable(sSql, sConnectionString, iConnectionType)
+        Dim dt As DataTable = dbm.GetTable(sSql, sConnectionString, iConnectionType)
         If (dt.Rows.Count = 0) Then
             Exit Sub
         End If
@@ -167,12 +167,12 @@ Public Class viewTriggers
     End Sub
 
     Private Sub GetTable_MySql()
-        Dim sDbName As String
-        sDbName = Trim("" & Request.QueryString("db"))
-        Dim g_DBCn As New DbManager(Application)
+        Dim sDb As String
+        sDb = Trim("" & Request.QueryString("db"))
+        Dim dbm As New DbManager(Application)
         Dim sSql As String
         sSql = "SHOW TRIGGERS"
-        Dim dt As DataTable = g_DBCn.GetTable(sSql, sConnectionString, iConnectionType)
+        Dim dt As DataTable = dbm.GetTable(sSql, sConnectionString, iConnectionType)
         If (dt.Rows.Count = 0) Then
             Exit Sub
         End If
@@ -192,19 +192,19 @@ Public Class viewTriggers
         dv = New DataView(dt)
         dv.Sort = "Trigger"
         Dim i As Long
-        Dim sTriggerName, sTable, sTimming, sEvent, sCreated As String
+        Dim sTriggerName, sTable, sTiming, sEvent, sCreated As String
         For i = 0 To dv.Count - 1
             sTriggerName = dv(i).Item("Trigger") & ""
             sTable = dv(i).Item("Table") & ""
             sEvent = dv(i).Item("Event") & ""
-            sTimming = dv(i).Item("Timing") & ""
+            sTiming = dv(i).Item("Timing") & ""
             sCreated = dv(i).Item("created") & ""
 
             Response.Write("<tr " & sClassName & ">")
-            Response.Write("<td id='dtName" & i & "'><a href='viewProcedure.aspx?type=t&connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDbName) & "&sp=" & Server.UrlEncode(sTriggerName) & "'><img src='../images/Trigger.gif' width=17 height=16 border=0> " & Server.HtmlEncode(sTriggerName) & "</a></td>")
+            Response.Write("<td id='dtName" & i & "'><a href='viewProcedure.aspx?type=t&connectionId=" & Server.UrlEncode(sConnectionId) & "&db=" & Server.UrlEncode(sDb) & "&sp=" & Server.UrlEncode(sTriggerName) & "'><img src='../images/Trigger.gif' width=17 height=16 border=0> " & Server.HtmlEncode(sTriggerName) & "</a></td>")
             Response.Write("<td align=center>" & Server.HtmlEncode(sTable) & "</td>")
             Response.Write("<td align=center>" & sEvent & "</td>")
-            Response.Write("<td align=center>" & sTimming & "</td>")
+            Response.Write("<td align=center>" & sTiming & "</td>")
             Response.Write("<td align=center>" & sCreated & "</td>")
             Response.Write("<td align=center><img src='../images/del.gif' width=11 height=12 onclick='Delete(" & i & ")' style='cursor:pointer'></td>")
             Response.Write("</tr>" & vbCrLf)
@@ -218,7 +218,7 @@ Public Class viewTriggers
     End Sub
 
     Private Sub GetTable_SqlServer()
-        Dim g_DBCn As DbManager
+        Dim dbm As DbManager
         Dim sSql As String
         Dim sOwnerField As String = "schema_name"
         If sDbName = "SQL2000" Then sOwnerField = "USER_NAME"
@@ -227,8 +227,8 @@ Public Class viewTriggers
                " INNER JOIN sysobjects tb ON tr.parent_obj = tb.id" & _
                " where tr.xtype = 'TR'" & _
                " order by 1,2,3"
-        g_DBCn = New DbManager(Application)
-        Dim dt As DataTable = g_DBCn.GetTable(sSql, sConnectionString, iConnectionType)
+        dbm = New DbManager(Application)
+        Dim dt As DataTable = dbm.GetTable(sSql, sConnectionString, iConnectionType)
         If (dt.Rows.Count = 0) Then
             Exit Sub
         End If

@@ -2,31 +2,31 @@ Imports System.Data.Odbc
 Imports System.Net
 Imports System.Text.RegularExpressions
 
-' Issue 7: procedures, functions, triggers, their permissions and sessions, on a MariaDB database whose table,
+' Procedures, functions, triggers, their permissions and sessions, on a MariaDB database whose table,
 ' column and procedure grants go to a second account. Changes go through Execute.aspx as the pages' RunSql posts them.
 Public Class RoutineTests
-    Private Const Db As String = "t7_routines"
+    Private Const Db As String = "routines_db"
     Private ReadOnly browser As Site
     Private ReadOnly connectionId As String
     Private ReadOnly q As String
 
     Public Sub New()
         Site.NewDatabase(Db)
-        Site.NewDatabase("t7_other")
-        Site.Sql("CREATE PROCEDURE t7_elsewhere() SELECT 0", "t7_other")
-        Site.Sql("CREATE TABLE t7_tab (id int PRIMARY KEY, name varchar(20))", Db)
-        Site.Sql("CREATE PROCEDURE t7_proc() BEGIN SELECT 1 AS one; END", Db)
-        Site.Sql("CREATE FUNCTION t7_func() RETURNS int RETURN 42", Db)
-        Site.Sql("CREATE TRIGGER t7_trig BEFORE INSERT ON t7_tab FOR EACH ROW SET NEW.name = UPPER(NEW.name)", Db)
-        Site.Sql("CREATE TABLE `t7_r&d` (i int)", Db)
-        Site.Sql("CREATE TRIGGER `t7_r&d_trig` BEFORE INSERT ON `t7_r&d` FOR EACH ROW SET NEW.i = 1", Db)
-        Site.Sql("CREATE PROCEDURE `t7_r&d_proc`() SELECT 1", Db)
-        Site.Sql("DROP USER IF EXISTS 't7_user'@'%'")
-        Site.Sql("CREATE USER 't7_user'@'%'")
-        Site.Sql("GRANT SELECT, INSERT ON t7_routines.t7_tab TO 't7_user'@'%'")
-        Site.Sql("GRANT UPDATE (name) ON t7_routines.t7_tab TO 't7_user'@'%'")
-        Site.Sql("GRANT EXECUTE ON PROCEDURE t7_routines.t7_proc TO 't7_user'@'%'")
-        connectionId = Site.AddConnection("t7_conn", Db)
+        Site.NewDatabase("routines_other")
+        Site.Sql("CREATE PROCEDURE routines_elsewhere() SELECT 0", "routines_other")
+        Site.Sql("CREATE TABLE routines_tab (id int PRIMARY KEY, name varchar(20))", Db)
+        Site.Sql("CREATE PROCEDURE routines_proc() BEGIN SELECT 1 AS one; END", Db)
+        Site.Sql("CREATE FUNCTION routines_func() RETURNS int RETURN 42", Db)
+        Site.Sql("CREATE TRIGGER routines_trig BEFORE INSERT ON routines_tab FOR EACH ROW SET NEW.name = UPPER(NEW.name)", Db)
+        Site.Sql("CREATE TABLE `routines_r&d` (i int)", Db)
+        Site.Sql("CREATE TRIGGER `routines_r&d_trig` BEFORE INSERT ON `routines_r&d` FOR EACH ROW SET NEW.i = 1", Db)
+        Site.Sql("CREATE PROCEDURE `routines_r&d_proc`() SELECT 1", Db)
+        Site.Sql("DROP USER IF EXISTS 'routines_user'@'%'")
+        Site.Sql("CREATE USER 'routines_user'@'%'")
+        Site.Sql("GRANT SELECT, INSERT ON routines_db.routines_tab TO 'routines_user'@'%'")
+        Site.Sql("GRANT UPDATE (name) ON routines_db.routines_tab TO 'routines_user'@'%'")
+        Site.Sql("GRANT EXECUTE ON PROCEDURE routines_db.routines_proc TO 'routines_user'@'%'")
+        connectionId = Site.AddConnection("routines_conn", Db)
         q = "connectionId=" & connectionId & "&db=" & Db
         browser = New Site("admin", "admin")
     End Sub
@@ -51,74 +51,74 @@ Public Class RoutineTests
     End Function
 
     <Fact>
-    Public Sub Job1_ProceduresListOpenChangeRunCreateAndDrop()
+    Public Sub ProceduresListOpenChangeRunCreateAndDrop()
         Dim list = browser.Get("DbAdmin/viewSPs.aspx?" & q)
-        Assert.Contains("&sp=t7_proc'", list)
-        Assert.Contains("> t7_r&amp;d_proc</a>", list)
-        Assert.DoesNotContain("t7_elsewhere", list)
-        Dim sql = Source("&sp=t7_proc")
-        Assert.StartsWith("DROP PROCEDURE IF EXISTS t7_proc" & vbCrLf & "GO" & vbCrLf & "CREATE PROCEDURE t7_proc()", sql)
+        Assert.Contains("&sp=routines_proc'", list)
+        Assert.Contains("> routines_r&amp;d_proc</a>", list)
+        Assert.DoesNotContain("routines_elsewhere", list)
+        Dim sql = Source("&sp=routines_proc")
+        Assert.StartsWith("DROP PROCEDURE IF EXISTS routines_proc" & vbCrLf & "GO" & vbCrLf & "CREATE PROCEDURE routines_proc()", sql)
         Assert.Equal("1", Run(sql.Replace("SELECT 1", "SELECT 2")))
-        Assert.Equal("2", Site.Sql("CALL t7_proc()", Db).ToString())
+        Assert.Equal("2", Site.Sql("CALL routines_proc()", Db).ToString())
 
         Dim template = Regex.Match(browser.Get("DbAdmin/addSp.aspx?" & q), """MySql"": ""(.*?)""").Groups(1).Value
         Assert.Equal("1", Run(template.Replace("\n", vbCrLf)))
-        Assert.Equal("1", Run("DROP PROCEDURE `t7_proc`"))
+        Assert.Equal("1", Run("DROP PROCEDURE `routines_proc`"))
         list = browser.Get("DbAdmin/viewSPs.aspx?" & q)
         Assert.Contains("&sp=NewProcedure'", list)
-        Assert.DoesNotContain("&sp=t7_proc'", list)
+        Assert.DoesNotContain("&sp=routines_proc'", list)
     End Sub
 
     <Fact>
-    Public Sub Job2_FunctionsListOpenAndDrop()
-        Assert.Contains("type=f&connectionId=" & connectionId & "&db=" & Db & "&sp=t7_func'", browser.Get("DbAdmin/viewFunctions.aspx?" & q))
-        Dim sql = Source("&sp=t7_func&type=f")
-        Assert.Equal("DROP FUNCTION IF EXISTS t7_func" & vbCrLf & "GO" & vbCrLf & "CREATE FUNCTION t7_func() RETURNS int(11)" & vbCrLf & "RETURN 42;", sql)
+    Public Sub FunctionsListOpenAndDrop()
+        Assert.Contains("type=f&connectionId=" & connectionId & "&db=" & Db & "&sp=routines_func'", browser.Get("DbAdmin/viewFunctions.aspx?" & q))
+        Dim sql = Source("&sp=routines_func&type=f")
+        Assert.Equal("DROP FUNCTION IF EXISTS routines_func" & vbCrLf & "GO" & vbCrLf & "CREATE FUNCTION routines_func() RETURNS int(11)" & vbCrLf & "RETURN 42;", sql)
         Assert.Equal("1", Run(sql.Replace("42", "43")))
-        Assert.Equal("43", Site.Sql("SELECT t7_func()", Db).ToString())
-        Assert.Equal("1", Run("DROP FUNCTION `t7_func`"))
-        Assert.DoesNotContain("t7_func", browser.Get("DbAdmin/viewFunctions.aspx?" & q))
+        Assert.Equal("43", Site.Sql("SELECT routines_func()", Db).ToString())
+        Assert.Equal("1", Run("DROP FUNCTION `routines_func`"))
+        Assert.DoesNotContain("routines_func", browser.Get("DbAdmin/viewFunctions.aspx?" & q))
     End Sub
 
     <Fact>
-    Public Sub Job3_TriggersListOpenAndDrop()
-        Site.Sql("CREATE TABLE t (i int)", "t7_other")
-        Site.Sql("CREATE TRIGGER t7_trig BEFORE INSERT ON t FOR EACH ROW SET NEW.i = 42", "t7_other")
+    Public Sub TriggersListOpenAndDrop()
+        Site.Sql("CREATE TABLE t (i int)", "routines_other")
+        Site.Sql("CREATE TRIGGER routines_trig BEFORE INSERT ON t FOR EACH ROW SET NEW.i = 42", "routines_other")
         Dim list = browser.Get("DbAdmin/viewTriggers.aspx?" & q)
-        Assert.Contains("type=t&connectionId=" & connectionId & "&db=" & Db & "&sp=t7_trig'", list)
-        Assert.Contains("> t7_r&amp;d_trig</a></td><td align=center>t7_r&amp;d</td>", list)
-        Dim sql = Source("&sp=t7_trig&type=t")
-        Assert.StartsWith("DROP TRIGGER IF EXISTS t7_trig" & vbCrLf & "GO" & vbCrLf & "create trigger `t7_trig` BEFORE INSERT on `t7_tab`", sql)
+        Assert.Contains("type=t&connectionId=" & connectionId & "&db=" & Db & "&sp=routines_trig'", list)
+        Assert.Contains("> routines_r&amp;d_trig</a></td><td align=center>routines_r&amp;d</td>", list)
+        Dim sql = Source("&sp=routines_trig&type=t")
+        Assert.StartsWith("DROP TRIGGER IF EXISTS routines_trig" & vbCrLf & "GO" & vbCrLf & "create trigger `routines_trig` BEFORE INSERT on `routines_tab`", sql)
         Assert.Equal("1", Run(sql.Replace("UPPER", "LOWER")))
-        Site.Sql("INSERT INTO t7_tab VALUES (1, 'AbC')", Db)
-        Assert.Equal("abc", Site.Sql("SELECT name FROM t7_tab", Db).ToString())
-        Assert.Equal("1", Run("DROP TRIGGER `t7_trig`"))
-        Assert.DoesNotContain("t7_trig", browser.Get("DbAdmin/viewTriggers.aspx?" & q))
+        Site.Sql("INSERT INTO routines_tab VALUES (1, 'AbC')", Db)
+        Assert.Equal("abc", Site.Sql("SELECT name FROM routines_tab", Db).ToString())
+        Assert.Equal("1", Run("DROP TRIGGER `routines_trig`"))
+        Assert.DoesNotContain("routines_trig", browser.Get("DbAdmin/viewTriggers.aspx?" & q))
     End Sub
 
     <Fact>
-    Public Sub Job4_TableColumnAndProcedureGrantsListedAndRevoked()
-        Dim url = "DbAdmin/viewSecurity.aspx?" & q & "&table=t7_tab"
+    Public Sub TableColumnAndProcedureGrantsListedAndRevoked()
+        Dim url = "DbAdmin/viewSecurity.aspx?" & q & "&table=routines_tab"
         Dim page = browser.Get(url)
-        Assert.Contains("value=""INSERT ON ? FROM &#39;t7_user&#39;@&#39;%&#39;""", page)
-        Assert.Equal("1", Revoke(page, 0, "`t7_tab`"))
-        Assert.Single(Regex.Matches(browser.Get(url), "&#39;t7_user&#39;@&#39;%&#39;</td>"))
+        Assert.Contains("value=""INSERT ON ? FROM &#39;routines_user&#39;@&#39;%&#39;""", page)
+        Assert.Equal("1", Revoke(page, 0, "`routines_tab`"))
+        Assert.Single(Regex.Matches(browser.Get(url), "&#39;routines_user&#39;@&#39;%&#39;</td>"))
 
-        url = "DbAdmin/viewColumnSecurity.aspx?" & q & "&table=t7_tab&column=name"
+        url = "DbAdmin/viewColumnSecurity.aspx?" & q & "&table=routines_tab&column=name"
         page = browser.Get(url)
         Assert.Contains("<td>UPDATE</td>", page)
-        Assert.Equal("1", Revoke(page, 0, "(`name`) ON `t7_tab`"))
-        Assert.DoesNotContain("t7_user", browser.Get(url))
+        Assert.Equal("1", Revoke(page, 0, "(`name`) ON `routines_tab`"))
+        Assert.DoesNotContain("routines_user", browser.Get(url))
 
-        url = Regex.Match(browser.Get("DbAdmin/viewProcedure.aspx?" & q & "&sp=t7_proc"), "href=""(viewProcedureSecurity.aspx[^""]*)""").Groups(1).Value
+        url = Regex.Match(browser.Get("DbAdmin/viewProcedure.aspx?" & q & "&sp=routines_proc"), "href=""(viewProcedureSecurity.aspx[^""]*)""").Groups(1).Value
         page = browser.Get("DbAdmin/" & url)
-        Assert.Contains("<td>t7_user</td>", page)
-        Assert.Equal("1", Revoke(page, 0, "`t7_proc`"))
-        Assert.DoesNotContain("t7_user", browser.Get("DbAdmin/" & url))
+        Assert.Contains("<td>routines_user</td>", page)
+        Assert.Equal("1", Revoke(page, 0, "`routines_proc`"))
+        Assert.DoesNotContain("routines_user", browser.Get("DbAdmin/" & url))
     End Sub
 
     <Fact>
-    Public Sub Job5_SessionsListedAndKilled()
+    Public Sub SessionsListedAndKilled()
         Using cn As New OdbcConnection(Site.Odbc & ";Database=" & Db)
             cn.Open()
             Dim id = New OdbcCommand("SELECT CONNECTION_ID()", cn).ExecuteScalar().ToString()
