@@ -1,4 +1,3 @@
-Imports DbAdmin.DbAdminBase
 Public Class addLogin
     Inherits DbAdminBase
 

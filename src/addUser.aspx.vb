@@ -1,4 +1,3 @@
-Imports DbAdmin.DbAdminBase
 Imports System.Text
 
 Public Class addUser

@@ -79,23 +79,23 @@ Public Class viewLogin
         oView.Sort = "MemberName, ServerRole"
 
         Dim i As Long
-        Dim oName As String
-        Dim oRole As String
+        Dim sMemberName As String
+        Dim sServerRole As String
         Dim sRole As String
 
         For i = 0 To oView.Count - 1
-            oName = oView(i).Item("MemberName") & ""
-            If oName = sUser Then
-                oRole = oView(i).Item("ServerRole") & ""
+            sMemberName = oView(i).Item("MemberName") & ""
+            If sMemberName = sUser Then
+                sServerRole = oView(i).Item("ServerRole") & ""
 
-                If Not oSelected.ContainsKey(oRole) Then
-                    oSelected.Add(oRole, True)
-                    sRole = oRole
+                If Not oSelected.ContainsKey(sServerRole) Then
+                    oSelected.Add(sServerRole, True)
+                    sRole = sServerRole
 
-                    If oServerRoleDesc.ContainsKey(oRole) Then
-                        sRole = oServerRoleDesc(oRole)
+                    If oServerRoleDesc.ContainsKey(sServerRole) Then
+                        sRole = oServerRoleDesc(sServerRole)
                     End If
-                    sSelected &= "<option value=""" & oRole & """>" & sRole & "</option>" & vbCrLf
+                    sSelected &= "<option value=""" & sServerRole & """>" & sRole & "</option>" & vbCrLf
                 End If
             End If
 
@@ -105,14 +105,14 @@ Public Class viewLogin
     End Sub
 
     Private Sub SetServerRoleDesc()
-        Dim bOra As Integer
+        Dim bSkip As Boolean
         If sUser <> "" AndAlso Left(sDbName, 3) = "SQL" Then
-            bOra = 0
+            bSkip = False
         Else
-            bOra = 1
+            bSkip = True
         End If
 
-        If bOra Then
+        If bSkip Then
             Return
         End If
 
@@ -139,8 +139,6 @@ Public Class viewLogin
         If sUser = "" Then
             Return ""
         End If
-
-        Dim sSql As String = ""
 
         If Left(sDbName, 3) = "SQL" Then
             Return GetAvailable_SQL()
@@ -216,7 +214,7 @@ Public Class viewLogin
         Dim sSql As String
 
         sSql = "SELECT dbname FROM master.dbo.syslogins where name='" & oManager.PadQuotes(sUser) & "'"
-        Dim sDbName As String = oManager.GetSingleSqlValue(sSql, sConnectionString, iConnectionType)
+        Dim sDefaultDb As String = oManager.GetSingleSqlValue(sSql, sConnectionString, iConnectionType)
 
         Dim oBuffer As New StringBuilder
         ' Read From The db Table:
@@ -227,14 +225,14 @@ Public Class viewLogin
 
         If Not oReader.HasRows Then
             oReader.Close()
-            oBuffer.Append("<option selected value='" + sDbName + "'>" + sDbName + "</option>" + ControlChars.CrLf)
+            oBuffer.Append("<option selected value='" + sDefaultDb + "'>" + sDefaultDb + "</option>" + ControlChars.CrLf)
         Else
             Dim sValue As String
 
             Do While oReader.Read()
                 sValue = oReader.GetValue(oReader.GetOrdinal("DATABASE_NAME"))
 
-                If Trim(sValue) = Trim(sDbName) Then
+                If Trim(sValue) = Trim(sDefaultDb) Then
                     oBuffer.Append("<option selected value='" + sValue + "'>" + sValue + "</option>" + ControlChars.CrLf)
                 Else
                     oBuffer.Append("<option value='" + sValue + "'>" + sValue + "</option>" + ControlChars.CrLf)

@@ -5,8 +5,6 @@ Public Class viewLogin_MySql
     Public sUser As String = ""
     Public sSelected As String = ""
     Public bDbAccess As Boolean = True
-    Private oSelected As New Hashtable
-    Private oServerRoleDesc As New Hashtable
 #End Region
 
 #Region "Page_Load"
@@ -99,10 +97,10 @@ Public Class viewLogin_MySql
             sPriv = aryCol(i)
             Response.Write("<tr>")
             If bDbAccess Then
-                Response.Write("<td align=center>" & GetCheckedIcon(sPriv, oTable.Rows(0).Item(sPriv & "_priv") & "") & "</td>" & vbCrLf)
+                Response.Write("<td align=center>" & GetCheckbox(sPriv, oTable.Rows(0).Item(sPriv & "_priv") & "") & "</td>" & vbCrLf)
             Else
                 bGranted = oTable.Select("PRIVILEGE_TYPE = '" & UCase(Trim(sPriv)) & "'").Length > 0
-                Response.Write("<td align=center>" & GetCheckedIcon2(sPriv, bGranted) & "</td>" & vbCrLf)
+                Response.Write("<td align=center>" & GetCheckboxByFlag(sPriv, bGranted) & "</td>" & vbCrLf)
             End If
             Response.Write("<td><label for=chk" & sPriv & ">" & sPriv & "</label></td>" & vbCrLf)
 
@@ -112,13 +110,13 @@ Public Class viewLogin_MySql
     End Sub
 #End Region
 
-#Region "GetCheckedIcon"
-    Private Function GetCheckedIcon(ByVal sType As String, ByVal s As String) As String
+#Region "GetCheckbox"
+    Private Function GetCheckbox(ByVal sType As String, ByVal s As String) As String
         Return "<input name='chk" & sType & "' id='chk" & sType & "' type=checkbox value='Y'" & _
              IIf(s = "Y", " checked ", "") & ">"
     End Function
 
-    Private Function GetCheckedIcon2(ByVal sType As String, ByVal bChecked As Boolean) As String
+    Private Function GetCheckboxByFlag(ByVal sType As String, ByVal bChecked As Boolean) As String
         Return "<input name='chk" & sType & "' id='chk" & sType & "' type=checkbox value='Y'" & _
              IIf(bChecked, " checked ", "") & ">"
     End Function

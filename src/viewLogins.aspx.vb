@@ -71,7 +71,7 @@ Public Class viewLogins
 		Response.Write("<th>Delete</th>" & vbCrLf)
 		Response.Write("</tr>" & vbCrLf)
 
-		Dim sBgcolor As String = ""
+		Dim sClass As String = ""
 		Dim i As Long
 		Dim sName As String
 		' Passed through only to the MySQL detail link; & "" turns a missing value into "".
@@ -84,7 +84,7 @@ Public Class viewLogins
 		For i = 0 To dv.Count - 1
 			' & "" turns a null value into "", so the link and text never see null.
 			sName = dv(i)("User") & ""
-			Response.Write("<tr " & sBgcolor & ">")
+			Response.Write("<tr " & sClass & ">")
 
 			' The name is URL-encoded inside the href and HTML-encoded as the visible text,
 			' because the same value is used in two contexts.
@@ -114,10 +114,10 @@ Public Class viewLogins
 
 			' Toggles after each row, so rows 0, 2, 4 are plain and rows 1, 3, 5 get the Shade
 			' class.
-			If sBgcolor = "" Then
-				sBgcolor = " class=Shade"
+			If sClass = "" Then
+				sClass = " class=Shade"
 			Else
-				sBgcolor = ""
+				sClass = ""
 			End If
 		Next ' i
 
@@ -152,7 +152,7 @@ Public Class viewLogins
 		Response.Write("<th>Delete</th>" & vbCrLf)
 		Response.Write("</tr>" & vbCrLf)
 
-		Dim sBgcolor As String = ""
+		Dim sClass As String = ""
 		Dim sDateCreated, sDateUpdated As String
 		Dim i As Long
 		Dim sName, sDb, sLang As String
@@ -165,7 +165,7 @@ Public Class viewLogins
 			sDateUpdated = dv(i)("updatedate") & ""
 			sDb = dv(i)("dbname") & ""
 			sLang = dv(i)("language") & ""
-			Response.Write("<tr " & sBgcolor & ">")
+			Response.Write("<tr " & sClass & ">")
 
 			' SQL Server and Oracle link to viewLogin.aspx without a db value; only MySQL goes to
 			' viewLogin_MySql.aspx with db.
@@ -182,10 +182,10 @@ Public Class viewLogins
 			Response.Write("<td align=center><img src='../images/del.gif' width=11 height=12 onclick='Delete(" & i & ")' style='cursor:pointer'></td>")
 			Response.Write("</tr>" & vbCrLf)
 
-			If sBgcolor = "" Then
-				sBgcolor = " class=Shade"
+			If sClass = "" Then
+				sClass = " class=Shade"
 			Else
-				sBgcolor = ""
+				sClass = ""
 			End If
 		Next ' i
 
@@ -211,7 +211,7 @@ Public Class viewLogins
 		Response.Write("<th>Delete</th>" & vbCrLf)
 		Response.Write("</tr>" & vbCrLf)
 
-		Dim sBgcolor As String = ""
+		Dim sClass As String = ""
 		Dim sCreated As String
 		Dim i As Long
 		Dim sName, sId As String
@@ -222,7 +222,7 @@ Public Class viewLogins
 			sName = dv(i)("USERNAME") & ""
 			sCreated = dv(i)("CREATED") & ""
 			sId = dv(i)("USER_ID") & ""
-			Response.Write("<tr " & sBgcolor & ">")
+			Response.Write("<tr " & sClass & ">")
 
 			Response.Write("<td id='dtName" & i & "'><a href='viewLogin.aspx?connectionId=" & Server.UrlEncode(sConnectionId) & "&login=" & _
 				Server.UrlEncode(sName) & _
@@ -235,10 +235,10 @@ Public Class viewLogins
 			Response.Write("<td align=center><img src='../images/del.gif' width=11 height=12 onclick='Delete(" & i & ")' style='cursor:pointer'></td>")
 			Response.Write("</tr>" & vbCrLf)
 
-			If sBgcolor = "" Then
-				sBgcolor = " class=Shade"
+			If sClass = "" Then
+				sClass = " class=Shade"
 			Else
-				sBgcolor = ""
+				sClass = ""
 			End If
 		Next ' i
 

@@ -7,7 +7,6 @@ Public Class viewRoles
     Protected Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         RestoreSession(False, True)
-        RestoreSession(False, False)
 
         Me.sDatabaseName = Request.QueryString("db")
         Me.sConnectionId = Request.QueryString("connectionId")

@@ -125,7 +125,7 @@ Public Class viewUser
         ' bMySqlDbAccess for the page.
         Try
             dt = oDb.GetTable(sQuery, sConnectionString, iConnectionType)
-        Catch eX As Exception
+        Catch ex As Exception
             bMySqlDbAccess = False
         End Try
         ' When mysql.db is readable but has no row for this user and database, the boxes show
@@ -147,16 +147,16 @@ Public Class viewUser
             Response.Write("<tr>")
             If bMySqlDbAccess Then
                 If bNew Then
-                    Response.Write("<td align=center>" & GetCheckedIcon(sPriv, "") & "</td>" & vbCrLf)
+                    Response.Write("<td align=center>" & GetCheckbox(sPriv, "") & "</td>" & vbCrLf)
                 Else
                     ' Appending "" turns a DBNull column into "", which renders unchecked.
-                    Response.Write("<td align=center>" & GetCheckedIcon(sPriv, dt.Rows(0)(sPriv & "_priv") & "") & "</td>" & vbCrLf)
+                    Response.Write("<td align=center>" & GetCheckbox(sPriv, dt.Rows(0)(sPriv & "_priv") & "") & "</td>" & vbCrLf)
                 End If
             Else
                 ' INFORMATION_SCHEMA holds privilege types in upper case, e.g. "SELECT", hence
                 ' UCase.
                 Dim bChecked As Boolean = (dt.Select("PRIVILEGE_TYPE = '" & UCase(Trim(sPriv)) & "'").Length > 0)
-                Response.Write("<td align=center>" & GetCheckedIcon2(sPriv, bChecked) & "</td>" & vbCrLf)
+                Response.Write("<td align=center>" & GetCheckboxByFlag(sPriv, bChecked) & "</td>" & vbCrLf)
             End If
 
             ' The label's for matches the checkbox id, so clicking the name toggles the box.
@@ -168,11 +168,11 @@ Public Class viewUser
         If bNew Then Response.Write("<input type='hidden' name='hdnNew' value='1'>" & vbCrLf)
     End Sub
 
-    Private Function GetCheckedIcon(ByVal sType As String, ByVal s As String) As String
+    Private Function GetCheckbox(ByVal sType As String, ByVal s As String) As String
         ' Only "Y" checks the box. The posted value is 'Y' only when checked.
         Return "<input name='chk" & sType & "' id='chk" & sType & "' type=checkbox value='Y'" & IIf(s = "Y", " checked ", "") & ">"
     End Function
-    Private Function GetCheckedIcon2(ByVal sType As String, ByVal bChecked As Boolean) As String
+    Private Function GetCheckboxByFlag(ByVal sType As String, ByVal bChecked As Boolean) As String
         Return "<input name='chk" & sType & "' id='chk" & sType & "' type=checkbox value='Y'" & IIf(bChecked, " checked ", "") & ">"
     End Function
     ''' <summary>

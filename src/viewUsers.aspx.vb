@@ -21,8 +21,8 @@ Public Class viewUsers
             ElseIf sDbName = "MySql" Then
                 GetTable_MySql()
             End If
-        Catch eX As Exception
-            Response.Write(eX.Message)
+        Catch ex As Exception
+            Response.Write(ex.Message)
         End Try
     End Sub
 
