@@ -17,9 +17,9 @@ Public Class ExportTable
             sTableNameFull = sDatabaseName & "." & sTableNameFull
         End If
 
-        Dim sCvsTop As String = Request.Form("hdnCvsTop")
-        Dim sCvsFieldTerm As String = Request.Form("hdnCvsFieldTerm")
-        Dim sCvsLineTerm As String = Request.Form("hdnCvsLineTerm")
+        Dim sCsvTop As String = Request.Form("hdnCsvTop")
+        Dim sCsvFieldTerm As String = Request.Form("hdnCsvFieldTerm")
+        Dim sCsvLineTerm As String = Request.Form("hdnCsvLineTerm")
         Dim sExportMode As String = Request.Form("hdnExportMode")
 
         If sExportMode = "xls" Then
@@ -58,11 +58,11 @@ Public Class ExportTable
 
             If sExportMode = "xls" OrElse sExportMode = "htm" Then
                 Response.Write("<th>" & HttpUtility.HtmlEncode(sColumnName) & "</th>")
-            ElseIf sExportMode = "csv" AndAlso sCvsTop = "1" Then
+            ElseIf sExportMode = "csv" AndAlso sCsvTop = "1" Then
                 If iColumn > 0 Then
-                    If sCvsFieldTerm = "t" Then
+                    If sCsvFieldTerm = "t" Then
                         Response.Write(vbTab)
-                    ElseIf sCvsFieldTerm = "c" Then
+                    ElseIf sCsvFieldTerm = "c" Then
                         Response.Write(",")
                     End If
                 End If
@@ -75,8 +75,8 @@ Public Class ExportTable
 
         If sExportMode = "xls" OrElse sExportMode = "htm" Then
             Response.Write("</tr>" & vbCrLf)
-        ElseIf sExportMode = "csv" AndAlso sCvsTop = "1" Then
-            SetCsvLineTerm(sCvsLineTerm)
+        ElseIf sExportMode = "csv" AndAlso sCsvTop = "1" Then
+            SetCsvLineTerm(sCsvLineTerm)
         End If
 
         Dim iCount As Int64 = 0
@@ -114,9 +114,9 @@ Public Class ExportTable
                     End If
                 ElseIf sExportMode = "csv" Then
                     If iColumn > 0 Then
-                        If sCvsFieldTerm = "t" Then
+                        If sCsvFieldTerm = "t" Then
                             Response.Write(vbTab)
-                        ElseIf sCvsFieldTerm = "c" Then
+                        ElseIf sCsvFieldTerm = "c" Then
                             Response.Write(",")
                         End If
                     End If
@@ -132,7 +132,7 @@ Public Class ExportTable
             ElseIf sExportMode = "xml" Then
                 Response.Write("</row>" & vbCrLf)
             ElseIf sExportMode = "csv" Then
-                SetCsvLineTerm(sCvsLineTerm)
+                SetCsvLineTerm(sCsvLineTerm)
             ElseIf sExportMode = "sql" Then
                 Response.Write("INSERT INTO " & sTableNameFull & " (" & sSqlInsert & ") ")
                 Response.Write("VALUES (" & stValues & ")" & vbCrLf)
@@ -161,15 +161,15 @@ Public Class ExportTable
 
     Private Function PadCsvValue(ByVal sVal As String) As String
 
-        Dim b As Boolean = False
+        Dim bQuote As Boolean = False
 
         If sVal.IndexOf("""") <> -1 Then
             sVal = Replace(sVal, """", """""")
-            b = True
+            bQuote = True
         End If
 
         If sVal.IndexOf(" ") <> -1 _
-        OrElse b _
+        OrElse bQuote _
         OrElse sVal.IndexOf(",") <> -1 _
         OrElse sVal.IndexOf(vbCrLf) <> -1 _
         OrElse sVal.IndexOf(vbLf) <> -1 _
@@ -181,13 +181,13 @@ Public Class ExportTable
 
     End Function
 
-    Private Sub SetCsvLineTerm(ByVal sCvsLineTerm As String)
+    Private Sub SetCsvLineTerm(ByVal sCsvLineTerm As String)
 
-        If sCvsLineTerm = "CrLf" Then
+        If sCsvLineTerm = "CrLf" Then
             Response.Write(vbCrLf)
-        ElseIf sCvsLineTerm = "Cr" Then
+        ElseIf sCsvLineTerm = "Cr" Then
             Response.Write(vbCr)
-        ElseIf sCvsLineTerm = "Lf" Then
+        ElseIf sCsvLineTerm = "Lf" Then
             Response.Write(vbLf)
         End If
 

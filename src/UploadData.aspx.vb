@@ -99,12 +99,12 @@ Public Class UploadData
 		sSql = ""
 
 		If Request.Form("chkTop") <> "" Then
-			Dim oArray1 As ArrayList = New ArrayList()
+			Dim oColumnNames As ArrayList = New ArrayList()
 			Dim k As Integer
 			For k = 0 To oDt.Columns.Count - 1
-				oArray1.Add(oDt.Columns(k).ColumnName)
+				oColumnNames.Add(oDt.Columns(k).ColumnName)
 			Next
-			sSql = Me.GetSqlHeader(oArray1, oDataType, oAllowNulls)
+			sSql = Me.GetSqlHeader(oColumnNames, oDataType, oAllowNulls)
 		Else
 			sSql = Me.GetSqlHeader(oDataType, oAllowNulls)
 		End If
@@ -140,14 +140,14 @@ Public Class UploadData
 						sThisValue = Trim(oDt.Rows(i).Item(j) & "")
 						Dim sThisDataType As String
 						sThisDataType = CStr(oDataType.Item(sColName))
-						Dim sThisAllowNull As Boolean
-						sThisAllowNull = CBool(oAllowNulls.Item(sColName))
+						Dim bThisAllowNull As Boolean
+						bThisAllowNull = CBool(oAllowNulls.Item(sColName))
 
 						If sInsertValues <> "" Then
 							sInsertValues &= ", "
 						End If
 
-						If sThisValue = "" AndAlso (sThisDataType <> "S" Or (sThisDataType = "S" And sThisAllowNull)) Then
+						If sThisValue = "" AndAlso (sThisDataType <> "S" Or (sThisDataType = "S" And bThisAllowNull)) Then
 							sInsertValues &= "NULL"
 						Else
 							sInsertValues &= oDb.PadSqlValue(sThisValue, sThisDataType, Me.sDbName)
@@ -163,14 +163,14 @@ Public Class UploadData
 					sThisValue = Trim(oDt.Rows(i).Item(j) & "")
 					Dim sThisDataType As String
 					sThisDataType = CStr(oDataType.Item(j))
-					Dim sThisAllowNull As Boolean
-					sThisAllowNull = CBool(oAllowNulls.Item(j))
+					Dim bThisAllowNull As Boolean
+					bThisAllowNull = CBool(oAllowNulls.Item(j))
 
 					If sInsertValues <> "" Then
 						sInsertValues &= ", "
 					End If
 
-					If sThisValue = "" AndAlso (sThisDataType <> "S" Or (sThisDataType = "S" And sThisAllowNull)) Then
+					If sThisValue = "" AndAlso (sThisDataType <> "S" Or (sThisDataType = "S" And bThisAllowNull)) Then
 						sInsertValues &= "NULL"
 					Else
 						sInsertValues &= oDb.PadSqlValue(sThisValue, sThisDataType, Me.sDbName)
@@ -198,9 +198,9 @@ Public Class UploadData
 
 		Dim sConnectionString As String = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & sFilePath & ";Extended Properties=""Excel 8.0;HDR=" & IIf(Request.Form("chkTop") <> "", "Yes", "No") & ";"""
 
-		Dim dal As OleDb.OleDbConnection = New OleDb.OleDbConnection(sConnectionString)
-		dal.Open()
-		Dim dt As DataTable = dal.GetOleDbSchemaTable(OleDb.OleDbSchemaGuid.Tables, Nothing)
+		Dim oConn As OleDb.OleDbConnection = New OleDb.OleDbConnection(sConnectionString)
+		oConn.Open()
+		Dim dt As DataTable = oConn.GetOleDbSchemaTable(OleDb.OleDbSchemaGuid.Tables, Nothing)
 
 		Dim i As Integer
 		For i = 0 To dt.Rows.Count - 1
@@ -208,18 +208,18 @@ Public Class UploadData
 
 			If sTableName.IndexOf("$") <> -1 Then
 				Dim ds As New DataSet()
-				Dim da As New OleDb.OleDbDataAdapter("SELECT * FROM [" & sTableName & "]", dal)
+				Dim da As New OleDb.OleDbDataAdapter("SELECT * FROM [" & sTableName & "]", oConn)
 				da.TableMappings.Add("Table", sTableName)
 				da.Fill(ds)
-				Dim dt2 As DataTable = ds.Tables(0)
-				dal.Close()
+				Dim dtSheet As DataTable = ds.Tables(0)
+				oConn.Close()
 
-				If dt2.Rows.Count > 0 And dt2.Columns.Count > 0 Then Return dt2
+				If dtSheet.Rows.Count > 0 And dtSheet.Columns.Count > 0 Then Return dtSheet
 
 			End If
 		Next
 
-		dal.Close()
+		oConn.Close()
 		Return Nothing
 
 	End Function
@@ -291,14 +291,14 @@ Public Class UploadData
 				sThisValue = Trim(oChildNode.InnerText & "")
 				Dim sThisDataType As String
 				sThisDataType = CStr(oDataType.Item(sThisField))
-				Dim sThisAllowNull As Boolean
-				sThisAllowNull = CBool(oAllowNulls.Item(sThisField))
+				Dim bThisAllowNull As Boolean
+				bThisAllowNull = CBool(oAllowNulls.Item(sThisField))
 
 				If sInsertValues <> "" Then
 					sInsertValues &= ", "
 				End If
 
-				If sThisValue = "" AndAlso (sThisDataType <> "S" Or (sThisDataType = "S" And sThisAllowNull)) Then
+				If sThisValue = "" AndAlso (sThisDataType <> "S" Or (sThisDataType = "S" And bThisAllowNull)) Then
 					sInsertValues &= "NULL"
 				Else
 					sInsertValues &= oDb.PadSqlValue(sThisValue, sThisDataType, Me.sDbName)
@@ -405,8 +405,8 @@ Public Class UploadData
 
 			If bIgnoreFirstRow AndAlso iTotalLines = 1 Then GoTo NextLine
 
-			Dim oHeader As String()
-			oHeader = sLine.Split(CChar(Me.GetCsvDelimeter))
+			Dim aFields As String()
+			aFields = sLine.Split(CChar(Me.GetCsvDelimiter))
 
 			Dim sInsertValues As String
 			sInsertValues = ""
@@ -414,24 +414,24 @@ Public Class UploadData
 			If sLine.IndexOf("""") = -1 AndAlso bIgnoreDoubleQuote = False Then
 
 				Dim j As Integer
-				For j = 0 To oHeader.Length - 1
+				For j = 0 To aFields.Length - 1
 
 					If bExcludeColumns AndAlso Not oDataType.ContainsKey(j) Then GoTo NextCsvField
 
 					Dim sThisValue As String
-					sThisValue = oHeader(j) & ""
+					sThisValue = aFields(j) & ""
 
 					Dim sThisDataType As String
 					sThisDataType = CStr(oDataType.Item(j))
 
-					Dim sThisAllowNull As Boolean
-					sThisAllowNull = CBool(oAllowNulls.Item(j))
+					Dim bThisAllowNull As Boolean
+					bThisAllowNull = CBool(oAllowNulls.Item(j))
 
 					If sInsertValues <> "" Then
 						sInsertValues &= ", "
 					End If
 
-					If sThisValue = "" AndAlso (sThisDataType <> "S" Or (sThisDataType = "S" And sThisAllowNull)) Then
+					If sThisValue = "" AndAlso (sThisDataType <> "S" Or (sThisDataType = "S" And bThisAllowNull)) Then
 						sInsertValues &= "NULL"
 					Else
 						sInsertValues &= oDb.PadSqlValue(sThisValue, sThisDataType, Me.sDbName)
@@ -443,10 +443,10 @@ NextCsvField:
 			Else
 				Dim bSkipLine As Boolean = False
 				Dim oNewFields As ArrayList
-				oNewFields = Me.PadFieldsArray(oHeader, bSkipLine)
+				oNewFields = Me.PadFieldsArray(aFields, bSkipLine)
 
 				If bIgnoreDoubleQuote Then
-					If Not Me.ContainsClosingDoubleQuote(oHeader) Then
+					If Not Me.ContainsClosingDoubleQuote(aFields) Then
 						aLines.Item(aLines.Count - 1) += vbNewLine & Replace(sLine, """""", """")
 						bSkipLine = True
 					Else
@@ -475,14 +475,14 @@ NextCsvField:
 						Dim sThisDataType As String
 						sThisDataType = CStr(oDataType.Item(j))
 
-						Dim sThisAllowNull As Boolean
-						sThisAllowNull = CBool(oAllowNulls.Item(j))
+						Dim bThisAllowNull As Boolean
+						bThisAllowNull = CBool(oAllowNulls.Item(j))
 
 						If sInsertValues <> "" Then
 							sInsertValues &= ", "
 						End If
 
-						If sThisValue = "" AndAlso (sThisDataType <> "S" Or (sThisDataType = "S" And sThisAllowNull)) Then
+						If sThisValue = "" AndAlso (sThisDataType <> "S" Or (sThisDataType = "S" And bThisAllowNull)) Then
 							sInsertValues &= "NULL"
 						Else
 							sInsertValues &= oDb.PadSqlValue(sThisValue, sThisDataType, Me.sDbName)
@@ -520,7 +520,7 @@ NextLine:
 
 	End Sub
 
-	Private Function GetCsvDelimeter() As String
+	Private Function GetCsvDelimiter() As String
 		If Me.sFieldTerm = "t" Then
 			Return vbTab
 		Else
@@ -539,7 +539,7 @@ NextLine:
 			If bStartCsv Then
 				oNewList.Add(sField)
 			Else
-				If sCsv <> "" Then sCsv &= Me.GetCsvDelimeter()
+				If sCsv <> "" Then sCsv &= Me.GetCsvDelimiter()
 				sCsv &= sField
 				If Left(Trim(sField), 1) <> """" AndAlso Right(Trim(sField), 1) = """" Then
 					bStartCsv = True
@@ -610,7 +610,7 @@ NextLine:
 		Dim sDelimiter As String
 		Dim sField As String
 
-		sDelimiter = Me.GetCsvDelimeter()
+		sDelimiter = Me.GetCsvDelimiter()
 		sReturn = ""
 
 		Dim i As Integer
@@ -665,24 +665,20 @@ NextLine:
 		oDr = New GenericDataReader(Application)
 		oDr.SetCommonDataReader(sSql, Me.sConnectionString, Me.iConnectionType)
 
-		Dim i As Integer
-		i = 0
 		Dim oSchemaTable As DataRowCollection = oDr.GetSchemaTable()
 
-		Dim x As Integer
-		For x = 0 To oSchemaTable.Count - 1
+		Dim i As Integer
+		For i = 0 To oSchemaTable.Count - 1
 
-			Dim s As String = CStr(oSchemaTable(x).Item("ColumnName"))
-			Dim sDataType As String = oDb.GetDataType(oSchemaTable(x).Item("DATATYPE").FullName)
-			Dim bAllowNull As Boolean = CBool(oSchemaTable(x).Item("AllowDBNull"))
+			Dim s As String = CStr(oSchemaTable(i).Item("ColumnName"))
+			Dim sDataType As String = oDb.GetDataType(oSchemaTable(i).Item("DATATYPE").FullName)
+			Dim bAllowNull As Boolean = CBool(oSchemaTable(i).Item("AllowDBNull"))
 
 			oDataType.Add(i, sDataType)
 			oAllowNulls.Add(i, bAllowNull)
 
 			If sReturn <> "" Then sReturn &= ", "
 			sReturn &= oDb.PadColumnName(s, Me.sDbName, False)
-
-			i += 1
 
 		Next
 
@@ -710,7 +706,7 @@ NextLine:
 		Dim oSchemaTable As DataRowCollection = oDr.GetSchemaTable()
 
 
-		Dim aHeaderField As String() = sHeaderLine.Split(CChar(Me.GetCsvDelimeter))
+		Dim aHeaderField As String() = sHeaderLine.Split(CChar(Me.GetCsvDelimiter))
 
 		Dim i As Integer
 		Dim j As Integer

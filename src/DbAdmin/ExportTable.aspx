@@ -17,9 +17,9 @@ function Export() {
     }
     f.hdnTable.value = QueryValue("table");
     f.hdnConnectionId.value = QueryValue("connectionId");
-    f.hdnCvsTop.value = f.chkCvsTop.checked ? "1" : "";
-    f.hdnCvsFieldTerm.value = f.selCvsFieldTerm.value;
-    f.hdnCvsLineTerm.value = f.selCvsLineTerm.value;
+    f.hdnCsvTop.value = f.chkCsvTop.checked ? "1" : "";
+    f.hdnCsvFieldTerm.value = f.selCsvFieldTerm.value;
+    f.hdnCsvLineTerm.value = f.selCsvLineTerm.value;
     f.submit();
 }
 </script>
@@ -30,9 +30,9 @@ function Export() {
 <input type="hidden" name="hdnTable">
 <input type="hidden" name="hdnConnectionId">
 <input type="hidden" name="hdnExportMode">
-<input type="hidden" name="hdnCvsTop">
-<input type="hidden" name="hdnCvsFieldTerm">
-<input type="hidden" name="hdnCvsLineTerm">
+<input type="hidden" name="hdnCsvTop">
+<input type="hidden" name="hdnCsvFieldTerm">
+<input type="hidden" name="hdnCsvLineTerm">
 <table>
 <tr><td valign="top">Format</td><td>
 <label><input type="radio" name="radExportMode" value="csv" checked> Text (CSV)</label><br>
@@ -41,9 +41,9 @@ function Export() {
 <label><input type="radio" name="radExportMode" value="xml"> XML</label><br>
 <label><input type="radio" name="radExportMode" value="sql"> SQL INSERT statements</label>
 </td></tr>
-<tr><td>Header row</td><td><input type="checkbox" name="chkCvsTop" checked> (CSV: column names in the first line)</td></tr>
-<tr><td>Field terminator</td><td><select name="selCvsFieldTerm"><option value="c">Comma</option><option value="t">Tab</option></select></td></tr>
-<tr><td>Line terminator</td><td><select name="selCvsLineTerm"><option value="CrLf">CR LF</option><option value="Cr">CR</option><option value="Lf">LF</option></select></td></tr>
+<tr><td>Header row</td><td><input type="checkbox" name="chkCsvTop" checked> (CSV: column names in the first line)</td></tr>
+<tr><td>Field terminator</td><td><select name="selCsvFieldTerm"><option value="c">Comma</option><option value="t">Tab</option></select></td></tr>
+<tr><td>Line terminator</td><td><select name="selCsvLineTerm"><option value="CrLf">CR LF</option><option value="Cr">CR</option><option value="Lf">LF</option></select></td></tr>
 <tr><td></td><td><input type="button" value="Export" onclick="Export()"></td></tr>
 </table>
 </form>

@@ -3,10 +3,10 @@ Imports System.Net.Http
 Imports System.Text
 Imports System.Text.RegularExpressions
 
-' Issue 6: export a table, upload files into it, and save the tables list as Excel, on a MariaDB table with text,
+' Export a table, upload files into it, and save the tables list as Excel, on a MariaDB table with text,
 ' number, date and NULL values.
 Public Class DataTests
-    Private Const Db As String = "t6_data"
+    Private Const Db As String = "data_db"
     Private ReadOnly browser As Site
     Private ReadOnly connectionId As String
     Private ReadOnly q As String
@@ -16,7 +16,7 @@ Public Class DataTests
         ' A table name that SQL must quote.
         Site.Sql("CREATE TABLE `my items` (id int, name varchar(50), price decimal(8,2), born date)", Db)
         Site.Sql("INSERT INTO `my items` VALUES (1, 'Apple, ""red""', 1.50, '2024-01-15'), (2, NULL, NULL, NULL)", Db)
-        connectionId = Site.AddConnection("t6_conn", Db)
+        connectionId = Site.AddConnection("data_conn", Db)
         q = "?connectionId=" & connectionId & "&db=" & Db & "&table=my%20items"
         browser = New Site("admin", "admin")
     End Sub
@@ -40,7 +40,7 @@ Public Class DataTests
 
     <Fact>
     Public Sub ExportWritesEveryRowInEachFormat()
-        Assert.Contains("name=""hdnCvsLineTerm""", browser.Get("DbAdmin/ExportTable.aspx" & q))
+        Assert.Contains("name=""hdnCsvLineTerm""", browser.Get("DbAdmin/ExportTable.aspx" & q))
         For Each v In {
             ({"csv", "1", "c", "CrLf", "id,name,price,born" & vbCrLf & "1,""Apple, """"red"""""",1.50,01/15/2024" & vbCrLf & "2,,," & vbCrLf}),
             ({"csv", "", "t", "Lf", "1" & vbTab & """Apple, """"red""""""" & vbTab & "1.50" & vbTab & "01/15/2024" & vbLf & "2" & vbTab & vbTab & vbTab & vbLf}),
@@ -50,7 +50,7 @@ Public Class DataTests
             ({"xls", "", "", "", "<td>Apple, &quot;red&quot;</td>"}),
             ({"sql", "", "", "", "INSERT INTO `my items` (id, name, price, born) VALUES (1, 'Apple, ""red""', 1.50, '2024-01-15 00:00:00')" & vbCrLf & "INSERT INTO `my items` (id, name, price, born) VALUES (2, NULL, NULL, NULL)" & vbCrLf})}
             Dim response = browser.Send("DbAdmin/ExportTable.aspx" & q, New FormUrlEncodedContent(New Dictionary(Of String, String) From {
-                {"hdnTable", "my items"}, {"hdnConnectionId", connectionId}, {"hdnExportMode", v(0)}, {"hdnCvsTop", v(1)}, {"hdnCvsFieldTerm", v(2)}, {"hdnCvsLineTerm", v(3)}}))
+                {"hdnTable", "my items"}, {"hdnConnectionId", connectionId}, {"hdnExportMode", v(0)}, {"hdnCsvTop", v(1)}, {"hdnCsvFieldTerm", v(2)}, {"hdnCsvLineTerm", v(3)}}))
             Dim text = response.Content.ReadAsStringAsync().Result
             Assert.Equal("attachment; filename=my+items." & v(0), response.Content.Headers.ContentDisposition.ToString())
             Assert.Equal(If(v(0) = "xls", "application/vnd.ms-excel", "application/octet-stream"), response.Content.Headers.ContentType.MediaType)
