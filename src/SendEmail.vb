@@ -96,20 +96,20 @@ Public Class SendEmail
             sError = ex.Message
         End Try
 
-        Dim sError2 As String = ""
+        Dim sCdoError As String = ""
         If Not sError = "" Then
             Try
                 EmailMessageCDO(sTitle, sFromEmail, sToEmail, sBody)
                 sError = ""
             Catch ex As Exception
-                sError2 = ex.Message
+                sCdoError = ex.Message
             End Try
         End If
 
         ' CDONTS is tried only when CDO also failed. The returned text is always the first, .NET
         ' error: it is cleared only by a later success, and the CDO and CDONTS messages are never
         ' returned.
-        If Not sError2 = "" Then
+        If Not sCdoError = "" Then
             Try
 
                 EmailMessageCDONT(sTitle, sFromEmail, sToEmail, sBody)
